@@ -80,9 +80,7 @@ namespace EmailerMailKit
                 // credentials.
                 client.AuthenticationMechanisms.Remove("XOAUTH2");
                 client.Timeout = 10000;
-                // Port 0 lets MailKit pick the default port for the chosen security option, so the
-                // port configured on the SmtpClient is not used here.
-                client.Connect(this._smtpClient.Host, 0, SecureSocketOptions.Auto);
+                client.Connect(this._smtpClient.Host, this._smtpClient.Port, SecureSocketOptions.Auto);
                 // The credentials are looked up by host and port on the System.Net.Mail client,
                 // which holds only settings here. The actual connection is made by the MailKit
                 // client.
@@ -174,7 +172,7 @@ namespace EmailerMailKit
                 }
                 catch (Exception ex)
                 {
-                    log = log + "--Error al agregar bcc= " + ((object)cc)?.ToString() + ((object)ex)?.ToString() + "  \n";
+                    log = log + "--Error al agregar atachment= " + ((object)cc)?.ToString() + ((object)ex)?.ToString() + "  \n";
                 }
             }
             message2.Body = bodyBuilder1.ToMessageBody();

@@ -34,6 +34,10 @@ Module MdBuscador
 
 
         Buscador.Titulo_Buscador = Titulo_Buscador
+        Buscador.nombre_tabla = nombre_tabla_buscar
+        Buscador.campo_codigo = campo_codigo
+        Buscador.campo_numcodigo = campo_numcodigo
+        Buscador.campo_descripcion = campo_descripcion
 
         Buscador.sentencia_where = sentencia_where
         Buscador.group_by = group_by

@@ -340,7 +340,7 @@ ORDER BY DESFORCOBRO
                 End If
                 ' Always spells out the receipt total (IMPORTERECIBO), not the individual line
                 ' amount.
-                row.Item("Campo9") = "SON " & dt.Rows(i).Item("SIMBOLO") & " " & Funcion.Funcion.NumeroaLetrasDec(dt.Rows(i).Item("IMPORTERECIBO")) & "."
+                row.Item("Campo9") = "SON " & dt.Rows(i).Item("SIMBOLO") & " " & Global.Funcion.Funcion.NumeroaLetrasDec(dt.Rows(i).Item("IMPORTERECIBO")) & "."
                 ' Appends a comma to the exchange rate text, for example "7300" prints as "7300,".
                 cotizacionx = dt.Rows(i).Item("COTIZACION") & ","
                 row.Item("Campo28") = cotizacionx.Trim

@@ -171,6 +171,7 @@ Public Class ProcesosArchivos
         If openFileDialog.ShowDialog() = DialogResult.OK Then
             ' Capturar la contraseña y el archivo del certificado
             Dim frm As New InputBoxMT("Por favor, ingrese la contraseña:", "Ingresar Contraseña", True)
+            frm.ShowDialog()
             Dim certBytes As Byte() = IO.File.ReadAllBytes(openFileDialog.FileName)
 
             ' Confirmar antes de guardar
@@ -308,7 +309,7 @@ Public Class ProcesosArchivos
 
                 ' Cerrar la conexión una vez que se terminen todas las operaciones
                 cnn.Close()
-                reader.Close()
+                reader?.Close()
             End Try
         End Using
     End Function

@@ -25,7 +25,7 @@ Public Class ProcesosFirmaTxt
 
     Public Function Encriptar(cadenaAEncriptar As String) As String
         Dim storeCert As New Pkcs.Pkcs12Store
-        Dim certStream As IO.Stream
+        Dim certStream As Stream
 
         Try
             'Abrimos el archivo P12 que se enviará al constructor
@@ -61,7 +61,7 @@ Public Class ProcesosFirmaTxt
 
     Public Function Desencriptar(cadenaEncriptada As String) As String
         Dim storeCert As New Pkcs.Pkcs12Store
-        Dim certStream As IO.Stream
+        Dim certStream As Stream
 
         Try
             'Abrimos el archivo P12 que se enviará al constructor
@@ -96,7 +96,7 @@ Public Class ProcesosFirmaTxt
 
     Public Function Firmar(cadenaAFirmar As String) As String
         Dim storeCert As New Pkcs.Pkcs12Store
-        Dim certStream As IO.Stream
+        Dim certStream As Stream
 
         Try
             'Abrimos el archivo P12 que se enviará al constructor
@@ -131,7 +131,7 @@ Public Class ProcesosFirmaTxt
 
     Public Function FirmaValidar(cadenaAFirmar As String, cadenaFirmada As String) As Boolean
         Dim storeCert As New Pkcs.Pkcs12Store
-        Dim certStream As IO.Stream
+        Dim certStream As Stream
 
         Try
             'Abrimos el archivo P12 que se enviará al constructor
@@ -168,7 +168,7 @@ Public Class ProcesosFirmaTxt
 
     Public Function MostrarCertificados() As String
         Dim storeCert As New Pkcs.Pkcs12Store
-        Dim certStream As IO.Stream
+        Dim certStream As Stream
 
         Try
             'Abrimos el archivo P12 que se enviará al constructor

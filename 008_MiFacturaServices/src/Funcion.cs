@@ -15,7 +15,6 @@ using BD;
 using Gma.QrCodeNet.Encoding.Windows.Render;
 using Gma.QrCodeNet.Encoding;
 using QRCoder;
-using QRCoder.Xaml;
 using Image= System.Drawing.Image;
 
 namespace MiFacturaServices
@@ -304,7 +303,7 @@ namespace MiFacturaServices
                 }
             }
             
-            return  ResizeImage(Image.FromFile("qr.Png"), 150, 150);
+            return  ResizeImage(render.GetGraphic(20), 150, 150);
 
         }
         public static void SaveDrawingToFile(Drawing drawing, string fileName, double scale)//Adjust the scale according to your needs
@@ -335,7 +334,8 @@ namespace MiFacturaServices
             var destRect = new Rectangle(0, 0, width, height);
             var destImage = new Bitmap(width, height);
 
-            destImage.SetResolution(image.HorizontalResolution, image.VerticalResolution);
+            if (image.HorizontalResolution > 0 && image.VerticalResolution > 0) // libgdiplus (Mono) gives a new Bitmap 0 DPI, which SetResolution refuses
+                destImage.SetResolution(image.HorizontalResolution, image.VerticalResolution);
 
             using (var graphics = Graphics.FromImage(destImage))
             {

@@ -40,8 +40,8 @@ namespace MiFacturaServices
 
         int intentos = 0;
 
-        Funcion.Funcion funcion = new Funcion.Funcion();
-        Funcion.Sistema funcion2 = new Funcion.Sistema();
+        Funcion funcion = new Funcion();
+        global::Funcion.Sistema funcion2 = new global::Funcion.Sistema();
 
         int maxIntentos = 1;
 

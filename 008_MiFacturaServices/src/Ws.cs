@@ -15,8 +15,8 @@ namespace MiFacturaServices
 
         int intentos = 1;
         private string log = "";
-        Funcion.Funcion funcion = new Funcion.Funcion();
-		Funcion.Sistema funcion2 = new Funcion.Sistema();
+        Funcion funcion = new Funcion();
+		global::Funcion.Sistema funcion2 = new global::Funcion.Sistema();
         Ventas mineNex = new Ventas();
 
         int maxIntentos = 1;
