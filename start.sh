@@ -15,4 +15,4 @@ trap 'kill $SQLPID $WSPID 2>/dev/null' EXIT
 sleep 3
 cd 006_Sistema/src/bin/Debug/net48
 export LANG=es_PY.UTF-8 MONO_IOMAP=all
-if [ -n "${DISPLAY:-}" ]; then mono Sistema.exe; else xvfb-run -a -s "-screen 0 1280x800x24" mono Sistema.exe; fi
+if [ -n "${DISPLAY:-}" ]; then mono Sistema.exe; else xvfb-run -a -s "-screen 0 1600x900x24" mono Sistema.exe; fi

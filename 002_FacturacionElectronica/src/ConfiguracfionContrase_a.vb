@@ -55,7 +55,8 @@ Public Class ConfiguracfionContraseña
     End Sub
 
     Private Sub btn_Ingreso_Click_1(sender As Object, e As EventArgs) Handles btn_Grabar.Click
-
+        MetroTextBox1.Text = GenerarSHA256usu(Txtusu.Text)
+        txtpasssha256.Text = GenerarSHA256usu(txtPass.Text)
     End Sub
 
     Private Sub btn_Cancelar_Click_1(sender As Object, e As EventArgs)

@@ -844,7 +844,7 @@ Public Class IntegradorFe
 
 
                 ElseIf dtcomprobantes.Rows(i)("TIPOMOVIMIENTO") = "NotaCredito" Then
-                    movimiento = codigoMovAnuNC
+                    movimiento = codigoMovDev
                     cod = KuDeNCE
 
                     FECCOMP = dtcomprobantes.Rows(i)("FECHA")
@@ -854,7 +854,7 @@ Public Class IntegradorFe
                     Nrotimbrado = sentFuncion.Descripcion_Tabla("TIMBRADO", "DEVOLUCION", "CODDEVOLUCION", dtcomprobantes.Rows(i)("CODIGO"), 1)
                     URL_FAC = sentFuncion.Descripcion_Tabla("FAC_URL3", "VENTASCONFIG", " CODEMPRESA = " & 1 & "---AVE MARIA", "", 1)
                     ConsultaFactura = New ReEnvio_ReConsulta(URL_FAC)
-                    Dim numerito As String = sentFuncion.Descripcion_Tabla("NUMDEVOLUCION", "DEVOLUCION", "CODDEVOLUCION", dtcomprobantes.Rows(i)("NUMERO"), 1)
+                    Dim numerito As String = sentFuncion.Descripcion_Tabla("NUMDEVOLUCION", "DEVOLUCION", "CODDEVOLUCION", dtcomprobantes.Rows(i)("CODIGO"), 1)
                     Dim Establecimiento1 As String = numerito.Substring(0, 3)
                     Dim Punto1 As String = numerito.Substring(3, 3)
                     Dim Ndven As String = numerito.Substring(6, 7)
@@ -962,7 +962,7 @@ Public Class IntegradorFe
                     Nrotimbrado = sentFuncion.Descripcion_Tabla("NROTIMBRADO", "COMPRAS", "CODCOMPRA", dtcomprobantes.Rows(i)("CODIGO"), 1)
                     URL_FAC = sentFuncion.Descripcion_Tabla("FAC_URL3", "VENTASCONFIG", " CODEMPRESA = " & 1 & "---AVE MARIA", "", 1)
                     ConsultaFactura = New ReEnvio_ReConsulta(URL_FAC)
-                    Dim numerito As String = sentFuncion.Descripcion_Tabla("NUMCOMPRA", "COMPRAS", "CODCOMPRA", dtcomprobantes.Rows(i)("NUMERO"), 1)
+                    Dim numerito As String = sentFuncion.Descripcion_Tabla("NUMCOMPRA", "COMPRAS", "CODCOMPRA", dtcomprobantes.Rows(i)("CODIGO"), 1)
                     Dim Establecimiento1 As String = numerito.Substring(0, 3)
                     Dim Punto1 As String = numerito.Substring(3, 3)
                     Dim Ndven As String = numerito.Substring(6, 7)
@@ -1351,7 +1351,7 @@ Public Class IntegradorFe
 
 
                 ElseIf dtcomprobantes.Rows(i)("TIPOMOVIMIENTO") = "NotaCredito" Then
-                    movimiento = codigoMovAnuNC
+                    movimiento = codigoMovDev
                     cod = KuDeNCE
                     FECCOMP = dtcomprobantes.Rows(i)("FECHA")
                     FECGRA = dtcomprobantes.Rows(i)("FECGRA")
@@ -1362,7 +1362,7 @@ Public Class IntegradorFe
                     Nrotimbrado = sentFuncion.Descripcion_Tabla("TIMBRADO", "DEVOLUCION", "CODDEVOLUCION", dtcomprobantes.Rows(i)("CODIGO"), 1)
                     URL_FAC = sentFuncion.Descripcion_Tabla("FAC_URL3", "VENTASCONFIG", " CODEMPRESA = " & 1 & "---AVE MARIA", "", 1)
                     ConsultaFactura = New ReEnvio_ReConsulta(URL_FAC)
-                    Dim numerito As String = sentFuncion.Descripcion_Tabla("NUMDEVOLUCION", "DEVOLUCION", "CODDEVOLUCION", dtcomprobantes.Rows(i)("NUMERO"), 1)
+                    Dim numerito As String = sentFuncion.Descripcion_Tabla("NUMDEVOLUCION", "DEVOLUCION", "CODDEVOLUCION", dtcomprobantes.Rows(i)("CODIGO"), 1)
                     Dim Establecimiento1 As String = numerito.Substring(0, 3)
                     Dim Punto1 As String = numerito.Substring(3, 3)
                     Dim Ndven As String = numerito.Substring(6, 7)
@@ -1471,7 +1471,7 @@ Public Class IntegradorFe
                     Nrotimbrado = sentFuncion.Descripcion_Tabla("NROTIMBRADO", "COMPRAS", "CODCOMPRA", dtcomprobantes.Rows(i)("CODIGO"), 1)
                     URL_FAC = sentFuncion.Descripcion_Tabla("FAC_URL3", "VENTASCONFIG", " CODEMPRESA = " & 1 & "---AVE MARIA", "", 1)
                     ConsultaFactura = New ReEnvio_ReConsulta(URL_FAC)
-                    Dim numerito As String = sentFuncion.Descripcion_Tabla("NUMCOMPRA", "COMPRAS", "CODCOMPRA", dtcomprobantes.Rows(i)("NUMERO"), 1)
+                    Dim numerito As String = sentFuncion.Descripcion_Tabla("NUMCOMPRA", "COMPRAS", "CODCOMPRA", dtcomprobantes.Rows(i)("CODIGO"), 1)
                     Dim Establecimiento1 As String = numerito.Substring(0, 3)
                     Dim Punto1 As String = numerito.Substring(3, 3)
                     Dim Ndven As String = numerito.Substring(6, 7)

@@ -74,7 +74,7 @@ Partial Public Class Informes
                 End If
                 row("Numero1") = dr("IMPORTE")
                 If codMoneda = dr("CODMONEDA") Then
-                    row("Numero2") = dr("IMPORTEINFORME")
+                    row("Numero2") = dr("IMPORTE")
                 Else
                     row("Numero2") = Math.Round(dr("IMPORTEINFORME") / cotizacion, canDecimales)
                 End If
@@ -185,7 +185,7 @@ Partial Public Class Informes
                 row("Campo6") = dr("DESMONEDA")
                 row("Numero1") = dr("IMPORTE")
                 If codMoneda = dr("CODMONEDA") Then
-                    row("Numero2") = dr("IMPORTEINFORME")
+                    row("Numero2") = dr("IMPORTE")
                 Else
                     row("Numero2") = Math.Round(dr("IMPORTEINFORME") / cotizacion, canDecimales)
                 End If

@@ -306,8 +306,8 @@ ORDER BY DESFORCOBRO
                         ' ISNULL turns a missing image into an empty byte array, so the cast to
                         ' Byte() gets no DBNull. This query runs again for every payment row.
                         logoMembrete = " DECLARE @CODEMPRESA NUMERIC(9) " &
-                                            " SET @CODEMPRESA = " & empCodigo & " " &
-                                            " SELECT isnull([IMAGEN], 0x) as MEMBRETE3 FROM EMPRESA WHERE CODEMPRESA = 1 "
+                                            " SET @CODEMPRESA = " & empcod & " " &
+                                            " SELECT isnull([IMAGEN], 0x) as MEMBRETE3 FROM EMPRESA WHERE CODEMPRESA = @CODEMPRESA "
                         ser2.Abrir(sqlc2)
                         cmd2.Connection = sqlc2
                         cmd2.CommandText = logoMembrete
@@ -332,7 +332,7 @@ ORDER BY DESFORCOBRO
                 row.Item("Imagen1") = arr
                 ' Uses the first row's currency for every row, since all lines belong to the same
                 ' receipt. Numero1 tells the layout to show 0 or 2 decimals.
-                If funcion.Descripcion_Tabla("DECIMALES", "MONEDA", "CODMONEDA", dt.Rows(0).Item("CODMONEDA"), empCodigo) = 0 Then
+                If funcion.Descripcion_Tabla("DECIMALES", "MONEDA", "CODMONEDA", dt.Rows(0).Item("CODMONEDA"), empcod) = 0 Then
                     'CANTIDAD DE DECIMALES EN LA MONEDA
                     row.Item("Numero1") = 0
                 Else

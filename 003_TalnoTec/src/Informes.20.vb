@@ -302,7 +302,7 @@ Partial Public Class Informes
                                     row("Campo6") = "FECHA"
                                 End If
                             ElseIf desdeFecha = "" And hastaFecha <> "" Then
-                                If fechaFactura1 <= desdeFecha Then
+                                If fechaFactura1 <= hastaFecha Then
                                     row("Campo6") = ""
                                     'buscamos si es contado o credito
                                     If CDbl(funcion.Descripcion_Tabla("MODALIDADPAGO", "VENTAS V INNER JOIN SUCURSAL S ON S.CODSUCURSAL = V.CODSUCURSAL ",

@@ -73,7 +73,7 @@ Partial Public Class Informes
             row.Item("Campo4") = desdeCaja
             row.Item("Campo5") = hastaCaja
             row.Item("Campo6") = desdesucursal
-            row.Item("Campo6") = hastasucursal
+            row.Item("Campo7") = hastasucursal
             ds.Tables("Cabecera").Rows.Add(row)
         Catch ex As Exception
             MsgBox(ex.ToString, MsgBoxStyle.Exclamation, "informe caja estado")

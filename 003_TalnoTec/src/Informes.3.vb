@@ -99,7 +99,7 @@ Partial Public Class Informes
                             row("Numero4") = Math.Round(dr1.Item("IMPORTEFACTURA") / cotizacion, canDecimalesInforme)
                         End If
                         row("Numero10") = 1
-                        row("Campo7") = dr1.Item("FECHAVENTA")
+                        row("Campo8") = dr1.Item("FECHAVENTA")
                         Call ds.Tables("Detalle").Rows.Add(row)
                     Loop
                 Catch ex As Exception

@@ -196,7 +196,6 @@ Partial Public Class Informes
                         row("Numero5") = dr("MOVIMIENTO")
                         saldoIngreso = 0
                         saldoEgreso = 0
-                        vContador = 0
                     End If
                 End If
                 If Not dr("MOVIMIENTO") = 123 And Not dr("MOVIMIENTO") = 321 Then

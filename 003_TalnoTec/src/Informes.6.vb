@@ -78,7 +78,7 @@ Partial Public Class Informes
                     "UNION ALL  " & vbCrLf &
                     "        " & vbCrLf &
                     "SELECT 123 AS MOVIMIENTO, /*ISNULL(SUM(CI.IMPORTE * CI.COTIZACION1),0) AS SALDOINGRESO,*/  " & vbCrLf &
-                    "CASE MAX(CI.CODMONEDA) WHEN 1  " & vbCrLf &
+                    "CASE MAX(CI.CODMONEDA) WHEN " & codMoneda & "  " & vbCrLf &
                     " THEN   " & vbCrLf &
                      "ISNULL( SUM(CFC.IMPORTE) , 0) - " & vbCrLf &
                     "(SELECT ISNULL(SUM(VUELTO),0) FROM CAJAINGRESOS CI2 WHERE NUMCAJA =(SELECT NUMCAJA FROM CAJA WHERE NUMEROCAJA=@desdeCaja" &
@@ -421,7 +421,7 @@ Partial Public Class Informes
                     If codMoneda = dt.Rows(c).Item("CODMONEDA") Then
                         row.Item("Numero4") = Math.Round(dt.Rows(c).Item("IMPORTE"), canDecimales)
                     Else
-                        row.Item("Numero4") = Math.Round(dt.Rows(c).Item("IMPORTEINFORME") / cotizacion, 2)
+                        row.Item("Numero4") = Math.Round(dt.Rows(c).Item("IMPORTEINFORME") / cotizacion, canDecimales)
                     End If
                     row.Item("Numero5") = dt.Rows(c).Item("MOVIMIENTO")
                     row.Item("Numero6") = decSaldo

@@ -40,9 +40,10 @@ Public Class Acceso
     Sub CargarEmpresa()
         cbNombreEmpresa.DataBindings.Clear()
         Try
-            cbNombreEmpresa.DataSource = sentFuncion.Empresa()
-            cbNombreEmpresa.DisplayMember = "Table.NOMBRE"
-            cbNombreEmpresa.ValueMember = "Table.CODIGO"
+            ' Mono's ComboBox does not follow "Table.NOMBRE" into a DataSet, so the table itself is bound.
+            cbNombreEmpresa.DataSource = sentFuncion.Empresa().Tables("Table")
+            cbNombreEmpresa.DisplayMember = "NOMBRE"
+            cbNombreEmpresa.ValueMember = "CODIGO"
         Catch ex As Exception
             cbNombreEmpresa.DataSource = Nothing
             Call Limpiar()

@@ -84,7 +84,7 @@ Module Module1
         ' Only a successful login sets adentro above 0. Cancel, closing the window or three
         ' failures leave it at 0, and End stops the process.
         If adentro > 0 Then
-            FormPrincipal = New FacturacionElectronica.MdiIntegrador
+            FormPrincipal = MDI
             FormPrincipal.Show()
             ' Application.Run without a form keeps the message loop alive after FormPrincipal
             ' closes, until something exits the application.

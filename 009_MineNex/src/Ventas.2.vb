@@ -362,7 +362,7 @@ Partial Public Class Ventas
                     vuelto = vuelto.Replace(".", "")
                     vuelto = vuelto.Replace(",", ".")
 
-                    ImporteForma = dtFormaCobro.Rows(Fila)("IMPORTE")
+                    ImporteForma = dtFormaCobro.Rows(0)("IMPORTE")
                     ImporteForma = ImporteForma.Replace(".", "")
                     ImporteForma = ImporteForma.Replace(",", ".")
 
@@ -374,7 +374,7 @@ Partial Public Class Ventas
                     sql = "DECLARE @CODIGO NUMERIC(18) SET @CODIGO = (SELECT ISNULL(MAX(CODINGRESO),0) + 1 FROM CAJAINGRESOS )" & vbCrLf & _
                           "INSERT INTO CAJAINGRESOS(CODINGRESO, TIPOINGRESO, CODUSUARIO, CODEMPRESA, NUMCAJA, " & _
                           "CODMONEDA, COTIZACION1, COTIZACION2, IMPORTE, VUELTO, FECINGRESO, FECGRA, OBSERVACION) " & _
-                          "VALUES(@CODIGO, 0, " & codUsuario & ", " & codEmpresa & ", " & Parametro(dtFormaCobro.Rows(Fila)("NUMCAJA")) & _
+                          "VALUES(@CODIGO, 0, " & codUsuario & ", " & codEmpresa & ", " & Parametro(dtFormaCobro.Rows(0)("NUMCAJA")) & _
                           ", " & codMoneda & ", " & Parametro(cotizacion1) & ", " & Parametro(cotizacion2) & ", " & ParametroNumero(ImporteForma) & _
                           ", " & ParametroNumero(vuelto) & ", '" & fechaVenta & "', GETDATE(), '') " & vbCrLf & _
                           "INSERT INTO CAJAFACTURASCOBRADAS(CODINGRESO, CODVENTA) " & _

@@ -477,7 +477,7 @@ Partial Public Class Ventas
                     vuelto = vuelto.Replace(",", ".")
 
                     'CADENA PARA INSERT DE INGRESOS
-                    importe = dtFormaCobro.Rows(i).Item("IMPORTE")
+                    importe = dtFormaCobro.Rows(0).Item("IMPORTE")
                     importe = importe.Replace(".", "")
                     importe = importe.Replace(",", ".")
 
@@ -493,7 +493,7 @@ Partial Public Class Ventas
                         "VALUES(@CODIGO, " & codigo & ") " & _
                      "SELECT @CODIGO AS CODIGO "
                     cmd.Parameters.Clear()
-                    cmd.Parameters.AddWithValue("@P_NUMCAJA", ValorNumerico(dtFormaCobro.Rows(i).Item("NUMCAJA")))
+                    cmd.Parameters.AddWithValue("@P_NUMCAJA", ValorNumerico(dtFormaCobro.Rows(0).Item("NUMCAJA")))
                     cmd.Parameters.AddWithValue("@P_COTIZACION1", ValorNumerico(cotizacion1))
                     cmd.Parameters.AddWithValue("@P_COTIZACION2", ValorNumerico(cotizacion2))
                     cmd.Parameters.AddWithValue("@P_IMPORTE", ValorNumerico(importe))

@@ -278,6 +278,7 @@ Partial Public Class Ventas
         porIvastr = porIva
         porIvastr = porIvastr.Replace(".", "")
         porIvastr = porIvastr.Replace(",", ".")
+        iva = 1 + porIva / 100
         Return ((cantidad * precioVentaNeto) / (iva)) * CDec(porIva / 100)
     End Function
 

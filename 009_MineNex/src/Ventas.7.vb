@@ -94,8 +94,8 @@ Partial Public Class Ventas
                 oTimer.Start()
             End If
         Catch ex As Exception
-            ' Any failure also puts the original default printer back.
-            Shell(String.Format("rundll32 printui.dll,PrintUIEntry /y /n ""{0}""", Replace(NombreImpresora, """", "")), AppWinStyle.Hide)
+            ' Any failure also puts the original default printer back; where that tool is missing too, the message still shows.
+            Try : Shell(String.Format("rundll32 printui.dll,PrintUIEntry /y /n ""{0}""", Replace(NombreImpresora, """", "")), AppWinStyle.Hide) : Catch : End Try
             MsgBox(ex.Message, MsgBoxStyle.Information, "Facturacion Electronica")
         End Try
         Return ""

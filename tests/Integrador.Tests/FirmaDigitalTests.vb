@@ -1,4 +1,7 @@
+Imports System.Data.SqlClient
 Imports System.IO
+Imports System.Security.Cryptography.Pkcs
+Imports System.Text.RegularExpressions
 Imports FirmaDigital
 
 ' Pruebas de 007_FirmaDigital: certificado de prueba Datos\FirmaPrueba.p12 (RSA 2048, autofirmado)
@@ -88,4 +91,65 @@ Public Class FirmaDigitalTests
         Assert.StartsWith("%PDF-", pdf)
         Assert.EndsWith("%%EOF" & vbLf, pdf)
     End Sub
+End Class
+
+' Trabajos de 007 contra la tabla CERTIFICADO del sustituto de SQL Server
+<Collection("BD")>
+Public Class FirmaDigitalBDTests
+    Private ReadOnly bd As BaseDeDatos
+    Private ReadOnly certArchivo As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Datos", "FirmaPrueba.p12")
+
+    Public Sub New(bd As BaseDeDatos)
+        Me.bd = bd
+    End Sub
+
+    ' Lo que GuardarCertificado deja en CERTIFICADO (su diálogo de archivo no se automatiza aquí)
+    Private Sub GuardarCertificadoDePrueba(codCertificado As Integer, codCobrador As Integer)
+        Using cn As New SqlConnection(bd.Conexion), cmd As New SqlCommand("INSERT INTO CERTIFICADO (CODCERTIFICADO, CODEMPRESA, CODCOBRADOR, CERTIFICADO, PASSWORD, PASSCER, FECGRA) VALUES (@CODCERTIFICADO, 1, @CODCOBRADOR, @CERTIFICADO, @PASSWORD, 'prueba123', GETDATE())", cn)
+            cmd.Parameters.AddWithValue("@CODCERTIFICADO", codCertificado)
+            cmd.Parameters.AddWithValue("@CODCOBRADOR", codCobrador)
+            cmd.Parameters.AddWithValue("@CERTIFICADO", File.ReadAllBytes(certArchivo))
+            cmd.Parameters.AddWithValue("@PASSWORD", ProcesosArchivos.Encrypt("prueba123"))
+            cn.Open()
+            cmd.ExecuteNonQuery()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FirmarPDF_FirmaElReciboConElCertificadoDelCobrador()
+        GuardarCertificadoDePrueba(901, 71)
+        Directory.CreateDirectory(Path.Combine(Path.GetDirectoryName(GetType(ProcesosArchivos).Assembly.Location), "RecibosFirmaDigital"))
+        Dim procesos As New ProcesosArchivos() With {.DBconecction = New SqlConnection(bd.Conexion), .codEmpresa = "1"}
+        procesos.DBconecction.Open()
+
+        procesos.CrearPDF(New CrystalDecisions.CrystalReports.Engine.ReportDocument(), "recibo_71.pdf")
+        procesos.FirmarPDF(ProcesosArchivos.FirmarPagina.Todas, 71)
+
+        Assert.NotNull(bd.Valor("SELECT FIRMAIMG FROM CERTIFICADO WHERE CODCOBRADOR = 71"))
+        Dim pdf = File.ReadAllBytes(Path.Combine(procesos.Direccion, procesos.Directorio, "recibo_71_Firmado.pdf"))
+        Dim firma = FirmaDelPdf(pdf)
+        firma.CheckSignature(True)
+        Assert.Contains("CN=Cobrador Prueba", firma.SignerInfos(0).Certificate.Subject)
+    End Sub
+
+    <Fact>
+    Public Sub GetCertFromDB_SinCertificado_Falla()
+        Using cn As New SqlConnection(bd.Conexion)
+            cn.Open()
+            Dim ex = Assert.ThrowsAny(Of Exception)(Function() ProcesosArchivos.GetCertFromDB(cn, 72, 1))
+            Assert.Equal("No se encontró el cobrador o no tiene certificado asignado.", ex.Message)
+        End Using
+    End Sub
+
+    ' Firma CMS del PDF y los bytes que cubre su /ByteRange
+    Private Function FirmaDelPdf(pdf As Byte()) As SignedCms
+        Dim texto = Text.Encoding.GetEncoding(28591).GetString(pdf)
+        Dim rango = Regex.Match(texto, "/ByteRange\s*\[\s*(\d+)\s+(\d+)\s+(\d+)\s+(\d+)\s*\]").Groups
+        Dim a = CInt(rango(1).Value), b = CInt(rango(2).Value), c = CInt(rango(3).Value), d = CInt(rango(4).Value)
+        Dim hex = texto.Substring(a + b + 1, c - (a + b) - 2)
+        Dim cms = Enumerable.Range(0, hex.Length \ 2).Select(Function(i) Convert.ToByte(hex.Substring(i * 2, 2), 16)).ToArray()
+        Dim firma As New SignedCms(New ContentInfo(pdf.Skip(a).Take(b).Concat(pdf.Skip(c).Take(d)).ToArray()), True)
+        firma.Decode(cms)
+        Return firma
+    End Function
 End Class

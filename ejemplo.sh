@@ -1,0 +1,36 @@
+#!/usr/bin/env bash
+# ejemplo.sh: 004 ABD_O, 005 Configuracion, 007 FirmaDigital and 001 e-mail, against the stand-ins
+set -e
+cd "$(dirname "$0")"
+dotnet build Integrador.sln -nologo -v q >/dev/null
+[ -d stubs/Smtp/node_modules ] || (cd stubs/Smtp && npm ci --silent)
+T=$(mktemp -d) P=$(shuf -i 20000-60000 -n 1) R=$PWD
+cp -r 006_Sistema/src/bin/Debug/net48/. $T && sed -i "s/127.0.0.1,14330/127.0.0.1,$P/" $T/appsettings.json
+dotnet stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll --port $P --data $T/ejemplo.db --script db/schema.sql >/dev/null & SQL=$!
+node stubs/Smtp/servidor.js $T/correo facturas@empresa.com.py clave >$T/smtp & SMTP=$!
+trap 'kill $SQL $SMTP; rm -rf $T' EXIT
+until (exec 3<>/dev/tcp/127.0.0.1/$P) 2>/dev/null && read -r _ PUERTO _ <$T/smtp; do sleep 0.5; done
+cat >$T/Ejemplo.cs <<'EOF'
+using System; using System.Data; using System.Data.SqlClient; using System.IO;
+class Log : Emailer.ILog { public void Register(string t, int n = 0) { if (n > 0) Console.Write(t); } }
+class Ejemplo { static void Main(string[] a) {
+  // 004 BD.ABD_O: the "Oracle" connection, handed on to the database that appsettings.json names
+  new SqlCommand("INSERT INTO ARTICULO VALUES (1, 'Pollo entero')", new BD.ABD().Abrir()).ExecuteNonQuery();
+  foreach (DataRow f in new BD.ABD_O().probarConexion().Rows) Console.WriteLine("ABD_O: " + f[0] + " " + f[1]);
+  // 005 SentConfiguracion: store the outgoing mail setup and read it back
+  var cfg = new SentConfiguracion.Configuracion();
+  cfg.InsertarConfiguracionMail(a[0], "127.0.0.1", "facturas@empresa.com.py", "clave", "facturas@empresa.com.py", "", "", "");
+  DataRow m = cfg.DsRecuperarConfiguracionMail().Rows[0];
+  Console.WriteLine("Configuracion: " + m["HOST"] + ":" + m["PUERTO"] + " " + m["CREDENCIALMAIL"]);
+  // 007 FirmaDigital: encrypt and sign a text with the .p12 certificate
+  var firma = new FirmaDigital.ProcesosFirmaTxt(a[1], "prueba123", "cobrador prueba");
+  Console.WriteLine("FirmaDigital: " + firma.Encriptar("Factura 001-001-0000001").Substring(0, 24) + "...");
+  File.WriteAllText("firma.txt", firma.Firmar("Factura 001-001-0000001"));
+  // 001 EmailerMailKit: send the signature with that setup
+  var smtp = new System.Net.Mail.SmtpClient((string)m["HOST"], int.Parse((string)m["PUERTO"])) { Credentials = new System.Net.NetworkCredential((string)m["CREDENCIALMAIL"], (string)m["CREDENCIALPASSW"]) };
+  new EmailerMailKit.EmailSender(smtp, (string)m["CorreoDeEnvio"]).SendEmailAsync("cliente@correo.com.py", "Factura 001-001-0000001", "<p>Adjuntamos la firma.</p>", new string[0], new string[0], new[] { "firma.txt" }, new Log(), 30, false).Wait();
+} }
+EOF
+cd $T && mcs -nologo -nowarn:618 -r:System.Data,BD.dll,SentConfiguracion.dll,FirmaDigital.dll,EmailerMailKit.dll Ejemplo.cs
+LANG=es_PY.UTF-8 MONO_IOMAP=all mono Ejemplo.exe $PUERTO $R/tests/Integrador.Tests/Datos/FirmaPrueba.p12
+grep -E "^(X-Envelope-To|Subject|Content-Disposition):" $T/correo/1.eml

@@ -1,0 +1,103 @@
+''' <summary>Cash-register reports for CAJA01 on 20/05/2026 (sale 1 paid 50000 cash + 40000 cheque + 10000 card,
+''' income 30000, expense 20000, opening balance 70000 - 25000), the transfer of 21/05 and the dollar sale of 22/05.</summary>
+<Collection("BD")>
+Public Class CajaTests
+    Inherits PruebaInforme
+    Private Const CI As String = " AND CI.FECINGRESO = '20260520' ", CE As String = " AND CE.FECHAMOVIMIENTO = '20260520' ", Caja1 As String = " AND C.NUMEROCAJA = 'CAJA01' "
+
+    Public Sub New(bd As BaseDeDatos)
+        MyBase.New(bd)
+    End Sub
+
+    <Fact>
+    Public Sub ChequesRecibidos_PorVencimiento()
+        Dim ds = Correr(Function() inf.InfCajaChequesRecibidos("001", "001", "CL01", "CL01", "B01", "B01", "0", "0", Dia, Dia, "GS", "GS", "CASA MATRIZ", "CASA MATRIZ", "GOMEZ LUIS", "GOMEZ LUIS",
+                                                               "BANCO NACIONAL", "BANCO NACIONAL", "EN CARTERA", "EN CARTERA", "GUARANIES", "GUARANIES", 1, "GS", "GUARANIES", 1, 0, "", "", "Sucursal", "", "CR.FECHAVCTO"))
+        Fila(Det(ds)(0), "Campo1", "001", "Campo4", "EN CARTERA", "Campo5", "20/06/2026", "Campo12", Dia, "Campo8", "CH-77", "Campo10", "GOMEZ , LUIS", "Campo13", "LUIS GOMEZ", "Numero1", 40000, "Numero2", 40000)
+        Fila(Cab(ds), "Campo2", "GS GUARANIES", "Campo3", "SUCURSAL", "Campo4", "001 CASA MATRIZ", "Campo12", Dia)
+    End Sub
+
+    <Fact>
+    Public Sub ControlDeCarga_FacturasFormasDeCobroIngresosEgresosYTransferencias()
+        Dim ds = Correr(Function() inf.infControlCargaMovimientosCaja("CAJA01", "CAJA01", Dia, Dia, 1, "GS", "1", 0, 0, CI, "", ""))
+        Assert.Equal(4, Det(ds).Count)
+        Fila(Det(ds)(0), "Campo2", "CAJA01 - JUAN PEREZ", "Campo5", "FAC", "Campo6", "0010010000001", "Campo7", "GS", "Campo8", Dia, "Numero2", 100000, "Numero4", 100000, "Numero10", 1)
+        Fila(Det(ds)(1), "Campo5", "EFE", "Campo7", "GS", "Numero2", 50000, "Numero10", 2)
+        Fila(Cab(ds), "Campo1", "EMPRESA PRUEBA", "Campo4", "CAJA01", "Campo6", "GS")
+        ds = Correr(Function() inf.infControlCargaMovimientosIngresoEgreso("CAJA01", "CAJA01", Dia, Dia, 1, "GS", "1", 0, CI, CE))
+        Assert.Equal(2, Det(ds).Count)
+        Fila(Det(ds)(0), "Campo3", "E01", "Campo6", "APORTE", "Numero3", 30000, "Numero5", 1)
+        Fila(Det(ds)(1), "Campo6", "COMBUSTIBLE", "Numero4", 20000, "Numero5", 2)
+        ds = Correr(Function() inf.infControlTransferenciaCajas("CAJA01", "CAJA02", "21/05/2026", "21/05/2026", 1, "GS", "1", 0, "", " AND CE.FECHAMOVIMIENTO = '20260521' ", "CC1", "CC1"))
+        Fila(Det(ds)(0), "Campo2", "CAJA01 - JUAN PEREZ", "Campo6", "TRANSFERENCIA", "Campo9", "GS", "Numero3", 5000, "Numero9", 5000, "Numero10", 5000)
+        Fila(Cab(ds), "Campo2", "21/05/2026", "Campo25", "CC1")
+    End Sub
+
+    <Fact>
+    Public Sub Extractos_SaldoAnteriorEnLaPrimeraLineaYEnCadaMovimiento()
+        For Each extracto In {New Func(Of DataSet)(Function() inf.infExtractoCaja("CAJA01", "CAJA01", Dia, Dia, 1, "GS", "1", 0, CI & Caja1, CE & Caja1, " AND CI.FECINGRESO < '20260520' ", " AND CE.FECHAMOVIMIENTO < '20260520' ", Caja1)),
+                              New Func(Of DataSet)(Function() inf.infExtractoCajaGalbefen("CAJA01", "CAJA01", Dia, Dia, 1, "GS", "1", 0, CI & Caja1, CE & Caja1, " AND CI.FECINGRESO < '20260520' ", " AND CE.FECHAMOVIMIENTO < '20260520' ", Caja1))}
+            Dim ds = Correr(extracto)
+            Assert.Equal(4, Det(ds).Count)
+            Fila(Det(ds)(0), "Campo2", "CAJA01 - JUAN PEREZ", "Numero5", 321, "Numero6", 45000)
+            Fila(Det(ds)(1), "Numero1", 1, "Numero3", 100000, "Numero6", 45000)
+            Fila(Det(ds)(3), "Campo6", "COMBUSTIBLE", "Numero4", 20000, "Numero5", 2)
+            Fila(Cab(ds), "Campo2", Dia, "Campo4", "CAJA01", "Numero2", 1)
+        Next
+        Dim saldo = Correr(Function() inf.infSaldoAnteriorCaja("CAJA01", "CAJA01", "TC1", "TC1", Dia, Dia, 1, "GS", "1", 0, CI, CE, " AND CI.FECINGRESO < '20260520' ", " AND CE.FECHAMOVIMIENTO < '20260520' ",
+                                                               Caja1, " AND FECINGRESO = '20260520' ", "", "001", "001", "1.1.1", "1.1.1", "CC1", "CC1"))
+        Assert.Equal(1, Det(saldo).Count)
+        Fila(Det(saldo)(0), "Campo30", "CAJA01 - JUAN PEREZ", "Campo25", "TC1 CAJA CHICA", "Numero1", 45000, "Numero2", 110000)
+        Fila(Cab(saldo), "Campo7", "TC1", "Campo10", "001", "Campo14", "CC1")
+    End Sub
+
+    <Fact>
+    Public Sub PlanillasDeRecaudacion()
+        Dim ds = Correr(Function() inf.infPlanillaRecaudacionCaja("CAJA01", "CAJA01", Dia, Dia, 1, "GS", "1", 0, 1, " AND I.FECINGRESO = '20260520' ", ""))
+        Assert.Equal(3, Det(ds).Count)
+        Fila(Det(ds)(0), "Campo4", "CHE", "Campo6", "0010010000001", "Campo7", "CH-77", "Campo9", "BANCO NACIONAL", "Campo11", "GOMEZ LUIS", "Campo12", "V01", "Numero4", 40000)
+        Fila(Det(ds)(1), "Campo4", "EFE", "Numero4", 50000)
+        Fila(Cab(ds), "Campo1", "EMPRESA PRUEBA", "Campo4", "CAJA01")
+        ds = Correr(Function() inf.infPlanillaRecaudacionCobranzaCaja("CAJA01", "CAJA01", Dia, Dia, 1, "GS", "1", 0, 1, " AND I.FECINGRESO = '20260520' ", " AND E.FECHAMOVIMIENTO = '20260520' ", " AND COB.FECHACOBRO = '20260520' "))
+        Assert.Equal(5, Det(ds).Count)
+        Fila(Det(ds)(0), "Campo3", "JUAN PEREZ", "Campo6", "0010010000010", "Campo9", "EFECTIVO", "Campo12", "V01", "Numero3", 150000)
+        Fila(Det(ds)(1), "Campo3", "VENTAS CONTADO", "Campo7", "CH-77", "Numero4", 40000)
+        Fila(Det(ds)(4), "Campo4", "E01", "Numero4", 20000)
+        ds = Correr(Function() inf.infPlanillaRecaudacionDescuentoConcedido(EMP, "EMPRESA PRUEBA", "CAJA01", "CAJA01", Dia, Dia, 1, "GS", "1", 0, 1, " AND I.FECINGRESO = '20260520' ", "", " AND COB.FECHACOBRO = '20260520' "))
+        Assert.Equal(4, Det(ds).Count)
+        Fila(Det(ds)(0), "Campo3", "JUAN PEREZ", "Campo6", "0010010000010", "Campo9", "GOMEZ LUIS", "Campo11", "0010010000002 - 0010010000002", "Campo20", "COBRANZA", "Numero3", 150000, "Numero6", 150000)
+        Fila(Det(ds)(1), "Campo4", "CHE", "Campo6", "0010010000001", "Campo20", "CONTADO u OTROS", "Numero4", 40000)
+        Fila(Cab(ds), "Campo1", "EMPRESA PRUEBA", "Numero2", 1)
+    End Sub
+
+    <Fact>
+    Public Sub CobroContadoYComposicion_EnLaMonedaDelInformeSinConvertir()
+        Dim ds = Correr(Function() inf.infResumenCobroContado("CAJA01", "CAJA01", Dia, Dia, 1, "GS", "1", 0, CI, 0))
+        Assert.Equal(3, Det(ds).Count)
+        Fila(Det(ds)(0), "Campo3", "CHE", "Campo5", "GS", "Numero2", 40000)
+        Fila(Det(ds)(2), "Campo5", "VIS", "Campo6", "VISA", "Campo7", "TAR", "Numero2", 10000)
+        Fila(Det(Correr(Function() inf.infResumenCobroContado("CAJA01", "CAJA01", "22/05/2026", "22/05/2026", 2, "USD", "7300", 2, " AND CI.FECINGRESO = '20260522' ", 1)))(0), "Campo5", "USD", "Numero1", 100, "Numero2", 100)
+        ds = Correr(Function() inf.infComposicionMoneda("CAJA01", "CAJA01", "22/05/2026", "22/05/2026", 2, "USD", "7300", 2, " AND CI.FECINGRESO = '20260522' ", " AND CE.FECHAMOVIMIENTO = '20260522' "))
+        Fila(Det(ds)(0), "Campo4", "COBRO DE FACTURAS CONTADO", "Campo5", "USD", "Numero1", 100, "Numero2", 100)
+        Fila(Cab(ds), "Campo6", "USD", "Numero2", 7300)
+    End Sub
+
+    <Fact>
+    Public Sub RendicionRangoPorConceptoYEstadoDeCajas()
+        Dim ds = Correr(Function() inf.infPlanillaRendicionCaja("CAJA01", Dia, 1, "GS", "1", 0, CI, CE, " AND V.FECHAVENTA = '20260520' "))
+        Assert.Equal(7, Det(ds).Count)
+        Fila(Det(ds)(3), "Campo3", "FAC 0010010000002", "Campo4", "FAC 0010010000002 - GOMEZ LUIS", "Campo11", "2", "Numero2", 150000)
+        Fila(Det(ds)(4), "Campo11", "3", "Numero1", 70000)
+        Fila(Det(ds)(6), "Campo11", "5", "Campo13", "COMBUSTIBLE", "Numero2", 20000)
+        Fila(Cab(ds), "Campo2", Dia, "Campo4", "CAJA01")
+        ds = Correr(Function() inf.infRangoTotalConceptoCaja("CAJA01", "CAJA01", Dia, Dia, 1, "GS", "1", 0, 1, CI, CE))
+        Assert.Equal(6, Det(ds).Count)
+        Fila(Det(ds)(5), "Campo1", "2", "Campo3", "GASTOS VARIOS", "Numero3", 20000, "Numero4", 20000)
+        ds = Correr(Function() inf.infcajaestado("CAJA01", "CAJA02", "001", "002", Dia, "21/05/2026", 1, "", " AND CI.FECINGRESO <= '20260521' ", " AND CE.FECHAMOVIMIENTO <= '20260521' ", ""))
+        Assert.Equal(3, Det(ds).Count)
+        Fila(Det(ds).Cast(Of DataRow)().First(Function(r) r("Campo3").Equals("C")), "Campo4", "CAJA01", "Campo5", Dia, "Campo6", Dia)
+        Fila(Cab(ds), "Campo4", "CAJA01", "Campo6", "001", "Campo7", "002")
+        ds = Correr(Function() inf.infcajaestado("CAJA01", "CAJA02", "001", "002", Dia, "21/05/2026", 1, "", "", "", "SI"))
+        Fila(Det(ds).Cast(Of DataRow)().Single(), "Campo3", "A", "Campo4", "CAJA02", "Campo8", "MARIA LOPEZ")
+    End Sub
+End Class

@@ -1,0 +1,30 @@
+''' <summary>Client account statement (credit sale 2 settled by receipt 10, receipt 11 and its cheque pending
+''' at 31/05) and the numbering control of the FAC invoices (number 3 missing).</summary>
+<Collection("BD")>
+Public Class ClientesTests
+    Inherits PruebaInforme
+
+    Public Sub New(bd As BaseDeDatos)
+        MyBase.New(bd)
+    End Sub
+
+    <Fact>
+    Public Sub ExtractoDeCuenta_FacturaCobroAnticipoYCheque()
+        Dim ds = Correr(Function() inf.InfExtractoCuentasClientesResumen("1", "GUARANIES", "1", "", "", "", "", "CL01", "GOMEZ LUIS", "CL01", "GOMEZ LUIS", "V01", "ANA", "V01", "ANA", "31/05/2026", 1, 1, 1, 0))
+        Assert.Equal(3, Det(ds).Count)
+        Fila(Det(ds)(0), "Campo1", "CL01", "Campo2", "GOMEZ LUIS", "Campo11", "0010010000002", "Numero1", 150000, "Numero3", 0, "Campo8", Dia, "Campo19", "0010010000010", "Numero4", 150000)
+        Fila(Det(ds)(1), "Campo8", "25/05/2026", "Campo19", "0010010000011", "Numero4", 60000, "Numero6", 60000)
+        Fila(Det(ds)(2), "Campo23", "30/06/2026", "Campo29", "CH-88", "Campo30", "EN CARTERA", "Numero7", 60000, "Numero10", 2)
+        Fila(Cab(ds), "Campo1", "EMPRESA PRUEBA", "Campo28", "GUARANIES", "Campo29", "GS", "Campo7", "TODOS", "Campo8", "CON CHEQUE")
+    End Sub
+
+    <Fact>
+    Public Sub SecuenciaDeFacturas_MarcaLaFaltante()
+        Dim ds = Correr(Function() inf.infControlSecuenciaFacturas("001", "001", Dia, Dia, " AND TC.NUMTIPOCOMPRO = 'FAC' ", "001-001", CInt(EMP), "0010010000001", "0010010000004"))
+        Assert.Equal(4, Det(ds).Count)
+        Fila(Det(ds)(0), "Campo4", "CONTADO", "Campo5", "FAC - 0010010000001")
+        Fila(Det(ds)(1), "Campo4", "CREDITO", "Campo5", "FAC - 0010010000002")
+        Fila(Det(ds)(2), "Campo4", "FALTANTE", "Campo5", "  0010010000003")
+        Fila(Cab(ds), "Campo1", "EMPRESA PRUEBA", "Campo2", "CASA MATRIZ", "Campo4", "Del  20/05/2026 al 20/05/2026", "Campo5", "0010010000001", "Campo6", "001-001")
+    End Sub
+End Class

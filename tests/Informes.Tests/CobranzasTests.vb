@@ -1,0 +1,63 @@
+''' <summary>Collection reports for 20/05/2026: receipt 10 (150000 in three 50000 notes, settling sale 2),
+''' voided receipts, daily/monthly summaries and values received.</summary>
+<Collection("BD")>
+Public Class CobranzasTests
+    Inherits PruebaInforme
+    Private Const CB As String = " AND C.FECHACOBRO = '20260520' "
+
+    Public Sub New(bd As BaseDeDatos)
+        MyBase.New(bd)
+    End Sub
+
+    <Fact>
+    Public Sub CobrosAnuladosYComprobantesAnulados()
+        Dim ds = Correr(Function() inf.InfCobrosAnulados(1, "GUARANIES", 1, 0, "CL01", "GOMEZ LUIS", "CL01", "GOMEZ LUIS", "C01", "JUAN PEREZ", "C01", "JUAN PEREZ", Dia, Dia, 1, CB))
+        Fila(Det(ds)(0), "Campo1", "EFECTIVO", "Campo7", "C01", "Campo11", "GS.", "Campo14", "REC", "Campo15", "0010010000011", "Campo16", "GOMEZ LUIS", "Campo17", "ZONA NORTE", "Numero1", 50000, "Numero4", 50000)
+        Fila(Cab(ds), "Campo7", "GUARANIES", "Campo17", "GOMEZ LUIS", "Campo6", Dia)
+        ds = Correr(Function() inf.infListadoComprobanteAnulado(Carpeta & "DsInforme.xsd", EMP, "EMPRESA PRUEBA", 1, "GS", "GUARANIES", 1, Dia, Dia, "C01", "C01", 0, ""))
+        Fila(Det(ds)(0), "Campo1", "RECIBO", "Campo2", Dia, "Campo3", "REC", "Campo4", "0010010000012", "Campo8", "GOMEZ LUIS", "Numero1", 80000)
+        Fila(Cab(ds), "Campo1", "EMPRESA PRUEBA", "Campo2", "GUARANIES", "Campo7", "C01")
+    End Sub
+
+    <Fact>
+    Public Sub Rendiciones_FormasDeCobroBilletesYFacturas()
+        Dim ds = Correr(Function() inf.InfRendicionCobranzas(1, "GUARANIES", 1, 0, "CL01", "GOMEZ LUIS", "", "", "C01", "JUAN PEREZ", "", "", Dia, Dia, 1, CB))
+        Assert.Equal(3, Det(ds).Count)
+        Fila(Det(ds)(0), "Campo1", "EFECTIVO", "Campo15", "0010010000010", "Numero1", 150000, "Numero4", 150000)
+        Fila(Det(ds)(1), "Campo1", "BILLETE 50.000", "Campo2", "3")
+        Fila(Det(ds)(2), "Campo6", "FAC", "Campo8", "0010010000002", "Campo9", Dia, "Numero2", 150000)
+        Fila(Cab(ds), "Campo17", "Todos", "Campo19", "Todos", "Campo14", Dia)
+        ds = Correr(Function() inf.InfRendicionCobranzasFormaCobro(1, "GUARANIES", 1, 0, "CL01", "GOMEZ LUIS", "", "", "C01", "JUAN PEREZ", "", "", Dia, Dia, 1, CB))
+        Assert.Equal(2, Det(ds).Count)
+        Fila(Det(ds)(0), "Campo1", "EFECTIVO", "Campo13", Dia, "Numero1", 150000, "Numero4", 150000)
+        Fila(Det(ds)(1), "Campo1", "BILLETE 50.000", "Campo2", "3")
+        Fila(Cab(ds), "Campo1", "EMPRESA PRUEBA", "Campo7", "GUARANIES")
+    End Sub
+
+    <Fact>
+    Public Sub ResumenesDiarioYMensual()
+        Dim ds = Correr(Function() inf.InfResumenCobranzasDiario(Dia, Dia, "", "", "", "", "", "", "GS", "GS", 1, "GS", 1, CB, 0))
+        Fila(Det(ds)(0), "Campo1", Dia, "Campo2", "1.1.1", "Campo5", "GOMEZ LUIS", "Campo6", "C01", "Numero1", 150000)
+        Fila(Cab(ds), "Campo2", Dia, "Campo12", "GS")
+        ds = Correr(Function() inf.InfResumenCobranzasMensual(Dia, Dia, "", "", "", "", "", "", "GS", "GS", 1, "GS", 1, CB, 0))
+        Fila(Det(ds)(0), "Campo1", "Mayo", "Campo3", "CAJA GENERAL", "Numero1", 150000)
+        Fila(Cab(ds), "Campo1", "EMPRESA PRUEBA")
+    End Sub
+
+    <Fact>
+    Public Sub ResumenesDeValores_ContadoYCredito()
+        Dim ds = Correr(Function() inf.InfResumenValores(Dia, Dia, "C01", "C01", "GS", "GS", 1, "GS", 1, CI, CB, "", 0))
+        Assert.Equal(3, Det(ds).Count)
+        Fila(Det(ds)(0), "Campo2", "COBRO DE FACTURAS CONTADO", "Campo4", "CHE - CHEQUE", "Numero1", 40000)
+        Fila(Det(ds)(2), "Campo5", "50M", "Campo6", "BILLETE 50.000", "Numero1", 150000, "Numero2", 3, "Numero3", 50000, "Numero4", 150000)
+        Fila(Cab(ds), "Campo6", "C01", "Campo12", "GS")
+        ds = Correr(Function() inf.InfResumenValoresFormaCobro(Dia, Dia, "C01", "C01", "GS", "GS", 1, "GS", 1, CI, CB, "", 0))
+        Assert.Equal(4, Det(ds).Count)
+        Fila(Det(ds)(0), "Campo5", "BANCO NACIONAL", "Campo6", "CH-77", "Campo10", "20/06/2026", "Numero3", 40000)
+        Fila(Det(ds)(2), "Campo4", "TAR - TARJETA", "Numero1", 10000)
+        Fila(Det(ds)(3), "Numero1", 150000, "Numero4", 150000, "Numero10", 250000, "Numero11", 250000)
+        Fila(Cab(ds), "Campo1", "EMPRESA PRUEBA")
+    End Sub
+
+    Private Const CI As String = " AND CI.FECINGRESO = '20260520' "
+End Class

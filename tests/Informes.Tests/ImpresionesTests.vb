@@ -1,0 +1,45 @@
+''' <summary>Printouts of one document: receipts (amount in words, invoices settled), values count, cash transfer.</summary>
+<Collection("BD")>
+Public Class ImpresionesTests
+    Inherits PruebaInforme
+
+    Public Sub New(bd As BaseDeDatos)
+        MyBase.New(bd)
+    End Sub
+
+    <Fact>
+    Public Sub Recibo2_NotasEnLetrasYFacturaEnOnceLineas()
+        Dim ds = Correr(Function() inf.impRecibo2(10))
+        Assert.Equal(11, Det(ds).Count)
+        Fila(Det(ds)(0), "Campo2", "( REC - 0010010000010 )", "Campo5", "20 DE MAYO DE 2026", "Campo6", "GOMEZ LUIS ( CL01 )", "Campo7", "80011111-1",
+             "Campo9", "CIENTO CINCUENTA MIL.------", "Campo11", "BILLETE 50.000", "Numero1", 0, "Numero8", 150000, "Numero9", 150000,
+             "Campo4", "GS", "Campo14", "20/05/26", "Campo16", "RA - 20/05/26", "Campo15", "FAC - 001-001-0000002", "Numero7", 150000)
+        Fila(Det(ds)(10), "Campo1", "1", "Campo11", "")
+    End Sub
+
+    <Fact>
+    Public Sub Recibo_EmpresaLogoYSonEnLetras()
+        Dim ds = Correr(Function() inf.impRecibo(10, Carpeta, EMP))
+        Dim r = Det(ds)(0)
+        Fila(r, "Campo2", "REC - 0010010000010", "Campo18", "EMPRESA PRUEBA SA", "Campo25", "80000001-1", "Campo21", "CASA CENTRAL: MCAL. LOPEZ 1",
+             "Campo26", "SUCURSAL: AV. ESPANA 100", "Campo30", "C01 - JUAN PEREZ", "Campo9", "SON Gs. CIENTO CINCUENTA MIL.", "Campo28", "1,",
+             "Campo12", "EFE", "Numero1", 0, "Numero8", 150000, "Numero9", 150000, "Campo15", "0010010000002", "Campo16", "RA - 20/05/26", "Numero7", 150000)
+        Assert.Equal(New Byte() {10, 11}, r("Imagen1"))
+    End Sub
+
+    <Fact>
+    Public Sub Valores_TotalEnGuaraniesConCotizacionDeCompra()
+        Dim ds = Correr(Function() inf.impValores(1))
+        Fila(Det(ds)(0), "Campo2", "CAJA01", "Campo7", "INV-1", "Campo8", Dia, "Campo9", "EFE", "Campo11", "GS", "Numero2", 100000, "Numero3", 100000, "Numero4", 0)
+        Fila(Det(ds)(1), "Campo11", "USD", "Numero2", 100, "Numero4", 7300, "Numero3", 830000)
+        Assert.Equal("EMPRESA PRUEBA", Cab(ds)("Campo1"))
+    End Sub
+
+    <Fact>
+    Public Sub TransferenciaCaja_OrigenYDestino()
+        Dim ds = Correr(Function() inf.InfTransferenciaCaja("2", "10"))
+        Fila(Det(ds)(0), "Campo1", "2", "Campo2", "21/05/2026", "Campo3", "CAJA01", "Campo5", "JUAN PEREZ", "Campo6", "CAJA02", "Campo8", "MARIA LOPEZ",
+             "Campo11", "GS", "Campo17", "TRANSFERENCIA", "Numero1", 5000)
+        Assert.Equal("EMPRESA PRUEBA", Cab(ds)("Campo1"))
+    End Sub
+End Class
