@@ -230,7 +230,7 @@ GO
 
 /* Movement code -> document table and key column (Ventas.tablamov / campoCodmov).
    1 nota de remision, 2 factura, 3 autofactura (compras), 4 nota de credito (devolucion);
-   the send loop also reads the nota de credito under 7 (codigoMovAnuNC). */
+   7 (codigoMovAnuNC) names the same table as 4. */
 INSERT INTO TIPOMOVIMIENTO (CODTIPOMOV, DESCODIGO, DESTABLA) VALUES (1, 'CODTRANSFERENCIA', 'TRANFERENCIA')
 INSERT INTO TIPOMOVIMIENTO (CODTIPOMOV, DESCODIGO, DESTABLA) VALUES (2, 'CODVENTA', 'VENTAS')
 INSERT INTO TIPOMOVIMIENTO (CODTIPOMOV, DESCODIGO, DESTABLA) VALUES (3, 'CODCOMPRA', 'COMPRAS')

@@ -35,7 +35,7 @@ Public Class CancelacionDeComprobantes_CDC
         End Using
         ser.Cerrar(cmd.Connection)
         If lbl_cdc.Text = "" Then Return "No se encontró el CDC del comprobante."
-        Dim motivo As String = InputBox("Motivo de la cancelación del CDC " & lbl_cdc.Text, "Cancelación de comprobantes")
+        Dim motivo As String = InputBox("Motivo de la cancelación del CDC:" & vbCrLf & lbl_cdc.Text, "Cancelación de comprobantes")
         If motivo.Trim() = "" Then Return "Cancelación no realizada: falta el motivo."
         Dim url As String = New Funcion.Funcion().ExecuteScalar("SELECT FAC_URL FROM VENTASCONFIG")
         If New MiFacturaServices.Ws(url).Anular(codigo, lbl_cdc.Text, motivo, 1, movimientos(i)) Then

@@ -768,6 +768,7 @@ Public Class IntegradorFe
         Dim Error_msg As String
 
         For i As Integer = 0 To dtcomprobantes.Rows.Count - 1
+            caso = 0 : respuesta = False : estadoConsulta = ""
             Try
                 If ct.IsCancellationRequested Then
                     Console.WriteLine("Proceso cancelado.")
@@ -1251,8 +1252,8 @@ Public Class IntegradorFe
         Dim Error_msg As String
 
         For i As Integer = 0 To dtcomprobantes.Rows.Count - 1
-            ' Reset on every row so that the status line added to the log describes this row only.
-            caso = 0
+            ' Reset on every row so that the lines added to the log describe this row only.
+            caso = 0 : respuesta = False : estadoConsulta = ""
             Try
                 ' Cancellation is checked only when a row starts. A row already in progress runs
                 ' to the end. Once the flag is set, every remaining row is skipped, but the loop

@@ -359,7 +359,7 @@ Partial Public Class Informes
                 row("Campo16") = dr("DesMonedaDestino")
                 row("Campo17") = dr("Observacion")
 
-                row("Numero1") = dr("Importe")
+                row("Numero1") = Val(dr("Importe"))
 
                 ds.Tables("Detalle").Rows.Add(row)
             End While

@@ -229,7 +229,7 @@ Partial Public Class Informes
                             End If
                             'buscamos si es anulado
                             If CDbl(funcion.Descripcion_Tabla("V.ESTADO", " VENTAS V INNER JOIN SUCURSAL S ON S.CODSUCURSAL = V.CODSUCURSAL ",
-                                                              "V.NUMVENTA = '" & CStr(CDec(comprVenta)).Trim & "' AND V.CODCOMPROBANTE = " & codigoComprobante & condicionesSucursal & " AND V.FECHAVENTA ",
+                                                              "V.NUMVENTA = '" & comprVenta.Trim & "' AND V.CODCOMPROBANTE = " & codigoComprobante & condicionesSucursal & " AND V.FECHAVENTA ",
                                                               desdeFecha & "' ---- ", EmpCodigo)) = 1 Then
                                 row("Campo4") = "ANULADO"
                             End If
@@ -274,7 +274,7 @@ Partial Public Class Informes
                                     End If
                                     'buscamos si es anulado
                                     If CDbl(funcion.Descripcion_Tabla("V.ESTADO", " VENTAS V INNER JOIN SUCURSAL S ON S.CODSUCURSAL = V.CODSUCURSAL ",
-                                                                      "V.NUMVENTA = '" & CStr(CDec(comprVenta)).Trim & "' AND V.CODCOMPROBANTE = " & codigoComprobante & condicionesSucursal & " AND V.FECHAVENTA ",
+                                                                      "V.NUMVENTA = '" & comprVenta.Trim & "' AND V.CODCOMPROBANTE = " & codigoComprobante & condicionesSucursal & " AND V.FECHAVENTA ",
                                                                       desdeFecha & "' ---- ", EmpCodigo)) = 1 Then
                                         row("Campo4") = "ANULADO"
                                     End If
@@ -293,7 +293,7 @@ Partial Public Class Informes
                                     End If
                                     'buscamos si es anulado
                                     If CDbl(funcion.Descripcion_Tabla("V.ESTADO", " VENTAS V INNER JOIN SUCURSAL S ON S.CODSUCURSAL = V.CODSUCURSAL ",
-                                                                      "V.NUMVENTA = '" & CStr(CDec(comprVenta)).Trim & "' AND V.CODCOMPROBANTE = " & codigoComprobante & condicionesSucursal & " AND V.FECHAVENTA ",
+                                                                      "V.NUMVENTA = '" & comprVenta.Trim & "' AND V.CODCOMPROBANTE = " & codigoComprobante & condicionesSucursal & " AND V.FECHAVENTA ",
                                                                       desdeFecha & "' ---- ", EmpCodigo)) = 1 Then
                                         row("Campo4") = "ANULADO"
                                     End If
@@ -313,7 +313,7 @@ Partial Public Class Informes
                                     End If
                                     'buscamos si es anulado
                                     If CDbl(funcion.Descripcion_Tabla("V.ESTADO", " VENTAS V INNER JOIN SUCURSAL S ON S.CODSUCURSAL = V.CODSUCURSAL ",
-                                                                      "V.NUMVENTA = '" & CStr(CDec(comprVenta)).Trim & "' AND V.CODCOMPROBANTE = " & codigoComprobante & condicionesSucursal & " AND V.FECHAVENTA ",
+                                                                      "V.NUMVENTA = '" & comprVenta.Trim & "' AND V.CODCOMPROBANTE = " & codigoComprobante & condicionesSucursal & " AND V.FECHAVENTA ",
                                                                       desdeFecha & "' ---- ", EmpCodigo)) = 1 Then
                                         row("Campo4") = "ANULADO"
                                     End If

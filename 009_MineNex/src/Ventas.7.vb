@@ -94,7 +94,7 @@ Partial Public Class Ventas
                 oTimer.Start()
             End If
         Catch ex As Exception
-            ' Any failure also puts the original default printer back; where that tool is missing too, the message still shows.
+            ' Any failure also puts the original default printer back (where that tool exists) and shows the error.
             Try : Shell(String.Format("rundll32 printui.dll,PrintUIEntry /y /n ""{0}""", Replace(NombreImpresora, """", "")), AppWinStyle.Hide) : Catch : End Try
             MsgBox(ex.Message, MsgBoxStyle.Information, "Facturacion Electronica")
         End Try

@@ -48,7 +48,7 @@ class Engine
     {
         lock (parsed) if (parsed.TryGetValue(sql, out var s)) return s;
         var script = (TSqlScript)new TSql160Parser(true).Parse(new StringReader(sql), out var errs);
-        if (errs.Count > 0) throw new SqlError(errs[0].Message, errs[0].Number == 46010 ? 102 : 102);
+        if (errs.Count > 0) throw new SqlError(errs[0].Message, 102);
         lock (parsed) { if (parsed.Count > 2000) parsed.Clear(); parsed[sql] = script; }
         return script;
     }
@@ -116,8 +116,9 @@ class Session
             foreach (var b in Engine.Parse(sql).Batches)
                 foreach (var st in b.Statements) { Exec(st, f); if (f.Done) break; }
         }
-        catch (SqlError e) { w.Error(e.Number, e.Message); err = true; }
-        catch (Exception e) { w.Error(e is SqliteException ? 50000 : 50001, Clean(e)); err = true; if (e is not SqliteException) Console.Error.WriteLine(e); }
+        catch (SqlError e) { w.Error(e.Number, e.Message); err = true; Console.Error.WriteLine("[sqlserver] " + e.Message); }
+        catch (Exception e) { w.Error(e is SqliteException ? 50000 : 50001, Clean(e)); err = true; Console.Error.WriteLine("[sqlserver] " + (e is SqliteException ? Clean(e) : e.ToString())); }
+        if (err) Console.Error.WriteLine($"[sqlserver] error in batch: {Regex.Replace(sql, @"\s+", " ")}");
         w.Final(err);
     }
 
@@ -232,8 +233,12 @@ class Session
             case CommitTransactionStatement: Commit(); break;
             case RollbackTransactionStatement: Rollback(); break;
             case TruncateTableStatement t: Sql("DELETE FROM \"" + t.TableName.BaseIdentifier.Value + "\""); break;
-            case PredicateSetStatement: case SetOnOffStatement: case SetTransactionIsolationLevelStatement: case UseStatement: break;
-            default: throw new SqlError("Statement not supported by this stand-in: " + st.GetType().Name);
+            case RaiseErrorStatement re: throw new SqlError(Conv.Str(Eval(re.FirstParameter, f, out var mt), mt.Code), 50000);
+            case ThrowStatement th: throw new SqlError(th.Message == null ? "THROW" : Conv.Str(Eval(th.Message, f, out var tt), tt.Code), 50000);
+            case PrintStatement: case UseStatement: break;
+            default:
+                if (st.GetType().Name.Contains("Set")) break; // SET NOCOUNT / DATEFORMAT / LANGUAGE ...: dmy is always used
+                throw new SqlError("Statement not supported by this stand-in: " + st.GetType().Name);
         }
     }
 

@@ -14,6 +14,8 @@ for (int i = 0; i + 1 < args.Length; i += 2)
         case "--script": scripts.Add(args[i + 1]); break;
         default: Console.Error.WriteLine("usage: --port N --data file.db [--script file.sql]..."); return 2;
     }
+if (Environment.GetEnvironmentVariable("SQLSERVER_STANDIN_LOG") is { Length: > 0 } log)
+    Console.SetError(TextWriter.Synchronized(new StreamWriter(log, true) { AutoFlush = true }));
 var engine = new Engine(Path.GetFullPath(data));
 foreach (var s in scripts) engine.RunScript(File.ReadAllText(s));
 var listener = new TcpListener(IPAddress.Loopback, port);

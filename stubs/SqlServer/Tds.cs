@@ -173,7 +173,7 @@ class TdsConnection
                         w0.LoginAck(ver, ps <= 0 ? 4096 : ps); Send(w0.M.ToArray()); packetSize = ps <= 512 ? 4096 : ps; continue;
                     case 6: w.Done(0xFD, 0x20, 0, 0); break;
                     case 1: ses.RunBatch(Encoding.Unicode.GetString(d, Headers(d), d.Length - Headers(d)), null, w); break;
-                    case 3: Rpc(d, w); break;
+                    case 3: try { Rpc(d, w); } catch (Exception ex) when (ex is not IOException) { Console.Error.WriteLine("[sqlserver] " + ex.Message); w = new TokenWriter { InRpc = true }; w.Error(50000, ex.Message); w.Final(true); } break;
                     case 14: Tm(d, w); break;
                     default: w.Error(50000, "Unsupported request " + type); w.Final(true); break;
                 }
@@ -272,8 +272,9 @@ class TdsConnection
                         case 0x6F:
                             var dt = new DateTime(1900, 1, 1).AddDays(BitConverter.ToInt32(v)).AddMilliseconds(Math.Round(BitConverter.ToUInt32(v[4..]) / 0.3));
                             return (Conv.Iso(dt), T.DateTime);
+                        case 0x24: return (new Guid(v).ToString().ToUpperInvariant(), T.Str(36));
                         case 0x6E: return ((double)(len == 8 ? ((long)BitConverter.ToInt32(v) << 32 | BitConverter.ToUInt32(v[4..])) : BitConverter.ToInt32(v)) / 10000.0, T.Dec(19, 4));
-                        default: return (null, T.Str(36));
+                        default: return (null, T.Int);
                     }
                 }
             case 0x6A: case 0x6C:
@@ -307,6 +308,15 @@ class TdsConnection
                     if (bin) return (data, T.Bin);
                     var s = type == 0xE7 || type == 0xEF ? Encoding.Unicode.GetString(data) : Encoding.Latin1.GetString(data);
                     return (s, T.Str(-1));
+                }
+            case 0x63: case 0x23: case 0x22: // ntext, text, image
+                {
+                    p += 4; if (type != 0x22) p += 5;
+                    int len = BitConverter.ToInt32(d, p); p += 4;
+                    if (len < 0) return (null, type == 0x22 ? T.Bin : T.Str(-1));
+                    var data = d.AsSpan(p, len).ToArray(); p += len;
+                    if (type == 0x22) return (data, T.Bin);
+                    return (type == 0x63 ? Encoding.Unicode.GetString(data) : Encoding.Latin1.GetString(data), T.Str(-1));
                 }
             case 0x2A: // datetime2
                 {

@@ -225,7 +225,7 @@ class Tr
                     var x = Expr(ip.Expression, sc, out var xt);
                     if (ip.Subquery != null) return "(" + x + (ip.NotDefined ? " NOT IN (" : " IN (") + Query(ip.Subquery.QueryExpression, sc).Sql + "))";
                     var vals = ip.Values.Select(v => { var s = Expr(v, sc, out var vt); var xx = x; Unify(ref xx, xt, ref s, vt); return s; }).ToList();
-                    var lhs = xt.K == 's' ? x + " COLLATE CI" : xt.Num && ip.Values.Any(v => v is StringLiteral) ? x : x;
+                    var lhs = xt.K == 's' ? x + " COLLATE CI" : x;
                     return "(" + lhs + (ip.NotDefined ? " NOT IN (" : " IN (") + string.Join(", ", vals) + "))";
                 }
             case ExistsPredicate ep: return "(EXISTS (" + Query(ep.Subquery.QueryExpression, sc).Sql + "))";

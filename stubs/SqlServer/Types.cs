@@ -32,9 +32,9 @@ class T
     // Parses a T-SQL type name as written: NUMERIC(18,2), VARCHAR(MAX), DATETIME...
     public static T Parse(string s)
     {
-        var m = Regex.Match(s ?? "", @"^\s*\[?(\w+)\]?\s*(?:\(\s*(\w+)\s*(?:,\s*(\d+)\s*)?\))?", RegexOptions.IgnoreCase);
+        var m = Regex.Match(s ?? "", @"^\s*\[?(\w+)\]?\s*(?:\(\s*(-?\w+)\s*(?:,\s*(\d+)\s*)?\))?", RegexOptions.IgnoreCase);
         var n = m.Groups[1].Value.ToUpperInvariant();
-        int a = m.Groups[2].Success ? (m.Groups[2].Value.Equals("MAX", StringComparison.OrdinalIgnoreCase) ? -1 : int.Parse(m.Groups[2].Value)) : -2;
+        int a = m.Groups[2].Success ? (m.Groups[2].Value.Equals("MAX", StringComparison.OrdinalIgnoreCase) ? -1 : Math.Max(-1, int.Parse(m.Groups[2].Value))) : -2;
         int b = m.Groups[3].Success ? int.Parse(m.Groups[3].Value) : 0;
         switch (n)
         {
@@ -73,7 +73,7 @@ static class Conv
         if (m.Success) { y = int.Parse(m.Groups[1].Value); mo = int.Parse(m.Groups[2].Value); d = int.Parse(m.Groups[3].Value); }
         else
         {
-            m = Regex.Match(s, @"^(\d{1,2})[/.-](\d{1,2})[/.-](\d{2,4})(?:\s+(\d{1,2}):(\d{1,2})(?::(\d{1,2})(?:[.:](\d+))?)?\s*([AaPp]\.?[Mm]\.?)?)?$");
+            m = Regex.Match(s, @"^(\d{1,2})[/.-](\d{1,2})[/.-](\d{2,4})(?:\s+(\d{1,2}):(\d{1,2})(?::(\d{1,2})(?:[.:](\d+))?)?\s*([AaPp]\.?\s?[Mm]\.?)?)?$");
             if (!m.Success)
             {
                 if (System.DateTime.TryParse(s, Inv, DateTimeStyles.None, out var r)) return r;

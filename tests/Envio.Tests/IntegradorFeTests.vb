@@ -123,8 +123,9 @@ Public Class IntegradorFeTests
         t.Start()
     End Sub
 
+    ''' <summary>Accepted and written back (the CDC goes in last).</summary>
     Private Function Enviado(tabla As String, clave As String, codigo As Integer) As Boolean
-        Return "true".Equals(bd.Valor("SELECT MIFACTURA_OK FROM " & tabla & " WHERE " & clave & " = " & codigo))
+        Return "true".Equals(bd.Valor("SELECT MIFACTURA_OK FROM " & tabla & " WHERE " & clave & " = " & codigo & " AND CDC IS NOT NULL"))
     End Function
 
     ''' <summary>CDC, signed XML and KuDE as the service returned them, stored on the document.</summary>
@@ -232,6 +233,7 @@ Public Class IntegradorFeTests
             Marcar(f, 1221)
             Pulsar(f, "btn_Enviar_pend_env")
             Esperar(Function() Enviado("DEVOLUCION", "CODDEVOLUCION", 1221))
+            Esperar(Function() Log(f).Contains("EnvioDE: NotaCredito - 1221"))
             Dim cdc As String = bd.Valor("SELECT CDC FROM DEVOLUCION WHERE CODDEVOLUCION = 1221")
             ' The answer was lost here: the service has it (APROBADO), the database does not.
             bd.Ejecutar("UPDATE DEVOLUCION SET MIFACTURA_OK = NULL, CDC = NULL, KUDE = NULL, XML_FIRMADO = NULL, ID_ELECTRONICA = NULL WHERE CODDEVOLUCION = 1221")
@@ -272,15 +274,44 @@ Public Class IntegradorFeTests
 
     <Fact>
     Sub UnComprobanteMalFormadoMuestraElErrorYSeRegistra()
-        Factura(1122, "001-001-01122") ' number typed with dashes: the CDC built from it is not 44 digits
+        Factura(1122, "00100100001122") ' one digit too many: no CDC and no rDE can be built from it
         Dim f As IntegradorFe = Abrir()
         Try
             Marcar(f, 1122)
             Pulsar(f, "btn_Enviar_pend_env")
             Esperar(Function() Log(f).Contains("EnvioDE: Factura - 1122"))
             Assert.Contains("Error al enviar el Comprobante", Log(f))
-            Assert.Contains("CDC inválido", CStr(bd.Valor("SELECT DESCRIPCION FROM LOG_FAC_ELECTRONICA WHERE CODIGO = 1122 AND CODTIPOMOV = 2")))
+            Assert.Contains("no contiene el elemento rDE", CStr(bd.Valor("SELECT DESCRIPCION FROM LOG_FAC_ELECTRONICA WHERE CODIGO = 1122 AND CODTIPOMOV = 2")))
             Assert.False(Enviado("VENTAS", "CODVENTA", 1122))
+        Finally
+            f.Close()
+        End Try
+    End Sub
+
+    <Fact>
+    Sub CadaFilaDelRegistroDiceComoTermino()
+        Factura(1141)
+        Factura(1142, "00100100001142")
+        Dim f As IntegradorFe = Abrir()
+        Try
+            Marcar(f, 1141)
+            Pulsar(f, "btn_Enviar_pend_env")
+            Esperar(Function() Enviado("VENTAS", "CODVENTA", 1141))
+            Esperar(Function() Log(f).Contains("EnvioDE: Factura - 1141"))
+            bd.Ejecutar("UPDATE VENTAS SET MIFACTURA_OK = NULL WHERE CODVENTA = 1141")
+            Pulsar(f, "btnlimpiarenvio")
+            Pulsar(f, "btn_refresh_pend")
+            ' One batch: 1141 is already approved by the service, 1142 cannot be sent.
+            Marcar(f, 1141)
+            Marcar(f, 1142)
+            Pulsar(f, "btn_Enviar_pend_env")
+            Esperar(Function() Log(f).Contains("EnvioDE: Factura - 1142"))
+            Esperar(Function() Log(f).IndexOf("<- Finalizando", Log(f).IndexOf("EnvioDE: Factura - 1142")) > 0)
+            Dim primera As String = Log(f).Substring(0, Log(f).IndexOf("EnvioDE: Factura - 1142"))
+            Dim segunda As String = Log(f).Substring(Log(f).IndexOf("EnvioDE: Factura - 1142"))
+            Assert.Contains("Respuesta API" & vbLf & "Comprobante Aprobado", primera)
+            Assert.Contains("Error al enviar el Comprobante" & vbLf & "<- Finalizando", segunda)
+            Assert.DoesNotContain("Aprobado", segunda)
         Finally
             f.Close()
         End Try

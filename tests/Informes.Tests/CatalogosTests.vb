@@ -43,7 +43,7 @@ Public Class CatalogosTests
         Fila(Det(ds)(0), "Campo1", "FAC", "Campo3", " ", "Campo6", "X", "Campo7", " ", "Campo13", "1.1.1", "Campo14", "CAJA GENERAL")
         Fila(Det(ds)(1), "Campo1", "REC", "Campo6", " ", "Campo7", "X", "Campo13", " ")
         ds = Correr(AddressOf inf.InfTipoFormaCobro)
-        Assert.Equal(4, Det(ds).Count)
+        Assert.Equal(5, Det(ds).Count)
         Fila(Det(ds)(0), "Campo1", "EFE", "Campo2", "EFECTIVO")
         ds = Correr(Function() inf.InfRangoMonedaCotizacion("USD", "USD", "01/05/2026", "31/05/2026", " AND C.FECHAMOVIMIENTO BETWEEN '20260501' AND '20260531' "))
         Fila(Det(ds)(0), "Campo1", "USD", "Campo2", "DOLARES", "Campo3", "01/05/2026", "Numero1", 7300, "Numero2", 7350)

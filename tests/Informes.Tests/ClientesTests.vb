@@ -25,6 +25,7 @@ Public Class ClientesTests
         Fila(Det(ds)(0), "Campo4", "CONTADO", "Campo5", "FAC - 0010010000001")
         Fila(Det(ds)(1), "Campo4", "CREDITO", "Campo5", "FAC - 0010010000002")
         Fila(Det(ds)(2), "Campo4", "FALTANTE", "Campo5", "  0010010000003")
+        Fila(Det(ds)(3), "Campo4", "ANULADO", "Campo5", "FAC - 0010010000004")
         Fila(Cab(ds), "Campo1", "EMPRESA PRUEBA", "Campo2", "CASA MATRIZ", "Campo4", "Del  20/05/2026 al 20/05/2026", "Campo5", "0010010000001", "Campo6", "001-001")
     End Sub
 End Class

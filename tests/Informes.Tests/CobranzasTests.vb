@@ -3,7 +3,7 @@
 <Collection("BD")>
 Public Class CobranzasTests
     Inherits PruebaInforme
-    Private Const CB As String = " AND C.FECHACOBRO = '20260520' "
+    Private Const CB As String = " AND C.FECHACOBRO = '20260520' ", CI As String = " AND CI.FECINGRESO = '20260520' "
 
     Public Sub New(bd As BaseDeDatos)
         MyBase.New(bd)
@@ -58,6 +58,4 @@ Public Class CobranzasTests
         Fila(Det(ds)(3), "Numero1", 150000, "Numero4", 150000, "Numero10", 250000, "Numero11", 250000)
         Fila(Cab(ds), "Campo1", "EMPRESA PRUEBA")
     End Sub
-
-    Private Const CI As String = " AND CI.FECINGRESO = '20260520' "
 End Class

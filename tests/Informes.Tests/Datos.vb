@@ -3,13 +3,13 @@ Imports System.Reflection
 ''' <summary>
 ''' Base of the report tests: company 10 with one branch, two cash registers, guaraní and dollar,
 ''' and the movements of 10/05/2026 (opening balance), 20/05/2026 (the reported day), 21/05 (a
-''' transfer), 22/05 (a dollar sale) and 25/05 (a cheque receipt), loaded once into the stand-in.
+''' transfer), 22/05 (a dollar sale), 25/05 and 26/05 (receipts), loaded once into the stand-in.
 ''' Each test makes a TalnoTec.Informes for company 10, as Module1's caller would.
 ''' </summary>
 Public MustInherit Class PruebaInforme
-    Protected Const Dia As String = "20/05/2026", DiaSql As String = "'20260520'", EMP As Long = 10
+    Protected Const Dia As String = "20/05/2026", EMP As Long = 10
     Protected ReadOnly inf As New TalnoTec.Informes With {.empCodigo = EMP, .empDescripcion = "EMPRESA PRUEBA"}
-    Protected Shared ReadOnly Carpeta As String = AppDomain.CurrentDomain.BaseDirectory
+    Protected Shared ReadOnly Carpeta As String = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c, "\"c) & "\"
     Private Shared cargado As Boolean
 
     Protected Sub New(bd As BaseDeDatos)
@@ -31,6 +31,7 @@ Public MustInherit Class PruebaInforme
             "INSERT INTO TIPOEGRESO VALUES (1, 'E01', 'GASTOS VARIOS', 1, 1, 1, 10, '20260501') " &
             "INSERT INTO TIPOFORMACOBRO VALUES (1, 'EFE', 'EFECTIVO', NULL, 10) INSERT INTO TIPOFORMACOBRO VALUES (2, 'CHE', 'CHEQUE', NULL, 10) " &
             "INSERT INTO TIPOFORMACOBRO VALUES (3, 'TAR', 'TARJETA', NULL, 10) INSERT INTO TIPOFORMACOBRO VALUES (4, 'DEP', 'DEPOSITO', NULL, 10) " &
+            "INSERT INTO TIPOFORMACOBRO VALUES (5, 'RET', 'RETENCION', NULL, 10) " &
             "INSERT INTO TIPOCOMPROBANTE VALUES (1, 'FAC', 'FACTURA', 0, 1, 0, 0, 0, 0, 0, 0, 0, 1, 10) " &
             "INSERT INTO TIPOCOMPROBANTE VALUES (2, 'REC', 'RECIBO', 0, 0, 1, 0, 0, 0, 0, 0, 0, NULL, 10) " &
             "INSERT INTO TIPOPAGO VALUES (1, 'P01', 'CONTADO', 1, '20260501', 1, 1, 10) " &
@@ -57,9 +58,11 @@ Public MustInherit Class PruebaInforme
             "INSERT INTO CAJACHEQUESRECIBIDOS VALUES (2, 1, 1, 'CH-77', 1, 1, 1, 1, 10, '20260620', 40000, 1, 1, '20260520', 'LUIS GOMEZ') " &
             "INSERT INTO CAJATARJETAS VALUES (3, 1, 1, '4111', 10000, 0, 1, 1, 1) " &
             "INSERT INTO CAJACIERRE VALUES (1, 1, '20260520 07:00', '20260520 18:00')")
-        ' Receipts: 10 (cash, 3 notes of 50000, settles sale 2), 11 (cheque, 25/05); voided 1 and 12; values count 1.
+        ' Receipts: 10 (cash, 3 notes of 50000, settles sale 2), 11 (cheque, 25/05), 12 (three withholdings without
+        ' amount, 26/05); voided receipts ...011 (COBROSANULADOS) and ...012 (COMPROBANTEANULADO); values count 1.
         Dim cobro = "INSERT INTO COBRANZAS VALUES ({0}, 10, 1, 1, 1, 2, '00100100000{0}', 1, 1, 1, 1, {1}, '{2}', {3}, {3}, {3}, 0, 1, 1, {4}) "
-        bd.Ejecutar(String.Format(cobro, 10, 1, "20260520", 150000, 1) & String.Format(cobro, 11, 2, "20260525", 60000, 0) &
+        bd.Ejecutar(String.Format(cobro, 10, 1, "20260520", 150000, 1) & String.Format(cobro, 11, 2, "20260525", 60000, 0) & String.Format(cobro, 12, 5, "20260526", 300000, 1) &
+            "INSERT INTO DEFINIDOS VALUES (1, 12, 5, 1, 'ret iva', 0) INSERT INTO DEFINIDOS VALUES (2, 12, 5, 1, 'ret renta', 0) INSERT INTO DEFINIDOS VALUES (3, 12, 5, 1, 'ret otra', 0) " &
             "INSERT INTO DESGLOSEBILLETE VALUES (1, 10, 1, 1) INSERT INTO DESGLOSEBILLETEDETALLE VALUES (1, 1) INSERT INTO DESGLOSEBILLETEDET VALUES (1, 1, 1, 3, 50000) " &
             "INSERT INTO FACTURAAFECTADA VALUES (1, 10, 1, 1, 2, 1, 150000) INSERT INTO APLICACIONRECIBO VALUES (10, 1, '20260520', 150000, 1) " &
             "INSERT INTO CHEQUERECIBIDO VALUES (11, 1, 2, 1, 'CH-88', 1, 1, 1, 60000, '20260630', 'LUIS GOMEZ', 10) " &
@@ -98,7 +101,7 @@ Public MustInherit Class PruebaInforme
         Return ds.Tables("Cabecera").Rows(0)
     End Function
 
-    ''' <summary>Asserts the named columns of a row: ("Campo1", "X", "Numero1", 5D, ...).</summary>
+    ''' <summary>Asserts the named columns of a row: ("Campo1", "X", "Numero1", 5, ...); numbers compare as Decimal.</summary>
     Protected Shared Sub Fila(fila As DataRow, ParamArray pares() As Object)
         For i = 0 To pares.Length - 1 Step 2
             Dim valor = fila(CStr(pares(i)))

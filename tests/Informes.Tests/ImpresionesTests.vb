@@ -18,8 +18,18 @@ Public Class ImpresionesTests
     End Sub
 
     <Fact>
+    Public Sub Recibo2_CobroSinMontoSeRepartePorIgualEntreSusValores()
+        Dim ds = Correr(Function() inf.impRecibo2(12))
+        For i = 0 To 2
+            Fila(Det(ds)(i), "Campo12", "RETENCION", "Numero8", 100000, "Campo9", "TRESCIENTOS MIL.------")
+        Next
+        Assert.Equal("RET IVA", Det(ds)(0)("Campo11"))
+    End Sub
+
+    <Fact>
     Public Sub Recibo_EmpresaLogoYSonEnLetras()
-        Dim ds = Correr(Function() inf.impRecibo(10, Carpeta, EMP))
+        ' As Module1 creates it, with no company set: the receipt takes the company from its argument.
+        Dim ds = Correr(Function() New TalnoTec.Informes().impRecibo(10, Carpeta, EMP))
         Dim r = Det(ds)(0)
         Fila(r, "Campo2", "REC - 0010010000010", "Campo18", "EMPRESA PRUEBA SA", "Campo25", "80000001-1", "Campo21", "CASA CENTRAL: MCAL. LOPEZ 1",
              "Campo26", "SUCURSAL: AV. ESPANA 100", "Campo30", "C01 - JUAN PEREZ", "Campo9", "SON Gs. CIENTO CINCUENTA MIL.", "Campo28", "1,",

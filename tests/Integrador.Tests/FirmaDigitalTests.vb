@@ -133,6 +133,47 @@ Public Class FirmaDigitalBDTests
     End Sub
 
     <Fact>
+    Public Sub GuardarCertificado_InsertaYLuegoActualizaElDelCobrador()
+        For Each pasada In {"clave uno", "clave dos"}
+            ' Responde los diálogos: archivo .p12, contraseña, "Desea guardar...?" Sí, y el aviso final
+            Dim reloj As New Timer With {.Interval = 300}
+            AddHandler reloj.Tick, Sub() ResponderDialogo(pasada)
+            reloj.Start()
+            Using cn As New SqlConnection(bd.Conexion)
+                cn.Open()
+                ProcesosArchivos.GuardarCertificado(cn, 73, 1, "prueba123")
+            End Using
+            reloj.Stop()
+
+            Assert.Equal(1, CInt(bd.Valor("SELECT COUNT(*) FROM CERTIFICADO WHERE CODCOBRADOR = 73")))
+            Assert.Equal(pasada, ProcesosArchivos.Decrypt(CStr(bd.Valor("SELECT PASSWORD FROM CERTIFICADO WHERE CODCOBRADOR = 73"))))
+        Next
+        Using cn As New SqlConnection(bd.Conexion)
+            cn.Open()
+            Assert.Equal(File.ReadAllBytes(certArchivo), ProcesosArchivos.GetCertFromDB(cn, 73, 1))
+            Assert.Equal("prueba123", ProcesosArchivos.GetPassFromDB(cn, 73, 1))
+        End Using
+    End Sub
+
+    Private Sub ResponderDialogo(contrasenia As String)
+        Dim ventana = Application.OpenForms.Cast(Of Form)().LastOrDefault()
+        If ventana Is Nothing Then Return
+        Dim controles = Descendientes(ventana).ToList()
+        For Each texto In controles.OfType(Of TextBox)().Where(Function(t) t.UseSystemPasswordChar)
+            texto.Text = contrasenia
+        Next
+        For Each combo In controles.OfType(Of ComboBox)()
+            combo.Text = certArchivo
+        Next
+        Dim boton = controles.OfType(Of Button)().FirstOrDefault(Function(b) b.DialogResult = DialogResult.Yes OrElse b.DialogResult = DialogResult.OK OrElse b.Text.Replace("&", "") = "Open")
+        boton?.PerformClick()
+    End Sub
+
+    Private Function Descendientes(control As Control) As IEnumerable(Of Control)
+        Return control.Controls.Cast(Of Control)().SelectMany(Function(c) {c}.Concat(Descendientes(c)))
+    End Function
+
+    <Fact>
     Public Sub GetCertFromDB_SinCertificado_Falla()
         Using cn As New SqlConnection(bd.Conexion)
             cn.Open()

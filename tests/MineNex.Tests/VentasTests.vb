@@ -119,6 +119,8 @@ Public Class VentasTests
                     If f.IsHandleCreated AndAlso Not cerrados.Contains(f) Then
                         f.BeginInvoke(New MethodInvoker(AddressOf f.Close))
                         cerrados.Add(f) : vistos.Add(f.Text)
+                        For Each c In f.GetType().GetFields(Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance) : If c.Name = "msgbox_text" Then IO.File.AppendAllText("/tmp/msg8.txt", CStr(c.GetValue(f)).Substring(0, Math.Min(700, CStr(c.GetValue(f)).Length)) & vbLf & "----" & vbLf)
+                        Next
                     End If
                 End SyncLock
             Next
@@ -195,8 +197,8 @@ Public Class VentasTests
     Public Sub InsertarConDep_SaltaNumerosDelMesYMueveStockDelDeposito()
         Datos(200, ultimo:=44, sucursalDetpc:=2)
         ' 45 is taken this month (skipped); 46 only in February (free in March).
-        bd.Ejecutar("INSERT INTO VENTAS (CODVENTA, CODSUCURSAL, CODCOMPROBANTE, NUMVENTA, FECHAVENTA, ESTADO) VALUES (200000, 1, 3, '0012000000045', '02/03/2024', 0) " &
-                    "INSERT INTO VENTAS (CODVENTA, CODSUCURSAL, CODCOMPROBANTE, NUMVENTA, FECHAVENTA, ESTADO) VALUES (200001, 1, 3, '0012000000046', '15/02/2024', 0) " &
+        bd.Ejecutar("INSERT INTO VENTAS (CODVENTA, CODSUCURSAL, CODCOMPROBANTE, NUMVENTA, FECHAVENTA, ESTADO) VALUES (200000, 1, 3, '0010020000045', '02/03/2024', 0) " &
+                    "INSERT INTO VENTAS (CODVENTA, CODSUCURSAL, CODCOMPROBANTE, NUMVENTA, FECHAVENTA, ESTADO) VALUES (200001, 1, 3, '0010020000046', '15/02/2024', 0) " &
                     "INSERT INTO ENVASECLIENTE VALUES (200, 200, 2, GETDATE())")
         ' One payment row with a budget: the receipt takes that row.
         Dim cod = Vender(New Ventas, 200, comprobante:=3, deposito:="2",
@@ -510,6 +512,7 @@ Public Class VentasTests
         Assert.Equal("", resultado)
         Assert.Equal({"Facturacion Electronica"}, titulos)
         Assert.Equal(pdf, File.ReadAllBytes(Assert.Single(Directory.GetFiles(Path.Combine(carpeta, "CarpetaPDF")))))
+        Directory.Delete(carpeta, True)
     End Sub
 #End Region
 End Class
