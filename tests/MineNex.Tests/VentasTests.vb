@@ -119,8 +119,6 @@ Public Class VentasTests
                     If f.IsHandleCreated AndAlso Not cerrados.Contains(f) Then
                         f.BeginInvoke(New MethodInvoker(AddressOf f.Close))
                         cerrados.Add(f) : vistos.Add(f.Text)
-                        For Each c In f.GetType().GetFields(Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance) : If c.Name = "msgbox_text" Then IO.File.AppendAllText("/tmp/msg8.txt", CStr(c.GetValue(f)).Substring(0, Math.Min(700, CStr(c.GetValue(f)).Length)) & vbLf & "----" & vbLf)
-                        Next
                     End If
                 End SyncLock
             Next
