@@ -102,7 +102,7 @@ static class Conv
         if (v is long || v is double) return integer && v is double dd ? (object)(long)Math.Truncate(dd) : v;
         if (v is bool bo) return bo ? 1L : 0L;
         var s = (v is byte[] b ? "" : Convert.ToString(v, Inv)).Trim();
-        if (s.Length == 0) return 0L;
+        if (s.Length == 0 || (integer && s is "-" or "+")) return 0L;
         if (long.TryParse(s, NumberStyles.AllowLeadingSign, Inv, out var l)) return l;
         if (double.TryParse(s, NumberStyles.Float, Inv, out var d)) return integer ? (long)Math.Truncate(d) : d;
         throw new SqlError($"Error converting data type varchar to numeric. ('{s}')", 8114);

@@ -165,7 +165,7 @@ Public Class FirmaDigitalBDTests
         For Each combo In controles.OfType(Of ComboBox)()
             combo.Text = certArchivo
         Next
-        Dim boton = controles.OfType(Of Button)().FirstOrDefault(Function(b) b.DialogResult = DialogResult.Yes OrElse b.DialogResult = DialogResult.OK OrElse b.Text.Replace("&", "") = "Open")
+        Dim boton = controles.OfType(Of Button)().FirstOrDefault(Function(b) b Is ventana.AcceptButton OrElse {"Open", "Yes", "OK"}.Contains(b.Text.Replace("&", "")))
         boton?.PerformClick()
     End Sub
 
