@@ -16,6 +16,21 @@ Public Class AjustesTests
     End Sub
 
     <Fact>
+    Sub CargarConfiguracionDejaLaClaveQueFaltaYNoFallaConUnArchivoRoto()
+        Dim ajustes = LeerAjustes()
+        ajustes("ApiSettings")("KudeFE") = "FacturaTicket"
+        CType(ajustes("ApiSettings"), Newtonsoft.Json.Linq.JObject).Remove("KudeREM")
+        GuardarAjustes(ajustes)
+        Module1.KuDeREM = "anterior"
+        Module1.cargarConfiguracion()
+        Assert.Equal("FacturaTicket", Module1.KuDeFE)
+        Assert.Equal("anterior", Module1.KuDeREM)
+        IO.File.WriteAllText(ArchivoAjustes, "{ ""ApiSettings"": ")
+        Module1.cargarConfiguracion()
+        Assert.Equal("FacturaTicket", Module1.KuDeFE)
+    End Sub
+
+    <Fact>
     Sub TiempoEsperaMuestraGuardaYElEnvioLoLee()
         Dim ajustes = LeerAjustes()
         ajustes("ApiSettings")("Periodo") = "120000"

@@ -36,7 +36,7 @@ Public Module Formularios
 
     ''' <summary>Company 1, user ADMIN/1234 and the service URL, as in db/ejemplo.sql.</summary>
     Public Sub DatosDeEjemplo(bd As BaseDeDatos, Optional url As String = "http://127.0.0.1:1/ws/")
-        bd.Ejecutar("DELETE FROM EMPRESA")
+        bd.Ejecutar("DELETE FROM EMPRESA WHERE CODEMPRESA = 1")
         bd.Ejecutar("INSERT INTO EMPRESA (CODEMPRESA, NOMCONTRIBUYENTE, RUCCONTRIBUYENTE) VALUES (1, 'EMPRESA DEMO S.A.', '80000001-3')")
         bd.Ejecutar("DELETE FROM USUARIO WHERE CODUSUARIO = 1")
         bd.Ejecutar("INSERT INTO USUARIO (CODUSUARIO, DESUSUARIO, PASSUSUARIO, USUGRA, CODEMPRESA) VALUES (1, 'ADMIN', '1234', 'ADMIN', 1)")
