@@ -25,7 +25,7 @@ Public Class Funcion
     ''' <summary>
     ''' One-value lookup: SELECT RTRIM(campo) FROM tabla WHERE campoWhere = 'valor' AND CODEMPRESA = codEmpresa.
     ''' The statement is built on one line by concatenation, because callers cut its tail with "--"
-    ''' inside campoWhere or valor, and count with campo = "''), COUNT(*" (read through the alias).
+    ''' inside campoWhere or valor (valor "01/01/2024' ----" closes the quote), and count with campo = "''), COUNT(*" (read through the alias).
     ''' Returns "0" when there is no row and "" when the value is NULL.
     ''' </summary>
     Public Function Descripcion_Tabla(ByVal campo As String, ByVal tabla As String, ByVal campoWhere As String, ByVal valor As Object, ByVal codEmpresa As Long) As String
