@@ -2,7 +2,7 @@
    Integrador FE - database schema (SQL Server, T-SQL).
    Every table and column the program's code uses, the rows it cannot run without
    (TIPOMOVIMIENTO), the function DBO.FN_VENCIMIENTO_CHEQUE, and the four procedures
-   that build a document's electronic XML (rDE) and store it in XML_DATA.
+   that build a document's electronic XML (rDE, with DBO.FN_RDE_XML and DBO.FN_CDC) and store it in XML_DATA.
    Keys are NUMERIC(18) codes assigned by the program as MAX + 1; money NUMERIC(18,2),
    rates and costs NUMERIC(18,4), quantities NUMERIC(18,3).
 */

@@ -14,7 +14,7 @@ Public Class CancelacionDeComprobantes_CDC
     Private ReadOnly tablas() As String = {"VENTAS", "DEVOLUCION", "TRANFERENCIA"}
     Private ReadOnly claves() As String = {"CODVENTA", "CODDEVOLUCION", "CODTRANSFERENCIA"}
     Private ReadOnly numeros() As String = {"NUMVENTA", "NUMDEVOLUCION", "NUMTRANSFERENCIA"}
-    Private ReadOnly movimientos() As Short = {2, 4, 1}
+    Private ReadOnly movimientos() As Short = {IntegradorFe.codigoMovVenta, IntegradorFe.codigoMovDev, IntegradorFe.codigoMovNotaRemision}
 
     ''' <summary>
     ''' Shows in lbl_cdc the CDC of the document of the chosen type and number, asks the reason and

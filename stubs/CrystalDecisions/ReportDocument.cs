@@ -21,9 +21,6 @@ namespace CrystalDecisions.CrystalReports.Engine
     {
         public void ExportToDisk(ExportFormatType formatType, string fileName)
         {
-            if (formatType != ExportFormatType.PortableDocFormat)
-                throw new NotSupportedException(formatType.ToString());
-
             string texto = Path.GetFileNameWithoutExtension(fileName).Replace("\\", "").Replace("(", "").Replace(")", "");
             string contenido = "BT /F1 14 Tf 72 770 Td (" + texto + ") Tj ET";
             string[] objetos =

@@ -7,7 +7,7 @@ using QRCoder;
 
 namespace Gma.QrCodeNet.Encoding
 {
-    public enum ErrorCorrectionLevel { L, M, Q, H }
+    public enum ErrorCorrectionLevel { H }
 
     public class QrEncoder
     {
@@ -54,15 +54,9 @@ namespace Gma.QrCodeNet.Encoding
 
 namespace Gma.QrCodeNet.Encoding.Windows.Render
 {
-    public enum QuietZoneModules { Zero = 0, Two = 2, Four = 4 }
+    public enum QuietZoneModules { Two = 2 }
 
-    public interface ISizeCalculation
-    {
-        int ModuleSize { get; }
-        QuietZoneModules QuietZoneModules { get; }
-    }
-
-    public class FixedModuleSize : ISizeCalculation
+    public class FixedModuleSize
     {
         public FixedModuleSize(int moduleSize, QuietZoneModules quietZoneModules)
         {
@@ -76,11 +70,11 @@ namespace Gma.QrCodeNet.Encoding.Windows.Render
 
     public class GraphicsRenderer
     {
-        private readonly ISizeCalculation tamano;
+        private readonly FixedModuleSize tamano;
         private readonly Brush oscuro;
         private readonly Brush claro;
 
-        public GraphicsRenderer(ISizeCalculation iSizeCalculation, Brush darkBrush, Brush lightBrush)
+        public GraphicsRenderer(FixedModuleSize iSizeCalculation, Brush darkBrush, Brush lightBrush)
         {
             tamano = iSizeCalculation;
             oscuro = darkBrush;

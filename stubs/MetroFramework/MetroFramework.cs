@@ -8,11 +8,11 @@ namespace MetroFramework
 {
     public enum MetroColorStyle { Default, Blue, Green }
     public enum MetroThemeStyle { Default, Light }
-    public enum MetroLabelSize { Small, Medium, Tall }
-    public enum MetroLinkSize { Small, Medium, Tall }
-    public enum MetroLinkWeight { Light, Regular, Bold }
-    public enum MetroTileTextSize { Small, Medium, Tall }
-    public enum MetroTileTextWeight { Light, Regular, Bold }
+    public enum MetroLabelSize { Medium, Tall }
+    public enum MetroLinkSize { Small, Tall }
+    public enum MetroLinkWeight { Regular }
+    public enum MetroTileTextSize { Medium, Tall }
+    public enum MetroTileTextWeight { Regular, Bold }
 
     public static class MetroMessageBox
     {

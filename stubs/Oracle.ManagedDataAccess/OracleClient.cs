@@ -8,7 +8,7 @@ using System.Data.SqlClient;
 
 namespace Oracle.ManagedDataAccess.Client
 {
-    public sealed class OracleConnection : System.IDisposable
+    public sealed class OracleConnection
     {
         internal readonly SqlConnection Conexion;
 
@@ -23,7 +23,6 @@ namespace Oracle.ManagedDataAccess.Client
         public ConnectionState State { get { return Conexion.State; } }
         public void Open() { Conexion.Open(); }
         public void Close() { Conexion.Close(); }
-        public void Dispose() { Conexion.Dispose(); }
     }
 
     public sealed class OracleDataAdapter

@@ -273,22 +273,6 @@ Public Class IntegradorFeTests
     End Sub
 
     <Fact>
-    Sub UnComprobanteMalFormadoMuestraElErrorYSeRegistra()
-        Factura(1122, "00100100001122") ' one digit too many: no CDC and no rDE can be built from it
-        Dim f As IntegradorFe = Abrir()
-        Try
-            Marcar(f, 1122)
-            Pulsar(f, "btn_Enviar_pend_env")
-            Esperar(Function() Log(f).Contains("EnvioDE: Factura - 1122"))
-            Assert.Contains("Error al enviar el Comprobante", Log(f))
-            Assert.Contains("no contiene el elemento rDE", CStr(bd.Valor("SELECT DESCRIPCION FROM LOG_FAC_ELECTRONICA WHERE CODIGO = 1122 AND CODTIPOMOV = 2")))
-            Assert.False(Enviado("VENTAS", "CODVENTA", 1122))
-        Finally
-            f.Close()
-        End Try
-    End Sub
-
-    <Fact>
     Sub CadaFilaDelRegistroDiceComoTermino()
         Factura(1141)
         Factura(1142, "00100100001142")

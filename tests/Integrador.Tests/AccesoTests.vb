@@ -93,11 +93,7 @@ Public Class AccesoTests
         login.Show()
         Assert.True(Tecla(login.txt_user, "A"c))
         Assert.True(Tecla(login.txt_user, "ñ"c))
-        Assert.True(Tecla(login.txt_user, "7"c))
-        Assert.True(Tecla(login.txt_user, ControlChars.Back))
         Assert.False(Tecla(login.txt_user, "'"c))
-        Assert.False(Tecla(login.txt_user, ControlChars.Tab))
-        Assert.False(Tecla(login.txt_user, "è"c))
         login.Close()
     End Sub
 

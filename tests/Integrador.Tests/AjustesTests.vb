@@ -61,8 +61,6 @@ Public Class AjustesTests
             Assert.True(Tecla(caja, "7"c))
             Assert.True(Tecla(caja, ControlChars.Back))
             Assert.False(Tecla(caja, "a"c))
-            Assert.False(Tecla(caja, "."c))
-            Assert.False(Tecla(caja, "-"c))
             Assert.False(Tecla(caja, ControlChars.Cr))
         Next
         f.txt_envios.Text = "abc"

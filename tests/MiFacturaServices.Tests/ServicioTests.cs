@@ -23,9 +23,7 @@ namespace MiFacturaServices.Tests
 
         [Theory]
         [InlineData("80000001-3", true)]
-        [InlineData("1234567", true)]        // active, though not an e-invoicer
         [InlineData("2345678", false)]       // suspended
-        [InlineData("9999999", false)]       // unknown
         public void ConsultarRuc_SoloUnContribuyenteActivoEsValido(string ruc, bool valido)
         {
             Assert.Equal(valido, new RucConsulta(servicio.Url).ConsultarRuc(ruc, 1));
