@@ -16,10 +16,7 @@ Public Class BaseDeDatos
     Private ReadOnly proceso As Process
 
     Public Sub New()
-        Dim oyente As New TcpListener(IPAddress.Loopback, 0)
-        oyente.Start()
-        Dim puerto As Integer = CType(oyente.LocalEndpoint, IPEndPoint).Port
-        oyente.Stop()
+        Dim puerto As Integer = PuertoLibre()
         Dim archivo As String = Path.Combine(Path.GetTempPath(), "integrador-" & Guid.NewGuid().ToString("N") & ".db")
         Dim dll As String = Path.Combine(Raiz, "stubs", "SqlServer", "bin", "Debug", "net10.0", "SqlServer.dll")
         proceso = Process.Start(New ProcessStartInfo("dotnet", String.Format("""{0}"" --port {1} --data ""{2}"" --script ""{3}""", dll, puerto, archivo, Path.Combine(Raiz, "db", "schema.sql"))) With {.UseShellExecute = False})
@@ -58,6 +55,15 @@ Public Class BaseDeDatos
                 Return cmd.ExecuteScalar()
             End Using
         End Using
+    End Function
+
+    ''' <summary>A port nothing listens on now, for a stand-in to take.</summary>
+    Public Shared Function PuertoLibre() As Integer
+        Dim oyente As New TcpListener(IPAddress.Loopback, 0)
+        oyente.Start()
+        Dim puerto As Integer = CType(oyente.LocalEndpoint, IPEndPoint).Port
+        oyente.Stop()
+        Return puerto
     End Function
 
     Private Shared Function BuscarRaiz() As String

@@ -1,6 +1,4 @@
 Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
 
 ''' <summary>
 ''' Starts the e-invoicing service stand-in (stubs/MiFactura) on a free port, documents kept in memory.
@@ -13,10 +11,7 @@ Public Class ServicioMiFactura
     Private ReadOnly proceso As Process
 
     Public Sub New()
-        Dim oyente As New TcpListener(IPAddress.Loopback, 0)
-        oyente.Start()
-        Dim puerto As Integer = CType(oyente.LocalEndpoint, IPEndPoint).Port
-        oyente.Stop()
+        Dim puerto As Integer = BaseDeDatos.PuertoLibre()
         Dim dll As String = Path.Combine(BaseDeDatos.Raiz, "stubs", "MiFactura", "bin", "Debug", "net10.0", "MiFactura.dll")
         proceso = Process.Start(New ProcessStartInfo("dotnet", String.Format("""{0}"" --port {1}", dll, puerto)) With {.UseShellExecute = False, .RedirectStandardOutput = True})
         Dim linea As String = proceso.StandardOutput.ReadLine()

@@ -16,18 +16,14 @@ Public Class IntegradorFeTests
 
     Public Sub New(bd As BaseDeDatos, servicio As ServicioMiFactura)
         Me.bd = bd
-        bd.Ejecutar("DELETE FROM EMPRESA WHERE CODEMPRESA = 1")
-        bd.Ejecutar("INSERT INTO EMPRESA (CODEMPRESA, NOMCONTRIBUYENTE, RUCCONTRIBUYENTE) VALUES (1, 'EMPRESA DEMO S.A.', '80000001-3')")
+        DatosDeEjemplo(bd, servicio.Url)
         bd.Ejecutar("DELETE FROM CLIENTES WHERE CODCLIENTE = 1")
         bd.Ejecutar("INSERT INTO CLIENTES (CODCLIENTE, NUMCLIENTE, APELLIDO, NOMBRE, RUC, CODEMPRESA) VALUES (1, '1', 'BENITEZ', 'ANA', '80000002-1', 1)")
-        bd.Ejecutar("DELETE FROM VENTASCONFIG WHERE CODCONFIG = 1")
-        bd.Ejecutar("INSERT INTO VENTASCONFIG (CODCONFIG, CODEMPRESA, FAC_URL, FAC_URL3) VALUES (1, 1, '" & servicio.Url & "', '" & servicio.Url & "')")
         ' Short pauses: 100 ms after each document, a timed run every 3 s.
-        Dim ajustes As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "appsettings.json")
-        Dim json As JObject = JObject.Parse(File.ReadAllText(ajustes))
+        Dim json As JObject = LeerAjustes()
         json("ApiSettings")("TiempoPorFactura") = "100"
         json("ApiSettings")("Periodo") = "3000"
-        File.WriteAllText(ajustes, json.ToString())
+        GuardarAjustes(json)
     End Sub
 
     ' ---- test data: one document of each type, number 001-001-<codigo> ----
@@ -63,10 +59,6 @@ Public Class IntegradorFeTests
         f.Show()
         Application.DoEvents()
         Return f
-    End Function
-
-    Private Shared Function Ctl(Of T As Control)(f As Form, nombre As String) As T
-        Return CType(f.Controls.Find(nombre, True)(0), T)
     End Function
 
     Private Shared Function Grilla(f As Form) As DataGridView
@@ -109,18 +101,11 @@ Public Class IntegradorFeTests
         Loop
     End Sub
 
-    ''' <summary>Answers Yes to the next question box (the Metro Yes/No boxes are modal).</summary>
-    Private Shared Sub ResponderSi()
-        Dim t As New Windows.Forms.Timer With {.Interval = 300}
-        AddHandler t.Tick, Sub()
-                               For Each caja As Form In Application.OpenForms.Cast(Of Form).ToList()
-                                   If Not TypeOf caja Is IntegradorFe Then
-                                       t.Stop()
-                                       caja.DialogResult = DialogResult.Yes
-                                   End If
-                               Next
-                           End Sub
-        t.Start()
+    ''' <summary>Presses the button and answers Yes to its question box (the Metro Yes/No boxes are modal).</summary>
+    Private Shared Sub PulsarYResponderSi(f As Form, boton As String)
+        Using New Dialogos(Sub(caja) caja.DialogResult = DialogResult.Yes)
+            Pulsar(f, boton)
+        End Using
     End Sub
 
     ''' <summary>Accepted and written back (the CDC goes in last).</summary>
@@ -307,8 +292,7 @@ Public Class IntegradorFeTests
         NotaCompra(1421)
         Dim f As IntegradorFe = Abrir()
         Try
-            ResponderSi()
-            Pulsar(f, "btniniciarprocesos")
+            PulsarYResponderSi(f, "btniniciarprocesos")
             Assert.False(Ctl(Of Button)(f, "btniniciarprocesos").Enabled)
             Assert.True(Ctl(Of Button)(f, "btndetenerprocesos").Enabled)
             ' Whatever type the grid shows, the timed run sends every pending document.
@@ -317,8 +301,7 @@ Public Class IntegradorFeTests
             ' A document recorded after the first run goes with the next one, a period later.
             Factura(1131)
             Esperar(Function() Enviado("VENTAS", "CODVENTA", 1131))
-            ResponderSi()
-            Pulsar(f, "btndetenerprocesos")
+            PulsarYResponderSi(f, "btndetenerprocesos")
             Assert.True(Ctl(Of Button)(f, "btniniciarprocesos").Enabled)
             Assert.Contains("<- Finalizando Proceso de Envio ->", Log(f))
             ' Stopped: nothing more is sent.

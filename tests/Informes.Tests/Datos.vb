@@ -1,5 +1,3 @@
-Imports System.Reflection
-
 ''' <summary>
 ''' Base of the report tests: company 10 with one branch, two cash registers, guaraní and dollar,
 ''' and the movements of 10/05/2026 (opening balance), 20/05/2026 (the reported day), 21/05 (a
@@ -74,22 +72,11 @@ Public MustInherit Class PruebaInforme
 
     ''' <summary>Runs a report; a message box it shows (the reports' error path) fails the test with its text.</summary>
     Protected Shared Function Correr(informe As Func(Of DataSet)) As DataSet
-        Dim avisos As New List(Of String)
-        Dim reloj As New Timer With {.Interval = 100}
-        AddHandler reloj.Tick, Sub()
-                                   For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
-                                       avisos.Add(If(f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)?.GetValue(f), f.Text).ToString())
-                                       f.Close()
-                                   Next
-                               End Sub
-        reloj.Start()
-        Try
+        Using avisos As New Dialogos
             Dim ds = informe()
-            Assert.True(avisos.Count = 0, String.Join(vbLf, avisos))
+            Assert.True(avisos.Vistos.Count = 0, String.Join(vbLf, avisos.Vistos))
             Return ds
-        Finally
-            reloj.Stop()
-        End Try
+        End Using
     End Function
 
     Protected Shared Function Det(ds As DataSet) As DataRowCollection

@@ -1,5 +1,3 @@
-Imports System.Net
-Imports System.Net.Sockets
 Imports FacturacionElectronica
 Imports Sistema
 
@@ -101,10 +99,7 @@ Public Class AccesoTests
     Sub SinBaseDeDatosMuestraElMensajeDeConexion()
         Dim ajustes = LeerAjustes()
         Dim conexion As String = ajustes("ConnectionStrings")("Conect").ToString()
-        Dim oyente As New TcpListener(IPAddress.Loopback, 0)
-        oyente.Start()
-        Dim puerto As Integer = CType(oyente.LocalEndpoint, IPEndPoint).Port
-        oyente.Stop()
+        Dim puerto As Integer = BaseDeDatos.PuertoLibre()
         ajustes("ConnectionStrings")("Conect") = "Data Source=127.0.0.1," & puerto & ";Initial Catalog=INTEGRADOR;User ID=sa;Password=x;Connect Timeout=3"
         GuardarAjustes(ajustes)
         Try
