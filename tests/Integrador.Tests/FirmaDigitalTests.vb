@@ -58,12 +58,9 @@ Public Class FirmaDigitalTests
         Dim carpeta = CarpetaRecibos()
         Directory.Delete(carpeta, True)
         ' Cierra el aviso "Directorio creado exitosamente..." en cuanto aparece
-        Dim reloj As New Timer With {.Interval = 200}
-        AddHandler reloj.Tick, Sub() Application.OpenForms.Cast(Of Form)().ToList().ForEach(Sub(f) f.Close())
-        reloj.Start()
-
-        Dim procesos As New ProcesosArchivos()
-        reloj.Stop()
+        Using New Dialogos
+            Dim procesos As New ProcesosArchivos()
+        End Using
 
         Assert.True(Directory.Exists(carpeta))
     End Sub
@@ -136,14 +133,10 @@ Public Class FirmaDigitalBDTests
     Public Sub GuardarCertificado_InsertaYLuegoActualizaElDelCobrador()
         For Each pasada In {"clave uno", "clave dos"}
             ' Responde los diálogos: archivo .p12, contraseña, "Desea guardar...?" Sí, y el aviso final
-            Dim reloj As New Timer With {.Interval = 300}
-            AddHandler reloj.Tick, Sub() ResponderDialogo(pasada)
-            reloj.Start()
-            Using cn As New SqlConnection(bd.Conexion)
+            Using respuestas As New Dialogos(Sub(ventana) ResponderDialogo(ventana, pasada)), cn As New SqlConnection(bd.Conexion)
                 cn.Open()
                 ProcesosArchivos.GuardarCertificado(cn, 73, 1, "prueba123")
             End Using
-            reloj.Stop()
 
             Assert.Equal(1, CInt(bd.Valor("SELECT COUNT(*) FROM CERTIFICADO WHERE CODCOBRADOR = 73")))
             Assert.Equal(pasada, ProcesosArchivos.Decrypt(CStr(bd.Valor("SELECT PASSWORD FROM CERTIFICADO WHERE CODCOBRADOR = 73"))))
@@ -155,9 +148,7 @@ Public Class FirmaDigitalBDTests
         End Using
     End Sub
 
-    Private Sub ResponderDialogo(contrasenia As String)
-        Dim ventana = Application.OpenForms.Cast(Of Form)().LastOrDefault()
-        If ventana Is Nothing Then Return
+    Private Sub ResponderDialogo(ventana As Form, contrasenia As String)
         Dim controles = Descendientes(ventana).ToList()
         For Each texto In controles.OfType(Of TextBox)().Where(Function(t) t.UseSystemPasswordChar)
             texto.Text = contrasenia

@@ -17,7 +17,6 @@ Public Class VentasTests
         Me.bd = bd
         If baseCargada Then Return
         baseCargada = True
-        vigilante = New Threading.Timer(AddressOf CerrarVentanas, Nothing, 100, 100)
         bd.Ejecutar("INSERT INTO EMPRESA (CODEMPRESA, NOMCONTRIBUYENTE, RUCCONTRIBUYENTE) VALUES (1, 'EMPRESA DE PRUEBA', '80012345-6') " &
             "INSERT INTO MONEDA VALUES (1, 'GS', 'GUARANIES', 'Gs', 0, 1, 1) " &
             "INSERT INTO USUARIO VALUES (1, 'CAJERO', 'x', 'x', 1) " &
@@ -107,34 +106,12 @@ Public Class VentasTests
                                 formas, tarjetas, cheques, notas, "0", "1", 7, codticket)
     End Function
 
-    Private Shared ReadOnly vistos As New List(Of String)
-    Private Shared ReadOnly cerrados As New HashSet(Of Form)
-    Private Shared vigilante As Threading.Timer
-
-    ''' <summary>Every 100 ms, from a background thread, closes any window open (a MsgBox) and notes its title.</summary>
-    Private Shared Sub CerrarVentanas(estado As Object)
-        Try
-            For Each f In Application.OpenForms.Cast(Of Form)().ToList()
-                SyncLock vistos
-                    If f.IsHandleCreated AndAlso Not cerrados.Contains(f) Then
-                        f.BeginInvoke(New MethodInvoker(AddressOf f.Close))
-                        cerrados.Add(f) : vistos.Add(f.Text)
-                    End If
-                End SyncLock
-            Next
-        Catch
-        End Try
-    End Sub
-
-    ''' <summary>Runs accion and returns the titles of the windows it opened (closed as they appear).</summary>
+    ''' <summary>Runs accion and returns the titles of the boxes it opened (answered as they appear).</summary>
     Private Shared Function Avisos(accion As Action) As List(Of String)
-        SyncLock vistos
-            vistos.Clear()
-        End SyncLock
-        accion()
-        SyncLock vistos
-            Return vistos.ToList()
-        End SyncLock
+        Using cajas As New Dialogos
+            accion()
+            Return cajas.Vistos.Select(Function(v) v.Substring(0, v.IndexOf(": "))).ToList()
+        End Using
     End Function
 
     Private Function N(sql As String) As Decimal
