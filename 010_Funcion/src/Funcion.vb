@@ -96,16 +96,7 @@ Public Class Funcion
     ''' The companies, as table "Table" with columns NOMBRE and CODIGO (login combo).
     ''' </summary>
     Public Function Empresa() As DataSet
-        Dim ds As New DataSet
-        Dim ser As New BD.ABD
-        Dim cnn As SqlConnection = ser.Abrir()
-        Try
-            Dim da As New SqlDataAdapter("SELECT RTRIM(NOMCONTRIBUYENTE) AS NOMBRE, CODEMPRESA AS CODIGO FROM EMPRESA ORDER BY CODEMPRESA", cnn)
-            da.Fill(ds)
-        Finally
-            ser.Cerrar(cnn)
-        End Try
-        Return ds
+        Return Consultar("SELECT RTRIM(NOMCONTRIBUYENTE) AS NOMBRE, CODEMPRESA AS CODIGO FROM EMPRESA ORDER BY CODEMPRESA")
     End Function
 
     ''' <summary>
@@ -114,17 +105,7 @@ Public Class Funcion
     ''' </summary>
     Public Function Predeterminado(ByVal campoCodigo As String, ByVal campoNumero As String, ByVal campoDescripcion As String, ByVal tabla As String, ByVal codEmpresa As Long, ByVal campoPrioridad As String) As DataSet
         Dim sql As String = "SELECT " & campoCodigo & ", " & campoNumero & ", " & campoDescripcion & " FROM " & tabla & " WHERE " & campoPrioridad & " = 1 AND CODEMPRESA = @CODEMPRESA"
-        Dim ds As New DataSet
-        Dim ser As New BD.ABD
-        Dim cnn As SqlConnection = ser.Abrir()
-        Try
-            Dim da As New SqlDataAdapter(sql, cnn)
-            da.SelectCommand.Parameters.AddWithValue("@CODEMPRESA", codEmpresa)
-            da.Fill(ds)
-        Finally
-            ser.Cerrar(cnn)
-        End Try
-        Return ds
+        Return Consultar(sql, New SqlParameter("@CODEMPRESA", codEmpresa))
     End Function
 
     ''' <summary>
@@ -133,14 +114,20 @@ Public Class Funcion
     ''' </summary>
     Public Function Moneda_Cotizacion(ByVal codEmpresa As Long, ByVal codMoneda As Long, ByVal fecha As String) As DataSet
         Dim sql As String = "SELECT TOP 1 FACTORCOBRO AS Cotizacion1Compra FROM COTIZACION WHERE CODEMPRESA = @CODEMPRESA AND CODMONEDA = @CODMONEDA AND FECHAMOVIMIENTO < @FECHA ORDER BY FECHAMOVIMIENTO DESC"
+        Return Consultar(sql, New SqlParameter("@CODEMPRESA", codEmpresa), New SqlParameter("@CODMONEDA", codMoneda),
+                         New SqlParameter("@FECHA", CDate(fecha).Date.AddDays(1)))
+    End Function
+
+    ''' <summary>
+    ''' Runs the query with its parameters on a connection of its own; the rows come back as table "Table".
+    ''' </summary>
+    Private Function Consultar(ByVal sql As String, ByVal ParamArray parametros() As SqlParameter) As DataSet
         Dim ds As New DataSet
         Dim ser As New BD.ABD
         Dim cnn As SqlConnection = ser.Abrir()
         Try
             Dim da As New SqlDataAdapter(sql, cnn)
-            da.SelectCommand.Parameters.AddWithValue("@CODEMPRESA", codEmpresa)
-            da.SelectCommand.Parameters.AddWithValue("@CODMONEDA", codMoneda)
-            da.SelectCommand.Parameters.AddWithValue("@FECHA", CDate(fecha).Date.AddDays(1))
+            da.SelectCommand.Parameters.AddRange(parametros)
             da.Fill(ds)
         Finally
             ser.Cerrar(cnn)

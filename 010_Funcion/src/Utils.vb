@@ -1,5 +1,4 @@
 Option Strict Off
-Imports System.IO
 Imports System.Security.Cryptography
 Imports System.Text
 Imports Newtonsoft.Json.Linq
@@ -48,27 +47,22 @@ Namespace Global.Fn
             Public Property u As String
         End Class
 
-        Private Shared Function LeerAppSettings() As JObject
-            Dim dir As String = Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location)
-            Return JObject.Parse(File.ReadAllText(Path.Combine(dir, "appsettings.json")))
-        End Function
-
         ''' <summary>
         ''' ApiSettings.Periodo: milliseconds between two timed sending runs.
         ''' </summary>
         Public Shared Function ReadJsonConfig_periodo() As Integer
-            Return CInt(LeerAppSettings().SelectToken("ApiSettings.Periodo"))
+            Return CInt(Ws.ApiCliente.LeerAppSettings().SelectToken("ApiSettings.Periodo"))
         End Function
 
         ''' <summary>
         ''' ApiSettings.TiempoPorFactura: milliseconds to wait after each document sent.
         ''' </summary>
         Public Shared Function ReadJsonConfig_tiempofac() As Integer
-            Return CInt(LeerAppSettings().SelectToken("ApiSettings.TiempoPorFactura"))
+            Return CInt(Ws.ApiCliente.LeerAppSettings().SelectToken("ApiSettings.TiempoPorFactura"))
         End Function
 
         Public Shared Function ReadExtras() As extras
-            Dim seccion As JToken = LeerAppSettings().SelectToken("extras")
+            Dim seccion As JToken = Ws.ApiCliente.LeerAppSettings().SelectToken("extras")
             If seccion Is Nothing Then
                 Return New extras With {.varios = New Varios}
             End If
