@@ -33,18 +33,7 @@ Namespace Global.Fn
                 sql &= " WHERE P.TIPOMOVIMIENTO = @TIPO"
             End If
             sql &= " ORDER BY P.FECHA, P.CODIGO"
-
-            Dim dt As New DataTable("Pendientes")
-            Dim ser As New BD.ABD
-            Dim cnn As SqlConnection = ser.Abrir()
-            Try
-                Dim da As New SqlDataAdapter(sql, cnn)
-                If tipo <> "" Then da.SelectCommand.Parameters.AddWithValue("@TIPO", tipo)
-                da.Fill(dt)
-            Finally
-                ser.Cerrar(cnn)
-            End Try
-            Return dt
+            Return New Global.Funcion.Funcion().Consultar(sql, New SqlParameter("@TIPO", tipo)).Tables(0)
         End Function
 
         ''' <summary>

@@ -121,7 +121,7 @@ Public Class Funcion
     ''' <summary>
     ''' Runs the query with its parameters on a connection of its own; the rows come back as table "Table".
     ''' </summary>
-    Private Function Consultar(ByVal sql As String, ByVal ParamArray parametros() As SqlParameter) As DataSet
+    Friend Function Consultar(ByVal sql As String, ByVal ParamArray parametros() As SqlParameter) As DataSet
         Dim ds As New DataSet
         Dim ser As New BD.ABD
         Dim cnn As SqlConnection = ser.Abrir()
