@@ -1047,7 +1047,7 @@ Public Class IntegradorFe
                 ' Configured pause between documents, in milliseconds, read again on every row.
                 Await Task.Delay(CInt(Fn.Utils.ReadJsonConfig_tiempofac()))
             Catch ex As Exception
-                MsgBox(ex)
+                MsgBox(ex.Message)
             End Try
         Next
 
@@ -1564,7 +1564,7 @@ Public Class IntegradorFe
                 ' An error in one row shows the exception and moves on to the next row, and that
                 ' row skips the pause above. The box blocks this worker thread until the user
                 ' closes it.
-                MsgBox(ex)
+                MsgBox(ex.Message)
             End Try
         Next
 

@@ -149,7 +149,7 @@ Partial Public Class Ventas
     End Function
 
 
-    Public Function calcularCantLinea(ByVal detVentas As DataTable, ByVal EstadoDetalle As Integer, ByVal linea As Integer, ByVal codProducto As Long) As Integer
+    Public Function calcularCantLinea(ByVal detVentas As DataTable, ByVal EstadoDetalle As Integer, ByVal linea As Integer, ByVal codProducto As Long) As Decimal
         Dim i As Integer
         Dim cantLinea As Decimal = 0
 

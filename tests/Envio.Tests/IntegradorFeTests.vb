@@ -259,13 +259,19 @@ Public Class IntegradorFeTests
 
     <Fact>
     Sub CadaFilaDelRegistroDiceComoTermino()
+        Factura(1140, "00100") ' malformed number, listed ahead of 1141
         Factura(1141)
         Factura(1142, "00100100001142")
         Dim f As IntegradorFe = Abrir()
         Try
-            Marcar(f, 1141)
-            Pulsar(f, "btn_Enviar_pend_env")
-            Esperar(Function() Enviado("VENTAS", "CODVENTA", 1141))
+            ' A row that throws shows its error in a box and the batch goes on with the next row.
+            Using avisos As New Dialogos
+                Marcar(f, 1140)
+                Marcar(f, 1141)
+                Pulsar(f, "btn_Enviar_pend_env")
+                Esperar(Function() Enviado("VENTAS", "CODVENTA", 1141))
+                Assert.StartsWith("FacturacionElectronica: Index and length", Assert.Single(avisos.Vistos))
+            End Using
             Esperar(Function() Log(f).Contains("EnvioDE: Factura - 1141"))
             bd.Ejecutar("UPDATE VENTAS SET MIFACTURA_OK = NULL WHERE CODVENTA = 1141")
             Pulsar(f, "btnlimpiarenvio")
@@ -283,14 +289,17 @@ Public Class IntegradorFeTests
             Assert.DoesNotContain("Aprobado", segunda)
         Finally
             f.Close()
+            bd.Ejecutar("DELETE FROM VENTAS WHERE CODVENTA = 1140")
         End Try
     End Sub
 
     <Fact>
     Sub ElEnvioProgramadoMandaTodosLosPendientesCadaPeriodoHastaDetenerlo()
+        Factura(1130, "00100") ' malformed number, sent first: its box is answered every period
         NotaRemision(1321)
         NotaCompra(1421)
         Dim f As IntegradorFe = Abrir()
+        Dim avisos As New Dialogos(Sub(caja) caja.DialogResult = DialogResult.Yes)
         Try
             PulsarYResponderSi(f, "btniniciarprocesos")
             Assert.False(Ctl(Of Button)(f, "btniniciarprocesos").Enabled)
@@ -313,8 +322,11 @@ Public Class IntegradorFeTests
                 Thread.Sleep(50)
             Loop
             Assert.False(Enviado("VENTAS", "CODVENTA", 1132))
+            Assert.Contains(avisos.Vistos, Function(v) v.StartsWith("FacturacionElectronica: Index and length"))
         Finally
             f.Close()
+            avisos.Dispose()
+            bd.Ejecutar("DELETE FROM VENTAS WHERE CODVENTA = 1130")
         End Try
     End Sub
 

@@ -372,6 +372,8 @@ Public Class VentasTests
         Assert.Equal(5, v.calcularCantLinea(lineas, 0, 0, 5))
         Assert.Equal(2, v.calcularCantLinea(lineas, 2, 3, 5))
         Assert.Equal(0, v.calcularCantLinea(lineas, 1, 0, 5))
+        Dim kilos = Tabla("CodProducto,Cantidad", {1001, 2.4D}, {1001, 2.4D})
+        Assert.Equal(4.8D, v.calcularCantLinea(kilos, 0, 0, 1001))
 
         Assert.True(v.condicionControlStock(1001, 1001, 10, "VentasMinoristas"))
         Assert.False(v.condicionControlStock(1002, 1001, 10, "VentasMinoristas"))
@@ -382,6 +384,7 @@ Public Class VentasTests
 
         Assert.Equal(5.456D, v.verificarExistencia(1001, 1001, 1, 1, 0, 10, ""))
         Assert.Equal(-5.46D, v.verificarExistencia(1001, 1001, 3, 4, 0, 10, ""))
+        Assert.Equal(5.456D, v.verificarExistencia(1001, 1001, 0.6D, v.calcularCantLinea(kilos, 0, 0, 1001), 0, 10, ""))
         Assert.Equal(5.456D, v.verificarExistencia(1001, 1001, 3, 4, 1, 10, ""))
         Assert.Equal(0D, v.verificarExistencia(1003, 1001, 1, 0, 0, 10, ""))
     End Sub
