@@ -101,13 +101,6 @@ Public Class IntegradorFeTests
         Loop
     End Sub
 
-    ''' <summary>Presses the button and answers Yes to its question box (the Metro Yes/No boxes are modal).</summary>
-    Private Shared Sub PulsarYResponderSi(f As Form, boton As String)
-        Using New Dialogos(Sub(caja) caja.DialogResult = DialogResult.Yes)
-            Pulsar(f, boton)
-        End Using
-    End Sub
-
     ''' <summary>Accepted and written back (the CDC goes in last).</summary>
     Private Function Enviado(tabla As String, clave As String, codigo As Integer) As Boolean
         Return "true".Equals(bd.Valor("SELECT MIFACTURA_OK FROM " & tabla & " WHERE " & clave & " = " & codigo & " AND CDC IS NOT NULL"))
@@ -299,9 +292,10 @@ Public Class IntegradorFeTests
         NotaRemision(1321)
         NotaCompra(1421)
         Dim f As IntegradorFe = Abrir()
+        ' Answers Yes to the start and stop questions (modal Metro Yes/No boxes) and closes the error boxes.
         Dim avisos As New Dialogos(Sub(caja) caja.DialogResult = DialogResult.Yes)
         Try
-            PulsarYResponderSi(f, "btniniciarprocesos")
+            Pulsar(f, "btniniciarprocesos")
             Assert.False(Ctl(Of Button)(f, "btniniciarprocesos").Enabled)
             Assert.True(Ctl(Of Button)(f, "btndetenerprocesos").Enabled)
             ' Whatever type the grid shows, the timed run sends every pending document.
@@ -310,7 +304,7 @@ Public Class IntegradorFeTests
             ' A document recorded after the first run goes with the next one, a period later.
             Factura(1131)
             Esperar(Function() Enviado("VENTAS", "CODVENTA", 1131))
-            PulsarYResponderSi(f, "btndetenerprocesos")
+            Pulsar(f, "btndetenerprocesos")
             Assert.True(Ctl(Of Button)(f, "btniniciarprocesos").Enabled)
             Assert.Contains("<- Finalizando Proceso de Envio ->", Log(f))
             ' Stopped: nothing more is sent.
