@@ -17,7 +17,8 @@ using System; using System.Data; using System.Data.SqlClient; using System.IO;
 class Log : Emailer.ILog { public void Register(string t, int n = 0) { if (n > 0) Console.Write(t); } }
 class Ejemplo { static void Main(string[] a) {
   // 004 BD.ABD_O: the "Oracle" connection, handed on to the database that appsettings.json names
-  new SqlCommand("INSERT INTO ARTICULO VALUES (1, 'Pollo entero')", new BD.ABD().Abrir()).ExecuteNonQuery();
+  var cn = new BD.ABD().Abrir();
+  new SqlCommand("INSERT INTO ARTICULO VALUES (1, 'Pollo entero')", cn).ExecuteNonQuery();
   foreach (DataRow f in new BD.ABD_O().probarConexion().Rows) Console.WriteLine("ABD_O: " + f[0] + " " + f[1]);
   // 005 SentConfiguracion: store the outgoing mail setup and read it back
   var cfg = new SentConfiguracion.Configuracion();
@@ -32,10 +33,10 @@ class Ejemplo { static void Main(string[] a) {
   var smtp = new System.Net.Mail.SmtpClient((string)m["HOST"], int.Parse((string)m["PUERTO"])) { Credentials = new System.Net.NetworkCredential((string)m["CREDENCIALMAIL"], (string)m["CREDENCIALPASSW"]) };
   new EmailerMailKit.EmailSender(smtp, (string)m["CorreoDeEnvio"]).SendEmailAsync("cliente@correo.com.py", "Factura 001-001-0000001", "<p>Adjuntamos la firma.</p>", new string[0], new string[0], new[] { "firma.txt" }, new Log(), 30, false).Wait();
   // 003 TalnoTec.Informes: the currency report of company 1, one Detalle row per currency
-  new SqlCommand("INSERT INTO MONEDA VALUES (1, 'GS', 'GUARANIES', 'Gs.', 0, 1, 1) INSERT INTO MONEDA VALUES (2, 'USD', 'DOLARES', 'U$S', 1, 0, 1)", new BD.ABD().Abrir()).ExecuteNonQuery();
+  new SqlCommand("INSERT INTO MONEDA VALUES (1, 'GS', 'GUARANIES', 'Gs.', 0, 1, 1) INSERT INTO MONEDA VALUES (2, 'USD', 'DOLARES', 'U$S', 1, 0, 1)", cn).ExecuteNonQuery();
   foreach (DataRow f in new TalnoTec.Informes { empCodigo = 1, empDescripcion = "EMPRESA DEMO S.A." }.infMoneda(1).Tables["Detalle"].Rows) Console.WriteLine("Informes: " + f["Campo1"] + " " + f["Campo2"] + " " + f["Campo3"] + " decimales " + f["Campo4"]);
   // 009 MineNex.Ventas: a scale ticket as the scale hands it over, then its lines as the point of sale reads them
-  new SqlCommand("INSERT INTO PRODUCTOS (CODPRODUCTO, DESPRODUCTO, CODIGOORIGINAL, CODEMPRESA) VALUES (1, 'POLLO ENTERO', 'P01', 1)", new BD.ABD().Abrir()).ExecuteNonQuery();
+  new SqlCommand("INSERT INTO PRODUCTOS (CODPRODUCTO, DESPRODUCTO, CODIGOORIGINAL, CODEMPRESA) VALUES (1, 'POLLO ENTERO', 'P01', 1)", cn).ExecuteNonQuery();
   var ticket = new DataTable(); foreach (var c in "ticket,Fecha,SucPertenece,vendedor,CodigoOriginal,Cantidad,Precio,Importe,Hora".Split(',')) ticket.Columns.Add(c, typeof(object));
   ticket.Rows.Add("T001", "15/12/2026", "1", 1, "P01", 2.4m, 25000m, 60000m, "10:30");
   var ventas = new MineNex.Ventas(); Console.WriteLine("Ventas: InsertarDeBalanza " + ventas.InsertarDeBalanza(ticket, 1, 1));
