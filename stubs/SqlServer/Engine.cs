@@ -18,7 +18,16 @@ class Engine
     public Engine(string path)
     {
         Path = path;
-        using var c = Open(); using var cmd = c.CreateCommand(); cmd.CommandText = "PRAGMA journal_mode=WAL"; cmd.ExecuteNonQuery();
+        var kept = new List<string>();
+        using (var c = Open())
+        {
+            using var cmd = c.CreateCommand();
+            cmd.CommandText = "PRAGMA journal_mode=WAL; CREATE TABLE IF NOT EXISTS \"#modulos\" (nombre TEXT PRIMARY KEY, texto TEXT NOT NULL)"; cmd.ExecuteNonQuery();
+            // Procedures and functions are kept in the data file, as SQL Server keeps them in the database.
+            cmd.CommandText = "SELECT texto FROM \"#modulos\""; using var r = cmd.ExecuteReader();
+            while (r.Read()) kept.Add(r.GetString(0));
+        }
+        foreach (var t in kept) RunScript(t);
     }
 
     public SqliteConnection Open()
@@ -123,6 +132,11 @@ class Session
     }
 
     void Sql(string sql) { using var c = Db.CreateCommand(); c.CommandText = sql; c.ExecuteNonQuery(); }
+    void Keep(string name, TSqlFragment def)
+    {
+        using var c = Db.CreateCommand(); c.CommandText = "INSERT OR REPLACE INTO \"#modulos\" (nombre, texto) VALUES (@n, @t)";
+        c.Parameters.AddWithValue("@n", name); c.Parameters.AddWithValue("@t", Engine.Text(def)); c.ExecuteNonQuery();
+    }
     public void Begin() { if (!inTx) { Sql("BEGIN IMMEDIATE"); inTx = true; } }
     public void Commit() { if (inTx) { inTx = false; Sql("COMMIT"); } }
     public void Rollback() { if (inTx) { inTx = false; try { Sql("ROLLBACK"); } catch (SqliteException) { } } }
@@ -227,8 +241,8 @@ class Session
                 if (r.Expression != null) { f.Ret = Eval(r.Expression, f, out var rt); f.RetType = rt; }
                 f.Done = true; break;
             case CreateTableStatement c: CreateTable(c, f); break;
-            case CreateProcedureStatement p: E.Procs[p.ProcedureReference.Name.BaseIdentifier.Value] = p; break;
-            case CreateFunctionStatement fn: E.Funcs[fn.Name.BaseIdentifier.Value] = fn; break;
+            case CreateProcedureStatement p: E.Procs[p.ProcedureReference.Name.BaseIdentifier.Value] = p; Keep(p.ProcedureReference.Name.BaseIdentifier.Value, p); break;
+            case CreateFunctionStatement fn: E.Funcs[fn.Name.BaseIdentifier.Value] = fn; Keep(fn.Name.BaseIdentifier.Value, fn); break;
             case BeginTransactionStatement: Begin(); break;
             case CommitTransactionStatement: Commit(); break;
             case RollbackTransactionStatement: Rollback(); break;
