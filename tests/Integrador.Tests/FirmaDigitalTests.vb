@@ -153,10 +153,13 @@ Public Class FirmaDigitalBDTests
         For Each texto In controles.OfType(Of TextBox)().Where(Function(t) t.UseSystemPasswordChar)
             texto.Text = contrasenia
         Next
-        For Each combo In controles.OfType(Of ComboBox)()
-            combo.Text = certArchivo
-        Next
         Dim boton = controles.OfType(Of Button)().FirstOrDefault(Function(b) b Is ventana.AcceptButton OrElse {"Open", "Yes", "OK"}.Contains(b.Text.Replace("&", "")))
+        ' Diálogo de archivo, como una persona: la carpeta del certificado y Abrir, luego su nombre y Abrir
+        For Each combo In controles.OfType(Of ComboBox)().Where(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown)
+            combo.Text = Path.GetDirectoryName(certArchivo)
+            boton.PerformClick()
+            combo.Text = Path.GetFileName(certArchivo)
+        Next
         boton?.PerformClick()
     End Sub
 
