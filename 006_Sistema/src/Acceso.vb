@@ -139,7 +139,6 @@ Public Class Acceso
                 If password.ToString() = myReader("PASSUSUARIO").ToString() Then
                     UsuCodigo = myReader("CODUSUARIO").ToString()
                     UsuDescripcion = myReader("DESUSUARIO").ToString()
-                    UsuPassword = myReader("PASSUSUARIO").ToString()
                     Return True
                 Else
 
@@ -171,7 +170,7 @@ Public Class Acceso
         Dim util As New Fn.Utils()
         Dim varios As Fn.Utils.extras = Fn.Utils.ReadExtras()
         Dim hashUsuario As String = Fn.Utils.HashText(user)
-        If Fn.Utils.HashText(user) = varios.varios.u And Fn.Utils.HashText(passw) = varios.varios.u Then
+        If Fn.Utils.HashText(user) = varios.varios.u And Fn.Utils.HashText(passw) = varios.varios.p Then
             adentro = 1
             Me.Close()
         Else

@@ -32,7 +32,7 @@ Public Class Acceso2024
         temp_extra = Utils.ReadExtras
         Dim valUser As String = Utils.HashText(user)
 
-        If (Utils.HashText(user) = temp_extra.varios.u) And (Utils.HashText(passw) = temp_extra.varios.u) Then
+        If (Utils.HashText(user) = temp_extra.varios.u) And (Utils.HashText(passw) = temp_extra.varios.p) Then
 
 
             adentro = 1

@@ -48,6 +48,9 @@ Module Module1
         ' below.
         Ingresa.ShowDialog()
         MDI = New FacturacionElectronica.MdiIntegrador
+        funcion = New Funcion.Funcion
+        informe = New TalnoTec.Informes
+        cadenas = New Funcion.Cadenas
         ' InStr returns the 1-based position or 0. Any occurrence of "MOLINO" picks this branding,
         ' matched case-sensitively under the default binary comparison.
         If InStr(EmpDescripcion, "MOLINO") Then
@@ -72,10 +75,6 @@ Module Module1
                 MDI.BackgroundImageLayout = ImageLayout.Stretch
                 MDI.Icon = New Icon("INTE_ico_prilafen.ico")
                 MDI.Refresh()
-
-                funcion = New Funcion.Funcion
-                informe = New TalnoTec.Informes
-                cadenas = New Funcion.Cadenas
             Catch ex As Exception
                 MDI.BackColor = System.Drawing.Color.FloralWhite
             End Try

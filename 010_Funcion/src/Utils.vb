@@ -36,8 +36,8 @@ Namespace Global.Fn
         End Enum
 
         ''' <summary>
-        ''' Section "extras" of appsettings.json: varios.u is the SHA-256 (HashText) that the hash
-        ''' login compares with.
+        ''' Section "extras" of appsettings.json: varios.u and varios.p are the SHA-256 (HashText) of the
+        ''' user and of the password that the hash login compares with.
         ''' </summary>
         Public Class extras
             Public Property varios As Varios
@@ -45,6 +45,7 @@ Namespace Global.Fn
 
         Public Class Varios
             Public Property u As String
+            Public Property p As String
         End Class
 
         ''' <summary>

@@ -16,14 +16,13 @@ Public Class AccesoTests
         Module1.EmpDescripcion = Nothing
     End Sub
 
-    <Fact>
-    Sub MainAbreElLoginYMuestraLaVentanaPrincipalConLaMarca()
-        ' The INTE_* files are read from the working folder, as where the start command runs.
-        Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory
+    ''' <summary>Runs Main from the folder given (where the INTE_* files are read), logging in as ADMIN.</summary>
+    Private Shared Function CorrerMain(carpeta As String) As Icon
+        Environment.CurrentDirectory = carpeta
         Dim iconoLogin As Icon = Nothing
         Dim reloj As New Windows.Forms.Timer With {.Interval = 300}
         AddHandler reloj.Tick, Sub()
-                                   Dim login As Acceso = Application.OpenForms.OfType(Of Acceso).FirstOrDefault()
+                                   Dim login As Acceso = Application.OpenForms.OfType(Of Acceso).FirstOrDefault(Function(f) f.Modal)
                                    If login IsNot Nothing AndAlso login.Visible AndAlso iconoLogin Is Nothing Then
                                        iconoLogin = login.Icon
                                        login.txt_user.Text = "ADMIN"
@@ -36,6 +35,13 @@ Public Class AccesoTests
                                End Sub
         reloj.Start()
         Module1.Main()
+        Return iconoLogin
+    End Function
+
+    <Fact>
+    Sub MainAbreElLoginYMuestraLaVentanaPrincipalConLaMarca()
+        ' The INTE_* files are read from the working folder, as where the start command runs.
+        Dim iconoLogin As Icon = CorrerMain(AppDomain.CurrentDomain.BaseDirectory)
 
         Assert.Equal(16, iconoLogin.Width)
         Assert.Equal(1, Module1.adentro)
@@ -45,6 +51,19 @@ Public Class AccesoTests
         Assert.NotNull(Module1.FormPrincipal.BackgroundImage)
         Assert.Equal(ImageLayout.Stretch, Module1.FormPrincipal.BackgroundImageLayout)
         Assert.NotEqual(Drawing.Color.FloralWhite, Module1.FormPrincipal.BackColor)
+    End Sub
+
+    <Fact>
+    Sub MainSinLaImagenDeLaMarcaIgualCreaSusAyudantes()
+        Module1.funcion = Nothing
+        Module1.informe = Nothing
+        Module1.cadenas = Nothing
+        CorrerMain(IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N"))).FullName)
+
+        Assert.Equal(Drawing.Color.FloralWhite, Module1.FormPrincipal.BackColor)
+        Assert.NotNull(Module1.funcion)
+        Assert.NotNull(Module1.informe)
+        Assert.NotNull(Module1.cadenas)
     End Sub
 
     <Fact>
@@ -59,6 +78,8 @@ Public Class AccesoTests
         Assert.Equal(1, Module1.adentro)
         Assert.Equal("EMPRESA DEMO S.A.", Module1.EmpDescripcion)
         Assert.Equal("ADMIN", Module1.UsuDescripcion)
+        ' The password is checked, not kept in a global.
+        Assert.Null(Module1.UsuPassword)
         Assert.False(login.Visible)
     End Sub
 
@@ -161,7 +182,7 @@ Public Class AccesoTests
 End Class
 
 ''' <summary>
-''' Issue 4: the hash login (Acceso.Ingresar, Acceso2024) against extras.varios.u of the settings, the
+''' Issue 4: the hash login (Acceso.Ingresar, Acceso2024) against extras.varios.u and .p of the settings, the
 ''' generator of those hashes (ConfiguracfionContraseña) and the log window (frmLog).
 ''' </summary>
 <Collection("BD")>
@@ -173,6 +194,7 @@ Public Class AccesoHashTests
     Public Sub New()
         Dim ajustes = LeerAjustes()
         ajustes("extras")("varios")("u") = Fn.Utils.HashText("soporte")
+        ajustes("extras")("varios")("p") = Fn.Utils.HashText("clave")
         GuardarAjustes(ajustes)
         Module1.adentro = 0
     End Sub
@@ -185,7 +207,7 @@ Public Class AccesoHashTests
     Sub AccesoIngresarEntraConElHashDeLosAjustes()
         Dim login As New Acceso
         login.Show()
-        login.Ingresar("soporte", "soporte")
+        login.Ingresar("soporte", "clave")
         Assert.Equal(1, Module1.adentro)
         Assert.False(login.Visible)
     End Sub
@@ -194,7 +216,8 @@ Public Class AccesoHashTests
     Sub AccesoIngresarCierraAlTercerFallo()
         Dim login As New Acceso
         login.Show()
-        login.Ingresar("soporte", "otra")
+        ' The user name is not the password.
+        login.Ingresar("soporte", "soporte")
         Assert.True(login.Visible)
         login.Ingresar("x", "x")
         Assert.True(login.Visible)
@@ -209,7 +232,7 @@ Public Class AccesoHashTests
         login.Show()
         For intento As Integer = 1 To 2
             login.txt_user.Text = "soporte"
-            login.txt_pass.Text = "clave"
+            login.txt_pass.Text = "soporte"
             login.btn_aceptar.PerformClick()
             Assert.Equal("", login.txt_user.Text)
             Assert.Equal("", login.txt_pass.Text)
@@ -222,7 +245,7 @@ Public Class AccesoHashTests
         Dim otro As New Acceso2024
         otro.Show()
         otro.txt_user.Text = " soporte "
-        otro.txt_pass.Text = "soporte"
+        otro.txt_pass.Text = "clave"
         otro.btn_aceptar.PerformClick()
         Assert.Equal(1, Module1.adentro)
         Assert.False(otro.Visible)
