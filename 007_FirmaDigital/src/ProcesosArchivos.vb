@@ -159,7 +159,7 @@ Public Class ProcesosArchivos
             End Using
 
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 
@@ -188,10 +188,11 @@ Public Class ProcesosArchivos
                         cmd.Connection = cnn
                         cmd.Transaction = tran
 
-                        ' Verificar si el usuario ya tiene un certificado
-                        cmd.CommandText = "SELECT CODCERTIFICADO FROM CERTIFICADO WHERE CODCOBRADOR = @CODCOBRADOR"
+                        ' Verificar si el usuario ya tiene un certificado en esta empresa
+                        cmd.CommandText = "SELECT CODCERTIFICADO FROM CERTIFICADO WHERE CODCOBRADOR = @CODCOBRADOR AND CODEMPRESA = @CODEMPRESA"
                         cmd.Parameters.Clear()
                         cmd.Parameters.AddWithValue("@CODCOBRADOR", codUsuario)
+                        cmd.Parameters.AddWithValue("@CODEMPRESA", codEmpresa)
                         Dim certResult = cmd.ExecuteScalar()
 
                         Dim sqlToExecute As String

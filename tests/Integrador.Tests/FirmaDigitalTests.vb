@@ -88,6 +88,13 @@ Public Class FirmaDigitalTests
         Assert.StartsWith("%PDF-", pdf)
         Assert.EndsWith("%%EOF" & vbLf, pdf)
     End Sub
+
+    <Fact>
+    Public Sub GenerarFirmaVisualYGuardar_ConContraseniaErrada_Falla()
+        CarpetaRecibos()
+        Dim procesos As New ProcesosArchivos()
+        Assert.ThrowsAny(Of Exception)(Sub() procesos.GenerarFirmaVisualYGuardar(New SqlConnection(), 71, 1, New MemoryStream(File.ReadAllBytes(certArchivo)), "otra"))
+    End Sub
 End Class
 
 ' Trabajos de 007 contra la tabla CERTIFICADO del sustituto de SQL Server
@@ -146,6 +153,18 @@ Public Class FirmaDigitalBDTests
             Assert.Equal(File.ReadAllBytes(certArchivo), ProcesosArchivos.GetCertFromDB(cn, 73, 1))
             Assert.Equal("prueba123", ProcesosArchivos.GetPassFromDB(cn, 73, 1))
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub GuardarCertificado_DeOtraEmpresa_NoPisaElDeLaPrimera()
+        GuardarCertificadoDePrueba(902, 75)
+        Using respuestas As New Dialogos(Sub(ventana) ResponderDialogo(ventana, "clave")), cn As New SqlConnection(bd.Conexion)
+            cn.Open()
+            ProcesosArchivos.GuardarCertificado(cn, 75, 2, "prueba123")
+        End Using
+
+        Assert.Equal(1, CInt(bd.Valor("SELECT COUNT(*) FROM CERTIFICADO WHERE CODCOBRADOR = 75 AND CODEMPRESA = 1")))
+        Assert.Equal(1, CInt(bd.Valor("SELECT COUNT(*) FROM CERTIFICADO WHERE CODCOBRADOR = 75 AND CODEMPRESA = 2")))
     End Sub
 
     Private Sub ResponderDialogo(ventana As Form, contrasenia As String)
