@@ -45,29 +45,31 @@ namespace MiFacturaServices
         public void InsertarKuDE(string Kude, string XmlFirmado, string ID,string ok, long codigo, short codtipomov)
         {
             ABD d = new ABD();
-            cnn = d.Abrir();
-            sql = " UPDATE " + sv.tablamov(codtipomov) + "  SET KUDE = @kude, XML_FIRMADO = @xmlFirmado, " + Environment.NewLine +
-                " ID_ELECTRONICA = @idElectronica, MIFACTURA_OK = @ok" +
-                " WHERE " + sv.campoCodmov(codtipomov) + " =" + codigo.ToString();
-            myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "InsertarKuDE");
-            try
+            using (cnn = d.Abrir())
             {
-                cmd = new SqlCommand(sql, cnn);
-                cmd.Transaction = myTrans;
-                cmd.Parameters.AddWithValue("@kude", ValorLiteral(Kude));
-                cmd.Parameters.AddWithValue("@xmlFirmado", ValorLiteral(XmlFirmado));
-                cmd.Parameters.AddWithValue("@idElectronica", ValorLiteral(ID));
-                cmd.Parameters.AddWithValue("@ok", ValorLiteral(ok));
-                cmd.ExecuteNonQuery();
-                myTrans.Commit();
-            }
-            catch (Exception ex)
-            {
-                if (myTrans != null)
+                sql = " UPDATE " + sv.tablamov(codtipomov) + "  SET KUDE = @kude, XML_FIRMADO = @xmlFirmado, " + Environment.NewLine +
+                    " ID_ELECTRONICA = @idElectronica, MIFACTURA_OK = @ok" +
+                    " WHERE " + sv.campoCodmov(codtipomov) + " =" + codigo.ToString();
+                myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "InsertarKuDE");
+                try
                 {
-                    myTrans.Rollback("InsertarKuDE");
+                    cmd = new SqlCommand(sql, cnn);
+                    cmd.Transaction = myTrans;
+                    cmd.Parameters.AddWithValue("@kude", ValorLiteral(Kude));
+                    cmd.Parameters.AddWithValue("@xmlFirmado", ValorLiteral(XmlFirmado));
+                    cmd.Parameters.AddWithValue("@idElectronica", ValorLiteral(ID));
+                    cmd.Parameters.AddWithValue("@ok", ValorLiteral(ok));
+                    cmd.ExecuteNonQuery();
+                    myTrans.Commit();
                 }
-                InsertarLog(ex.ToString() + Environment.NewLine + sql, codigo, codtipomov);
+                catch (Exception ex)
+                {
+                    if (myTrans != null)
+                    {
+                        myTrans.Rollback("InsertarKuDE");
+                    }
+                    InsertarLog(ex.ToString() + Environment.NewLine + sql, codigo, codtipomov);
+                }
             }
         }
         private static object ValorLiteral(string valor)
@@ -100,6 +102,10 @@ namespace MiFacturaServices
             {
 
             }
+            finally
+            {
+                cnn.Close();
+            }
         }
         public void InsertarLogRuc(string descripcion, long codtipomov, string ruc)
         {
@@ -107,16 +113,21 @@ namespace MiFacturaServices
             cnn = d.Abrir();
             descripcion = descripcion.Replace("'", "\"");
             sql = "INSERT INTO LOG_FAC_ELECTRONICA(DESCRIPCION, CODTIPOMOV, CODIGO, FECGRA)" +
-                "VALUES(@descripcion, " + codtipomov.ToString() + " ," + ruc + ", GETDATE()) ";
+                "VALUES(@descripcion, " + codtipomov.ToString() + " ,@ruc, GETDATE()) ";
             try
             {
                 cmd = new SqlCommand(sql, cnn);
                 cmd.Parameters.AddWithValue("@descripcion", descripcion);
+                cmd.Parameters.AddWithValue("@ruc", ruc.Split('-')[0]);
                 cmd.ExecuteNonQuery();
             }
             catch (Exception ex)
             {
 
+            }
+            finally
+            {
+                cnn.Close();
             }
         }
         /// <summary>
@@ -239,13 +250,12 @@ namespace MiFacturaServices
             // 1. Instance the the class
 
             GraphicsRenderer render = new GraphicsRenderer(new FixedModuleSize(250, QuietZoneModules.Two), System.Drawing.Brushes.Black, System.Drawing.Brushes.White);
-            // 2. Declare a FileStream
-            using (FileStream fileStream = new FileStream("qrcode.png", FileMode.Create))
-            {
-                render.WriteToStream(barcode.Matrix, ImageFormat.Png, fileStream);
-            }
+            // 2. Declare a MemoryStream, left open: the image reads from it while it lives
+            MemoryStream memoryStream = new MemoryStream();
+            render.WriteToStream(barcode.Matrix, ImageFormat.Png, memoryStream);
+            memoryStream.Position = 0;
             //Cargar imagen QR
-            return Image.FromFile("qrcode.png");
+            return Image.FromStream(memoryStream);
         }
 
         /// <summary>
@@ -275,7 +285,7 @@ namespace MiFacturaServices
             var DrawingImage = render.GetGraphic(2);
 
             SaveDrawingToFile(DrawingImage.Drawing, "qr.Png", 1);
-            return  Image.FromFile("qr.Png");
+            return  Image.FromStream(new MemoryStream(File.ReadAllBytes("qr.Png")));
         }
         /// <summary>
         /// Obtiene la imagen del QR para la Factura Electronica

@@ -30,7 +30,7 @@ namespace MiFacturaServices
             Addlog("-----Metodo Anular / CodMovimiento = " + codigo + "-----");
             Addlog("--Armando cuerpo de consulta");
 
-            string body = " <soapenv:Envelope xmlns:soapenv=\"http://schemas.xmlsoap.org/soap/envelope/\" > <soapenv:Header/>     <soapenv:Body>         <anularRequest xmlns=\"http://ws.efactura.isaltda.py/\">                     <cdc>" + cdc + "</cdc>                     <motivo>" + motivo + "</motivo>         </anularRequest>     </soapenv:Body> </soapenv:Envelope>";
+            string body = " <soapenv:Envelope xmlns:soapenv=\"http://schemas.xmlsoap.org/soap/envelope/\" > <soapenv:Header/>     <soapenv:Body>         <anularRequest xmlns=\"http://ws.efactura.isaltda.py/\">                     <cdc>" + cdc + "</cdc>                     <motivo>" + System.Security.SecurityElement.Escape(motivo) + "</motivo>         </anularRequest>     </soapenv:Body> </soapenv:Envelope>";
             Addlog("+Armado");
 
             Addlog("+Armado");
@@ -200,7 +200,7 @@ namespace MiFacturaServices
                     {
                         Addlog("-Respuesta Inválida");
                         funcion.InsertarLog(response.Content, codigo , codtipomov);
-                    
+                        return false;
                     }
                     string cdc = mineNex.ExtraerCDC(XmlFirmado.Trim());
                     Addlog("--Insertando KuDe, CDC, ID y XmlFirmado en la cabecera");

@@ -1,4 +1,9 @@
 using System;
+using System.Linq;
+using System.Net;
+using System.Net.NetworkInformation;
+using System.Text;
+using System.Threading.Tasks;
 using Xunit;
 
 namespace MiFacturaServices.Tests
@@ -38,6 +43,30 @@ namespace MiFacturaServices.Tests
         }
 
         [Fact]
+        public void InsertarLogRuc_RucConDigitoVerificador_GuardaElRuc()
+        {
+            new Funcion().InsertarLogRuc("RUC sin respuesta", 99, "80000001-3");
+            Assert.Equal("RUC sin respuesta", Log(80000001, 99));
+        }
+
+        /// <summary>Connections of this process still open to the SQL stand-in.</summary>
+        private int Conexiones() => IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpConnections()
+            .Count(c => c.RemoteEndPoint.Port == bd.Puerto && c.State == TcpState.Established);
+
+        [Fact]
+        public void InsertarKuDE_InsertarLog_InsertarLogRuc_CierranSuConexion()
+        {
+            bd.Ejecutar("INSERT INTO VENTAS (CODVENTA, CODEMPRESA) VALUES (504, 1)");
+            int antes = Conexiones();
+            var f = new Funcion();
+            f.InsertarKuDE("'S3VERQ=='", "'PHJERT4='", "'1001'", "'true'", 504, 2);
+            f.InsertarKuDE("'S3VERQ=='", "'PHJERT4='", "'1001'", "'true'", 504, 9);   // fails and logs
+            f.InsertarLog("Rechazo", 504, 2);
+            f.InsertarLogRuc("RUC sin respuesta", 99, "4000005");
+            Assert.Equal(antes, Conexiones());
+        }
+
+        [Fact]
         public void InsertarKuDE_GuardaLaRespuestaEnElDocumento()
         {
             bd.Ejecutar("INSERT INTO VENTAS (CODVENTA, CODEMPRESA) VALUES (501, 1)");
@@ -57,6 +86,36 @@ namespace MiFacturaServices.Tests
         {
             new Funcion().InsertarKuDE("'S3VERQ=='", "'PHJERT4='", "'1001'", "'true'", 502, 9);
             Assert.Contains("UPDATE", Log(502, 9));
+        }
+
+        [Fact]
+        public void ProcesarLotePorFactura_RespuestaSinXmlFirmado_DevuelveFalseYNoGuardaNada()
+        {
+            bd.Ejecutar("INSERT INTO VENTAS (CODVENTA, CODEMPRESA, XML_DATA) VALUES (503, 1, '<rDE/>')");
+            // A service that accepts the document but leaves out the signed XML.
+            string url = "http://127.0.0.1:" + Suplente.PuertoLibre() + "/";
+            var oyente = new HttpListener();
+            oyente.Prefixes.Add(url);
+            oyente.Start();
+            Task.Run(() =>
+            {
+                HttpListenerContext ctx = oyente.GetContext();
+                byte[] respuesta = Encoding.UTF8.GetBytes("<S:Envelope xmlns:S='http://schemas.xmlsoap.org/soap/envelope/'><S:Body>" +
+                    "<ns2:procesarLotePorFacturaResponse xmlns:ns2='http://ws.efactura.isaltda.py/'><ns2:ok>true</ns2:ok><ns2:id>1003</ns2:id>" +
+                    "</ns2:procesarLotePorFacturaResponse></S:Body></S:Envelope>");
+                ctx.Response.OutputStream.Write(respuesta, 0, respuesta.Length);
+                ctx.Response.Close();
+            });
+            try
+            {
+                Assert.False(new Ws(url).ProcesarLotePorFactura(503, "KudeFE", 1, 2, url).Result);
+            }
+            finally
+            {
+                oyente.Stop();
+            }
+            Assert.Contains("<ns2:id>1003</ns2:id>", Log(503, 2));
+            Assert.Equal(DBNull.Value, bd.Valor("SELECT MIFACTURA_OK FROM VENTAS WHERE CODVENTA = 503"));
         }
 
         [Fact]

@@ -117,6 +117,12 @@ namespace MiFacturaServices.Tests
         }
 
         [Fact]
+        public void Anular_MotivoConSignosDeMarcado_ElServicioLoCancela()
+        {
+            Assert.True(new Ws(servicio.Url).Anular(123, ServicioMiFactura.CdcConsulta, "Precio <10% & sin IVA>", 1, 2));
+        }
+
+        [Fact]
         public void TiempoEspera_EsElLimiteDeCadaPedido()
         {
             // A server that takes the connection and never answers.
