@@ -86,7 +86,7 @@ namespace EmailerMailKit
                 // client.
                 client.Authenticate(this._smtpClient.Credentials.GetCredential(this._smtpClient.Host, this._smtpClient.Port, (string) null).UserName, this._smtpClient.Credentials.GetCredential(this._smtpClient.Host, this._smtpClient.Port, (string) null).Password);
                 client.Send(message2);
-                client.DisconnectAsync(true);
+                client.Disconnect(true);
             }
         }
 
@@ -163,16 +163,18 @@ namespace EmailerMailKit
             }
             if (attachment.Length != 0)
             {
-                // One try covers the whole loop. The first file that fails to load stops the
-                // remaining files from being attached, and the message is still sent.
-                try
+                // Each file is attached on its own, so one that fails to load is logged by name
+                // and the rest are still attached.
+                foreach (string fileName in attachment)
                 {
-                    foreach (string fileName in attachment)
+                    try
+                    {
                         bodyBuilder1.Attachments.Add(fileName, new CancellationToken());
-                }
-                catch (Exception ex)
-                {
-                    log = log + "--Error al agregar atachment= " + ((object)cc)?.ToString() + ((object)ex)?.ToString() + "  \n";
+                    }
+                    catch (Exception ex)
+                    {
+                        log = log + "--Error al agregar atachment= " + fileName + " " + ((object)ex)?.ToString() + "  \n";
+                    }
                 }
             }
             message2.Body = bodyBuilder1.ToMessageBody();
@@ -192,7 +194,7 @@ namespace EmailerMailKit
                 client.Send(message2);
                 log = log + "--Correo Enviado \n";
                 log = log + "--Se procederá a desconectar del servidor \n";
-                client.DisconnectAsync(true);
+                client.Disconnect(true);
                 log = log + "--Desconectado Correctamente \n";
             }
         }
@@ -266,14 +268,16 @@ namespace EmailerMailKit
             }
             if (attachment.Length != 0)
             {
-                try
+                foreach (string fileName in attachment)
                 {
-                    foreach (string fileName in attachment)
+                    try
+                    {
                         builder.Attachments.Add(fileName, new CancellationToken());
-                }
-                catch (Exception ex)
-                {
-                    log.Register("--Error al agregar atachment= " + ((object)cc)?.ToString() + ((object)ex)?.ToString() + "  \n", 2);
+                    }
+                    catch (Exception ex)
+                    {
+                        log.Register("--Error al agregar atachment= " + fileName + " " + ((object)ex)?.ToString() + "  \n", 2);
+                    }
                 }
             }
             messageToSend.Body = builder.ToMessageBody();

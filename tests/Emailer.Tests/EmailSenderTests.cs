@@ -99,6 +99,24 @@ namespace Emailer.Tests
         }
 
         [Fact]
+        public void SendEmail_ConLog_AdjuntoFaltantePrimero_AdjuntaLosDemas()
+        {
+            string log = "";
+            srv.Emisor(srv.Puerto).SendEmail("cliente@prueba.com.py", "Factura 006", Html, new string[0], new string[0], new[] { faltante, factura }, ref log, Imagenes);
+            Recibido("Factura 006", new[] { "cliente@prueba.com.py" }, new string[0], new string[0]);
+            Assert.Contains("--Error al agregar atachment= " + faltante, log);
+        }
+
+        [Fact]
+        public async Task SendEmailAsync_AdjuntoFaltantePrimero_AdjuntaLosDemas()
+        {
+            var log = new Registro();
+            await srv.Emisor(srv.Puerto).SendEmailAsync("cliente@prueba.com.py", "Factura 007", Html, new string[0], new string[0], new[] { faltante, factura }, log, 30, Imagenes);
+            Recibido("Factura 007", new[] { "cliente@prueba.com.py" }, new string[0], new string[0]);
+            Assert.Contains(log.Lineas, l => l.Nivel == 2 && l.Texto.StartsWith("--Error al agregar atachment= " + faltante));
+        }
+
+        [Fact]
         public async Task SendEmailAsync_ConAcuse_AdjuntaLosQueExistenYPideAcuse()
         {
             var log = new Registro();
