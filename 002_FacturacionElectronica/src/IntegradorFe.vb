@@ -49,7 +49,7 @@ Public Class IntegradorFe
     Dim integradorActual As IntegradorFe
     Dim ConsultaFactura As New ReEnvio_ReConsulta(URL_FAC_CONSUL)
     ''' <summary>
-    ''' Keeps timed runs from overlapping. The manual send does not check or set it.
+    ''' Keeps runs from overlapping: a timed run and the manual send both check and set it.
     ''' </summary>
     Dim isProcessRunning As Boolean = False
     Dim veces As Integer = 0
@@ -615,15 +615,22 @@ Public Class IntegradorFe
         LOGENVIO.ScrollToCaret()
     End Sub
     ''' <summary>
-    ''' The batch runs on a pool thread and is not awaited, so the button is enabled again before
-    ''' the batch ends. This path does not set isProcessRunning, so a timed run in progress does not
-    ''' hold it back.
+    ''' The batch runs on a pool thread and is awaited, so the button is enabled again only when the
+    ''' batch ends. Like a timer tick, the click does nothing while isProcessRunning is set.
     ''' </summary>
-    Private Sub btn_enviar_Click(sender As Object, e As EventArgs) Handles btn_Enviar_pend_env.Click
+    Private Async Sub btn_enviar_Click(sender As Object, e As EventArgs) Handles btn_Enviar_pend_env.Click
+        If isProcessRunning Then Exit Sub
+        isProcessRunning = True
         Me.btn_Enviar_pend_env.Enabled = False
         Dim textoLogEnvio As String = "<- Iniciando Proceso de Envio ->"
         AgregarTextoLog(LOGENVIO, textoLogEnvio)
-        Dim enviar As Task = Task.Run(Sub() EnvioPendientesAsyncSeleccionados())
+        Dim enviar As Task = Task.Run(Function() EnvioPendientesAsyncSeleccionados())
+        Try
+            Await enviar
+        Catch ex As Exception
+        Finally
+            isProcessRunning = False
+        End Try
         Me.btn_Enviar_pend_env.Enabled = True
     End Sub
 
@@ -1056,9 +1063,9 @@ Public Class IntegradorFe
 
     ''' <summary>
     ''' Entry point for both the start button and the timer. isProcessRunning stops a tick from
-    ''' starting a second run while the previous one is still sending. The background task's Finally
-    ''' clears the flag. If loading the grid fails, the flag is cleared at once so the next tick can
-    ''' try again.
+    ''' starting a second run while the previous one, or a manual send, is still sending. The
+    ''' background task's Finally clears the flag. If loading the grid fails, the flag is cleared at
+    ''' once so the next tick can try again.
     ''' </summary>
     Public Sub ejecucion()
         ws = New MiFacturaServices.Ws(URL_FAC)

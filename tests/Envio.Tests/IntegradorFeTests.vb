@@ -181,6 +181,7 @@ Public Class IntegradorFeTests
                            New With {.Combo = "NotaCredito", .Tipo = "NotaCredito", .Tabla = "DEVOLUCION", .Clave = "CODDEVOLUCION", .Codigo = 1211},
                            New With {.Combo = "NotaRemision", .Tipo = "NotaRemision", .Tabla = "TRANFERENCIA", .Clave = "CODTRANSFERENCIA", .Codigo = 1311},
                            New With {.Combo = "Compras", .Tipo = "NotaCompra", .Tabla = "COMPRAS", .Clave = "CODCOMPRA", .Codigo = 1411}}
+                Esperar(Function() Ctl(Of Button)(f, "btn_Enviar_pend_env").Enabled) ' the previous send has ended
                 Tipo(f, d.Combo)
                 Marcar(f, d.Codigo)
                 Pulsar(f, "btn_Enviar_pend_env")
@@ -216,6 +217,7 @@ Public Class IntegradorFeTests
             ' The answer was lost here: the service has it (APROBADO), the database does not.
             bd.Ejecutar("UPDATE DEVOLUCION SET MIFACTURA_OK = NULL, CDC = NULL, KUDE = NULL, XML_FIRMADO = NULL, ID_ELECTRONICA = NULL WHERE CODDEVOLUCION = 1221")
             Pulsar(f, "btnlimpiarenvio")
+            Esperar(Function() Ctl(Of Button)(f, "btn_Enviar_pend_env").Enabled) ' the first send has ended
             Pulsar(f, "btn_refresh_pend")
             Marcar(f, 1221)
             Pulsar(f, "btn_Enviar_pend_env")
@@ -269,6 +271,7 @@ Public Class IntegradorFeTests
             bd.Ejecutar("UPDATE VENTAS SET MIFACTURA_OK = NULL WHERE CODVENTA = 1141")
             Pulsar(f, "btnlimpiarenvio")
             Pulsar(f, "btn_refresh_pend")
+            Esperar(Function() Ctl(Of Button)(f, "btn_Enviar_pend_env").Enabled) ' the first send has ended
             ' One batch: 1141 is already approved by the service, 1142 cannot be sent.
             Marcar(f, 1141)
             Marcar(f, 1142)
@@ -283,6 +286,38 @@ Public Class IntegradorFeTests
         Finally
             f.Close()
             bd.Ejecutar("DELETE FROM VENTAS WHERE CODVENTA = 1140")
+        End Try
+    End Sub
+
+    <Fact>
+    Sub UnEnvioNoEmpiezaMientrasOtroManda()
+        Factura(1151)
+        Factura(1152)
+        Dim f As IntegradorFe = Abrir()
+        Dim avisos As New Dialogos(Sub(caja) caja.DialogResult = DialogResult.Yes)
+        Dim boton As Button = Ctl(Of Button)(f, "btn_Enviar_pend_env")
+        Try
+            ' Two clicks in a row, then a click while the timed run sends.
+            Marcar(f, 1151)
+            boton.PerformClick()
+            boton.PerformClick()
+            Esperar(Function() Enviado("VENTAS", "CODVENTA", 1151) AndAlso boton.Enabled)
+            Pulsar(f, "btniniciarprocesos")
+            Marcar(f, 1152)
+            boton.PerformClick()
+            Esperar(Function() Enviado("VENTAS", "CODVENTA", 1152))
+            Pulsar(f, "btndetenerprocesos")
+            Esperar(Function() boton.Enabled)
+            Dim hasta As Date = Now.AddSeconds(2)
+            Do While Now < hasta
+                Application.DoEvents()
+                Thread.Sleep(50)
+            Loop
+            Assert.Single(Text.RegularExpressions.Regex.Matches(Log(f), "EnvioDE: Factura - 1151\n"))
+            Assert.Single(Text.RegularExpressions.Regex.Matches(Log(f), "EnvioDE: Factura - 1152\n"))
+        Finally
+            f.Close()
+            avisos.Dispose()
         End Try
     End Sub
 
