@@ -141,7 +141,7 @@ Public Class ConfiguracfionKude
     ''' <summary>
     ''' Saves the four template names into ApiSettings in appsettings.json. Only keys already
     ''' present are overwritten, so a key missing from the file is never created and that name is
-    ''' not saved. Returns False if the file is absent or any step throws.
+    ''' not saved. If the file is absent or any step throws, the user is told and it returns False.
     ''' </summary>
     Public Function modificarKude(ByVal KudeFE As String, ByVal KudeNCE As String, ByVal KudeREM As String, ByVal KudeAFE As String) As Boolean
         Try
@@ -155,6 +155,7 @@ Public Class ConfiguracfionKude
 
             ' Verificar si el archivo existe
             If Not IO.File.Exists(rutaArchivoJson) Then
+                MsgBox("El archivo appsettings.json no se encuentra.", vbCritical, "Error")
                 Return False
             End If
 
@@ -193,6 +194,7 @@ Public Class ConfiguracfionKude
 
             Return True
         Catch ex As Exception
+            MsgBox("Error al guardar los valores en el archivo JSON: " & ex.Message, vbCritical, "Error")
             Return False
         End Try
     End Function

@@ -119,9 +119,9 @@ Public Class TiempoEspera
     End Sub
 
     ''' <summary>
-    ''' Returns False if the file is missing or if reading, parsing or writing throws. Only keys
-    ''' already present under ApiSettings are replaced, and they are stored as JSON strings, not
-    ''' numbers.
+    ''' If the file is missing or reading, parsing or writing throws, the user is told and it
+    ''' returns False. Only keys already present under ApiSettings are replaced, and they are
+    ''' stored as JSON strings, not numbers.
     ''' </summary>
     Public Function modificartiempoespera(periodo As String, TiempoPorFactura As String) As Boolean
         Try
@@ -132,7 +132,7 @@ Public Class TiempoEspera
             Dim rutaArchivoJson As String = System.IO.Path.Combine(directorioEjecutable, "appsettings.json")
 
             If Not IO.File.Exists(rutaArchivoJson) Then
-
+                MsgBox("El archivo appsettings.json no se encuentra.", MsgBoxStyle.Critical, "Error")
                 Return False
             End If
             Dim jsonContent = File.ReadAllText(rutaArchivoJson)
@@ -155,7 +155,7 @@ Public Class TiempoEspera
             File.WriteAllText(rutaArchivoJson, jsonObject.ToString())
             Return True
         Catch ex As Exception
-
+            MsgBox("Error al guardar los valores en el archivo JSON: " & ex.Message, MsgBoxStyle.Critical, "Error")
             Return False
         End Try
     End Function

@@ -54,6 +54,22 @@ Public Class AjustesTests
     End Sub
 
     <Fact>
+    Sub TiempoEsperaAvisaCuandoNoPuedeGuardar()
+        Dim f As New TiempoEspera
+        f.Show()
+        Using cajas As New Dialogos
+            IO.File.WriteAllText(ArchivoAjustes, "{ ""ApiSettings"": ")
+            f.btn_Grabar.PerformClick()
+            IO.File.Delete(ArchivoAjustes)
+            f.btn_Grabar.PerformClick()
+            Assert.Equal(2, cajas.Vistos.Count)
+            Assert.StartsWith("Error: Error al guardar los valores en el archivo JSON: ", cajas.Vistos(0))
+            Assert.Equal("Error: El archivo appsettings.json no se encuentra.", cajas.Vistos(1))
+        End Using
+        f.Close()
+    End Sub
+
+    <Fact>
     Sub TiempoEsperaSoloAceptaDigitos()
         Dim f As New TiempoEspera
         f.Show()
@@ -90,5 +106,17 @@ Public Class AjustesTests
         otra.Show()
         Assert.Equal("RemisionA4", otra.TxtKudeREM.Text)
         otra.Close()
+    End Sub
+
+    <Fact>
+    Sub ConfiguracionKudeAvisaCuandoNoPuedeGuardar()
+        Dim f As New ConfiguracfionKude
+        f.Show()
+        IO.File.WriteAllText(ArchivoAjustes, "{ ""ApiSettings"": ")
+        Using cajas As New Dialogos
+            f.btn_Grabar.PerformClick()
+            Assert.StartsWith("Error: Error al guardar los valores en el archivo JSON: ", Assert.Single(cajas.Vistos))
+        End Using
+        f.Close()
     End Sub
 End Class
