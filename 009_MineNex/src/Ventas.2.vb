@@ -117,15 +117,15 @@ Partial Public Class Ventas
                     "@TIMBRADO VARCHAR(25), " & vbCrLf & _
                     "@CODIGO AS NUMERIC(18), " & vbCrLf & _
                     "@NUMSUCURSAL AS CHAR(3) " & vbCrLf & _
-                    "SET @CODIGO = (SELECT ISNULL(MAX(CODVENTA), 0) + 1 FROM VENTAS) " & vbCrLf & _
+                    "SET @CODIGO = (SELECT ISNULL(MAX(CODVENTA), 0) + 1 FROM VENTAS WITH (UPDLOCK, HOLDLOCK)) " & vbCrLf & _
                     "SET @NUMSUCURSAL = " & Parametro(numsucursal) & vbCrLf & _
                     "SET @TIMBRADO = (SELECT NROTIMBRADO FROM DETPC WHERE CODCOMPROBANTE = " & codComprobante & " AND CODSUCURSAL= " & codSucursal & " AND IP = " & Parametro(codigo_ip) & ") " & vbCrLf & _
                     "SET @CONDICION = 10 " & vbCrLf & _
-                    "SET @NUMORDEN = (SELECT ISNULL(D.ULTIMO + 1,1) AS ULTIMO FROM DETPC D " & vbCrLf & _
+                    "SET @NUMORDEN = ISNULL((SELECT ISNULL(D.ULTIMO + 1,1) AS ULTIMO FROM DETPC D " & vbCrLf & _
                     "WHERE D.CODEMPRESA = " & codEmpresa & " " & vbCrLf & _
                     "AND D.CODSUCURSAL = " & codSucursalPertenece & " " & vbCrLf & _
                     "AND D.IP = " & Parametro(codigo_ip) & " " & vbCrLf & _
-                    "AND D.CODCOMPROBANTE = " & codComprobante & ") " & vbCrLf & _
+                    "AND D.CODCOMPROBANTE = " & codComprobante & "), 1) " & vbCrLf & _
                     "WHILE @CONDICION = 10 " & vbCrLf & _
                     "	BEGIN " & vbCrLf & _
                     "       SET @NUMEROCOMPROBANTE1 = " & Parametro(CodSucursalTimbrado) & " + " & Parametro(PuntoExpedicion) & " + REPLICATE('0', " & cantCero & " - LEN(@NUMORDEN)) + RTRIM(@NUMORDEN) " & vbCrLf & _

@@ -137,10 +137,11 @@ Partial Public Class Ventas
 
 
             sql = ""
-            ' This batch reserves both keys in one round trip. CODVENTA is MAX+1 over VENTAS. The
-            ' order number starts at DETPC.ULTIMO+1, or 1 when no row matches. The loop then moves
-            ' past any number already used by this branch and voucher type in the sale's month and
-            ' year.
+            ' This batch reserves both keys in one round trip. CODVENTA is MAX+1 over VENTAS, read
+            ' under a lock kept until the commit, so a terminal saving at the same time waits and
+            ' takes the next one. The order number starts at DETPC.ULTIMO+1, or 1 when no row
+            ' matches. The loop then moves past any number already used by this branch and voucher
+            ' type in the sale's month and year.
             sql = "DECLARE @EXISTE NUMERIC(18), " & vbCrLf & _
                         "@CONDICION INTEGER, " & vbCrLf & _
                         "@NUMEROCOMPROBANTE VARCHAR(20), " & vbCrLf & _
@@ -149,15 +150,15 @@ Partial Public Class Ventas
                         "@TIMBRADO VARCHAR(25), " & vbCrLf & _
                         "@CODIGO AS NUMERIC(18), " & vbCrLf & _
                         "@NUMSUCURSAL AS CHAR(3) " & vbCrLf & _
-                        "SET @CODIGO = (SELECT ISNULL(MAX(CODVENTA), 0) + 1 FROM VENTAS) " & vbCrLf & _
+                        "SET @CODIGO = (SELECT ISNULL(MAX(CODVENTA), 0) + 1 FROM VENTAS WITH (UPDLOCK, HOLDLOCK)) " & vbCrLf & _
                         "SET @NUMSUCURSAL = @P_NUMSUCURSAL" & vbCrLf & _
                         "SET @TIMBRADO = (SELECT NROTIMBRADO FROM DETPC WHERE CODCOMPROBANTE = " & codComprobante & " AND CODSUCURSAL= " & codSucursal & " AND IP = @P_IP) " & vbCrLf & _
                         "SET @CONDICION = 10 " & vbCrLf & _
-                        "SET @NUMORDEN = (SELECT ISNULL(D.ULTIMO + 1,1) AS ULTIMO FROM DETPC D " & vbCrLf & _
+                        "SET @NUMORDEN = ISNULL((SELECT ISNULL(D.ULTIMO + 1,1) AS ULTIMO FROM DETPC D " & vbCrLf & _
                         "WHERE D.CODEMPRESA = " & codEmpresa & " " & vbCrLf & _
                         "AND D.CODSUCURSAL = " & codSucursalPertenece & " " & vbCrLf & _
                         "AND D.IP = @P_IP " & vbCrLf & _
-                        "AND D.CODCOMPROBANTE = " & codComprobante & ") " & vbCrLf & _
+                        "AND D.CODCOMPROBANTE = " & codComprobante & "), 1) " & vbCrLf & _
                         "WHILE @CONDICION = 10 " & vbCrLf & _
                         "	BEGIN " & vbCrLf & _
                         "       SET @NUMEROCOMPROBANTE1 = @P_SUCTIMBRADO + @P_PUNTOEXP + REPLICATE('0', " & cantCero & " - LEN(@NUMORDEN)) + RTRIM(@NUMORDEN) " & vbCrLf & _

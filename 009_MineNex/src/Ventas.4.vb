@@ -61,16 +61,13 @@ Partial Public Class Ventas
 
                 'SUMARIZO EL STOCK
 
-                If funcion.Validar_Tabla("ACTUALIZARSTOCK", "PRODUCTOS", "CODPRODUCTO", detalles.Rows(j).Item("CodProducto"), codempresa) = 1 Then
-
-                    ' The ACTUALIZARSTOCK check just above runs while j is still 0, so the first
-                    ' detail row's product decides for every row, and detalles needs at least one
-                    ' row.
-                    sql = ""
-                    cmd.Parameters.Clear()
-                    ' All rows become one batch of UPDATE statements in a single round trip. The j
-                    ' suffix keeps parameter names unique, e.g. @cantidad0 and @cantidad1.
-                    For j = 0 To detalles.Rows.Count - 1
+                sql = ""
+                cmd.Parameters.Clear()
+                ' All rows whose product has ACTUALIZARSTOCK = 1 become one batch of UPDATE
+                ' statements in a single round trip. The j suffix keeps parameter names unique,
+                ' e.g. @cantidad0 and @cantidad1.
+                For j = 0 To detalles.Rows.Count - 1
+                    If funcion.Validar_Tabla("ACTUALIZARSTOCK", "PRODUCTOS", "CODPRODUCTO", detalles.Rows(j).Item("CodProducto"), codempresa) = 1 Then
                         cant_stock = detalles.Rows(j).Item("cantidad")
                         ' Turns a quantity like "1.234,5" into "1234.5" by dropping thousands dots
                         ' and making the comma a decimal point, then parses it with the invariant
@@ -81,11 +78,10 @@ Partial Public Class Ventas
                                     " " & vbCrLf
                         cmd.Parameters.AddWithValue("@cantidad" & j, Decimal.Parse(cant_stock, CultureInfo.InvariantCulture))
                         cmd.Parameters.AddWithValue("@codproducto" & j, detalles.Rows(j).Item("Codproducto"))
-                    Next
-                    cmd.CommandText = sql : cmd.ExecuteNonQuery()
-                    cmd.Parameters.Clear()
-
-                End If
+                    End If
+                Next
+                If sql <> "" Then cmd.CommandText = sql : cmd.ExecuteNonQuery()
+                cmd.Parameters.Clear()
 
                 'SI TIENE ENVASE DEVOLVER A  STOCK
                 sql = ""
@@ -216,13 +212,11 @@ Partial Public Class Ventas
 
                 'SUMARIZO EL STOCK
 
-                If funcion.Validar_Tabla("ACTUALIZARSTOCK", "PRODUCTOS", "CODPRODUCTO", detalles.Rows(j).Item("CodProducto"), codempresa) = 1 Then
-
-                    ' detalles.Rows(j) in the check above is row 0, so the first product's
-                    ' ACTUALIZARSTOCK flag applies to all rows.
-                    sql = ""
-                    cmd.Parameters.Clear()
-                    For j = 0 To detalles.Rows.Count - 1
+                ' Only rows whose product has ACTUALIZARSTOCK = 1 get their quantity back.
+                sql = ""
+                cmd.Parameters.Clear()
+                For j = 0 To detalles.Rows.Count - 1
+                    If funcion.Validar_Tabla("ACTUALIZARSTOCK", "PRODUCTOS", "CODPRODUCTO", detalles.Rows(j).Item("CodProducto"), codempresa) = 1 Then
                         cant_stock = detalles.Rows(j).Item("cantidad")
                         cant_stock = cant_stock.Replace(".", "") : cant_stock = cant_stock.Replace(",", ".")
                         sql = sql & " UPDATE PRODUCTOSUCURSAL SET CANTIDAD = CANTIDAD + @cantidad" & j & _
@@ -230,11 +224,10 @@ Partial Public Class Ventas
                                     " " & vbCrLf
                         cmd.Parameters.AddWithValue("@cantidad" & j, Decimal.Parse(cant_stock, CultureInfo.InvariantCulture))
                         cmd.Parameters.AddWithValue("@codproducto" & j, detalles.Rows(j).Item("Codproducto"))
-                    Next
-                    cmd.CommandText = sql : cmd.ExecuteNonQuery()
-                    cmd.Parameters.Clear()
-
-                End If
+                    End If
+                Next
+                If sql <> "" Then cmd.CommandText = sql : cmd.ExecuteNonQuery()
+                cmd.Parameters.Clear()
 
                 'SI TIENE ENVASE DEVOLVER A  STOCK
                 sql = ""
@@ -396,18 +389,20 @@ Partial Public Class Ventas
             sql = ""
             cmd.Parameters.Clear()
             ' Product stock is returned to codigo_sucursal whatever the sale's estado, batched as
-            ' in Eliminar.
+            ' in Eliminar: only rows whose product has ACTUALIZARSTOCK = 1.
             For j = 0 To detalles.Rows.Count - 1
 
-                cant_stock = detalles.Rows(j).Item("cantidad")
-                cant_stock = cant_stock.Replace(".", "") : cant_stock = cant_stock.Replace(",", ".")
-                sql = sql & " UPDATE PRODUCTOSUCURSAL SET CANTIDAD = CANTIDAD + @cantidad" & j & _
-                            " WHERE CODSUCURSAL = " & codigo_sucursal & " AND CODPRODUCTO = @codproducto" & j & _
-                            " " & vbCrLf
-                cmd.Parameters.AddWithValue("@cantidad" & j, Decimal.Parse(cant_stock, CultureInfo.InvariantCulture))
-                cmd.Parameters.AddWithValue("@codproducto" & j, detalles.Rows(j).Item("Codproducto"))
+                If funcion.Validar_Tabla("ACTUALIZARSTOCK", "PRODUCTOS", "CODPRODUCTO", detalles.Rows(j).Item("CodProducto"), codempresa) = 1 Then
+                    cant_stock = detalles.Rows(j).Item("cantidad")
+                    cant_stock = cant_stock.Replace(".", "") : cant_stock = cant_stock.Replace(",", ".")
+                    sql = sql & " UPDATE PRODUCTOSUCURSAL SET CANTIDAD = CANTIDAD + @cantidad" & j & _
+                                " WHERE CODSUCURSAL = " & codigo_sucursal & " AND CODPRODUCTO = @codproducto" & j & _
+                                " " & vbCrLf
+                    cmd.Parameters.AddWithValue("@cantidad" & j, Decimal.Parse(cant_stock, CultureInfo.InvariantCulture))
+                    cmd.Parameters.AddWithValue("@codproducto" & j, detalles.Rows(j).Item("Codproducto"))
+                End If
             Next
-            cmd.CommandText = sql : cmd.ExecuteNonQuery()
+            If sql <> "" Then cmd.CommandText = sql : cmd.ExecuteNonQuery()
             cmd.Parameters.Clear()
 
             'SI TIENE ENVASE DEVOLVER A  STOCK

@@ -472,7 +472,9 @@ Partial Public Class Ventas
         Try
 
             ' Each listed document type runs its own XML-saving procedure inside a transaction.
-            ' True is returned only after the commit.
+            ' True is returned only after the commit; a type with no procedure runs nothing and
+            ' returns False.
+            sql = ""
             Select Case comprobante
                 Case 1
                     sql = " EXEC dbo.SP_FACTURA_GUARDA_XML " & codigo & " "

@@ -192,6 +192,18 @@ Public Class VentasTests
     End Sub
 
     <Fact>
+    Public Sub Insertar_SinContadorDelTerminalNumeraDesdeUno()
+        Datos(1500)
+        ' No counter row for this terminal: its numbers start at 1.
+        bd.Ejecutar("DELETE FROM DETPC WHERE IP = 'IP1500'")
+        Dim cod As Long
+        Assert.Empty(Avisos(Sub() cod = Vender(New Ventas, 1500, comprobante:=3)))
+        Assert.Equal("0010150000001", bd.Valor("SELECT NUMVENTA FROM VENTAS WHERE CODVENTA = " & cod))
+        Assert.Empty(Avisos(Sub() cod = Vender(New Ventas, 1500, comprobante:=3, deposito:="1")))
+        Assert.Equal("0010150000002", bd.Valor("SELECT NUMVENTA FROM VENTAS WHERE CODVENTA = " & cod))
+    End Sub
+
+    <Fact>
     Public Sub Insertar_ErrorAMitadDeshaceTodoYDevuelveCero()
         Datos(300)
         ' The cheque names payment line 9, which does not exist: it fails after header, lines and stock.
@@ -216,8 +228,8 @@ Public Class VentasTests
         Dim v As New Ventas
         Dim cod = Vender(v, 400)
         Dim ing = Ingreso(cod)
-        ' A failure (no lines given) rolls back the cash rows it had already deleted.
-        Assert.False(v.Eliminar(cod, 1, Tabla("CodProducto,Cantidad"), v.DsRecorrerCuotas(cod), 1, 1, "1", "1", "", 1, 1, "", "", 400, 0))
+        ' A failure (a quantity that is not a number) rolls back the cash rows it had already deleted.
+        Assert.False(v.Eliminar(cod, 1, Tabla("CodProducto,Cantidad", {401, "x"}), v.DsRecorrerCuotas(cod), 1, 1, "1", "1", "", 1, 1, "", "", 400, 0))
         Assert.Equal(9, FilasCaja(ing))
 
         v.DsRecorrerEnvase(cod)
@@ -254,8 +266,28 @@ Public Class VentasTests
     End Sub
 
     <Fact>
+    Public Sub Eliminar_DevuelveStockSoloALosProductosQueLoControlan_SinLineasBorraIgual()
+        Datos(1400)
+        ' k+2 has no stock control but has a stock row, which no delete may move.
+        bd.Ejecutar("INSERT INTO PRODUCTOSUCURSAL (CODPRODUCTO, CODSUCURSAL, CANTIDAD, STOCKINICIAL) VALUES (1402, 1, 10, 10)")
+        Dim v As New Ventas
+        Dim cod = Vender(v, 1400)
+        Assert.True(v.Eliminar(cod, 1, v.DsRecorrerDetalle(cod), v.DsRecorrerCuotas(cod), 1, 1, "1", "1", "", 1, 1, "", "", 1400, 0))
+        Assert.Equal(10D, Stock(1402))
+        ' An untracked first line does not keep the tracked ones from getting their stock back.
+        cod = Vender(v, 1400)
+        Assert.True(v.EliminarConDep(1, cod, 1, Tabla("CodProducto,Cantidad", {1402, "1,5"}, {1401, "2"}), v.DsRecorrerCuotas(cod), 1, 1, "1", "1", "", 1, 1, "", "", 1400, 0))
+        Assert.Equal(10D, Stock(1401))
+        ' With no lines given the sale is still deleted.
+        cod = Vender(v, 1400)
+        Assert.True(v.Eliminar(cod, 1, Tabla("CodProducto,Cantidad"), v.DsRecorrerCuotas(cod), 1, 1, "1", "1", "", 1, 1, "", "", 1400, 0))
+        Assert.Equal(0, Filas("VENTAS", "CODVENTA = " & cod))
+    End Sub
+
+    <Fact>
     Public Sub Anular_MarcaLaVentaQuitaCajaYCuotasYDevuelveStockYEnvases()
         Datos(600)
+        bd.Ejecutar("INSERT INTO PRODUCTOSUCURSAL (CODPRODUCTO, CODSUCURSAL, CANTIDAD, STOCKINICIAL) VALUES (602, 1, 10, 10)")
         Dim v As New Ventas
         Dim cod = Vender(v, 600)
         Dim ing = Ingreso(cod)
@@ -268,6 +300,7 @@ Public Class VentasTests
         ' Lines go back (8 + 2), and the 3 containers back to their product k+1.
         Assert.Equal(13D, Stock(601))
         Assert.Equal(0D, Stock(603))
+        Assert.Equal(10D, Stock(602))
         Assert.Equal(0D, N("SELECT CANTIDAD FROM ENVASECLIENTE WHERE CODCLIENTE = 600"))
     End Sub
 
@@ -454,7 +487,7 @@ Public Class VentasTests
         bd.Ejecutar("UPDATE VENTAS SET XML_DATA = NULL WHERE CODVENTA = " & cod)
         Assert.True(v.RegenerarXML(cod, 1, 1))
         Assert.Contains(cdc.Substring(0, 2), CStr(bd.Valor("SELECT XML_DATA FROM VENTAS WHERE CODVENTA = " & cod)))
-        Assert.False(New Ventas().RegenerarXML(cod, 1, 2))
+        Assert.False(v.RegenerarXML(cod, 1, 2))
     End Sub
 
     <Fact>
