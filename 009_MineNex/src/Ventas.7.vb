@@ -1,6 +1,11 @@
 Imports System.IO
 Partial Public Class Ventas
     ''' <summary>
+    ''' The default printer to put back, kept while a print's restore timer is still pending.
+    ''' </summary>
+    Private Shared impresoraOriginal As String
+
+    ''' <summary>
     ''' Returns "" after printing or after an error already shown to the user, "ERROR" when the
     ''' printer is invalid, and a message when no document is stored. With cantidad at its default
     ''' of 0, nothing prints.
@@ -22,8 +27,9 @@ Partial Public Class Ventas
         Dim kude As String
         print = New System.Drawing.Printing.PrinterSettings()
         ' A new PrinterSettings holds the current default printer, kept here so every exit path
-        ' can restore it.
-        NombreImpresora = print.PrinterName
+        ' can restore it. While an earlier print's restore is pending, the current default is
+        ' that print's target, so the default that print kept is taken instead.
+        NombreImpresora = If(impresoraOriginal, print.PrinterName)
         print = Nothing
         Threading.Thread.Sleep(50)
         Try
@@ -35,11 +41,12 @@ Partial Public Class Ventas
                 If Not Directory.Exists(Path) Then
                     Directory.CreateDirectory(Path)
                 End If
-                ' The name is unique to the second, and every copy reuses this one file.
+                ' The name is unique to the second. It is written for the first copy only and every
+                ' copy prints it, since the viewer started for a copy still holds it open.
                 Dim file As String = Path + "\Temp_" + Now.ToShortDateString.Replace("/", "") + "_" + CStr(Now.Hour) + CStr(Now.Minute) + CStr(Now.Second) + ".pdf"
                 For Continuar = 1 To cantidad
                     Dim bytes As Byte() = Convert.FromBase64String(kude)
-                    IO.File.WriteAllBytes(file, Convert.FromBase64String(kude))
+                    If Continuar = 1 Then IO.File.WriteAllBytes(file, Convert.FromBase64String(kude))
                     ' The "Print" verb sends to the default printer, so the target is made the
                     ' default first.
                     Shell(String.Format("rundll32 printui.dll,PrintUIEntry /y /n ""{0}""", Replace(Impresora, """", "")), AppWinStyle.Hide)
@@ -74,6 +81,7 @@ Partial Public Class Ventas
                 oTimer.Interval = (15000)
                 AddHandler oTimer.Tick, Sub()
                                             Shell(String.Format("rundll32 printui.dll,PrintUIEntry /y /n ""{0}""", Replace(NombreImpresora, """", "")), AppWinStyle.Hide)
+                                            impresoraOriginal = Nothing
                                             Try
                                                 Dim files As String() = Directory.GetFiles(Path)
                                                 For Each archivo As String In files
@@ -91,6 +99,7 @@ Partial Public Class Ventas
                                             Catch ex As Exception
                                             End Try
                                         End Sub
+                impresoraOriginal = NombreImpresora
                 oTimer.Start()
             End If
         Catch ex As Exception
