@@ -20,10 +20,6 @@ Public Class Configuracion
     Dim cnn As SqlConnection
     Dim codPlanes As Long
     Dim strFecha As String
-    ''' <summary>
-    ''' Passing True lets the machine's regional overrides replace the es-PY defaults.
-    ''' </summary>
-    Dim formato As New CultureInfo("es-PY", True)
     Dim fecha, b As Date
 
     Public Sub New()
@@ -43,6 +39,7 @@ Public Class Configuracion
         Dim tabla As New DataTable
         da = New SqlDataAdapter(sql, cnn)
         da.Fill(tabla)
+        cnn.Close()
 
         DsRecuperarConfiguracionMail = tabla
 
@@ -112,13 +109,10 @@ Public Class Configuracion
             codConfiguracion = 1
         End If
 
-        ' Now is first turned into text by the current culture and then read back under es-PY. The
-        ' two cultures must agree on day/month order, or the parse throws or swaps day and month.
-        ' This runs outside the Try, so a failure reaches the caller.
-        b = Date.Parse(Now, formato)
-        ' strFecha is b rendered again by the current culture. It is written quoted into FECGRA,
-        ' so SQL Server must be able to read that text as a date under its own language settings.
-        strFecha = b
+        b = Now
+        ' strFecha is written quoted into FECGRA as yyyyMMdd HH:mm:ss, which SQL Server reads the
+        ' same under any language or date format and whatever the machine's culture.
+        strFecha = b.ToString("yyyyMMdd HH:mm:ss", CultureInfo.InvariantCulture)
 
         Try
 
@@ -197,10 +191,11 @@ Public Class Configuracion
                 CalcDesc = Str(Val(CalcDesc)).Trim()
             End If
 
-            If Val(PorcenDesc) = 0 Then
+            ' The discount may come with a decimal comma (es-PY), where Val would stop.
+            If Val(Replace(PorcenDesc, ",", ".")) = 0 Then
                 PorcenDesc = "NULL"
             Else
-                PorcenDesc = Str(Val(PorcenDesc)).Trim()
+                PorcenDesc = Str(Val(Replace(PorcenDesc, ",", "."))).Trim()
             End If
 
             If Val(ConCostopp) = 0 Then
@@ -632,29 +627,29 @@ Public Class Configuracion
         cnn = New SqlConnection
         cnn = ser.Abrir
 
-        b = Date.Parse(Now, formato)
-        strFecha = b
+        b = Now
+        strFecha = b.ToString("yyyyMMdd HH:mm:ss", CultureInfo.InvariantCulture)
         Try
-            ' Comparing a String with 0 converts the string to Double. Nothing counts as 0 and
-            ' becomes NULL, while "" or non-numeric text throws inside the Try, so the method
-            ' returns False. A non-zero value is written into the SQL exactly as given, so it must
-            ' already be a SQL number literal such as 2 or 12.5, not 1,5.
-            If canDecimalesImporte = 0 Then
+            ' As in Insertar, Val reads only the leading number, so Nothing, "" and non-numeric
+            ' text become NULL. A non-zero value is written into the SQL exactly as given, so it
+            ' must already be a SQL number literal such as 2 or 12.5; only PorcenDesc also takes a
+            ' decimal comma.
+            If Val(canDecimalesImporte) = 0 Then
                 canDecimalesImporte = "NULL"
             Else
             End If
 
-            If canDecimalesCantidad = 0 Then
+            If Val(canDecimalesCantidad) = 0 Then
                 canDecimalesCantidad = "NULL"
             Else
             End If
 
-            If Moneda1 = 0 Then
+            If Val(Moneda1) = 0 Then
                 Moneda1 = "NULL"
             Else
             End If
 
-            If Moneda2 = 0 Then
+            If Val(Moneda2) = 0 Then
                 Moneda2 = "NULL"
             Else
             End If
@@ -692,27 +687,28 @@ Public Class Configuracion
             End If
 
 
-            If CalcIva = 0 Then
+            If Val(CalcIva) = 0 Then
                 CalcIva = "NULL"
             Else
             End If
 
-            If CalcDesc = 0 Then
+            If Val(CalcDesc) = 0 Then
                 CalcDesc = "NULL"
             Else
             End If
 
-            If PorcenDesc = 0 Then
+            If Val(Replace(PorcenDesc, ",", ".")) = 0 Then
                 PorcenDesc = "NULL"
             Else
+                PorcenDesc = Str(Val(Replace(PorcenDesc, ",", "."))).Trim()
             End If
 
-            If ConCostopp = 0 Then
+            If Val(ConCostopp) = 0 Then
                 ConCostopp = "NULL"
             Else
             End If
 
-            If Costuc = 0 Then
+            If Val(Costuc) = 0 Then
                 Costuc = "NULL"
             Else
             End If
@@ -778,32 +774,32 @@ Public Class Configuracion
                 Color10 = "'" & Color10.Replace("'", "''") & "'"
             End If
 
-            If Tamano1 = 0 Then
+            If Val(Tamano1) = 0 Then
                 Tamano1 = "NULL"
             Else
             End If
 
-            If Tamano2 = 0 Then
+            If Val(Tamano2) = 0 Then
                 Tamano2 = "NULL"
             Else
             End If
 
-            If Tamano3 = 0 Then
+            If Val(Tamano3) = 0 Then
                 Tamano3 = "NULL"
             Else
             End If
 
-            If Tamano4 = 0 Then
+            If Val(Tamano4) = 0 Then
                 Tamano4 = "NULL"
             Else
             End If
 
-            If Tamano5 = 0 Then
+            If Val(Tamano5) = 0 Then
                 Tamano5 = "NULL"
             Else
             End If
 
-            If Tamano6 = 0 Then
+            If Val(Tamano6) = 0 Then
                 Tamano6 = "NULL"
             Else
             End If
@@ -815,83 +811,83 @@ Public Class Configuracion
             End If
 
 
-            If ConCompras = 0 Then
+            If Val(ConCompras) = 0 Then
                 ConCompras = "NULL"
             Else
             End If
 
-            If ConVentas = 0 Then
+            If Val(ConVentas) = 0 Then
                 ConVentas = "NULL"
             Else
             End If
 
-            If ConCaja = 0 Then
+            If Val(ConCaja) = 0 Then
                 ConCaja = "NULL"
             Else
             End If
 
-            If ConCobros = 0 Then
+            If Val(ConCobros) = 0 Then
                 ConCobros = "NULL"
             Else
             End If
 
-            If ConPagos = 0 Then
+            If Val(ConPagos) = 0 Then
                 ConPagos = "NULL"
             Else
             End If
 
-            If ConBancos = 0 Then
+            If Val(ConBancos) = 0 Then
                 ConBancos = "NULL"
             Else
             End If
 
 
-            If ConDevo = 0 Then
+            If Val(ConDevo) = 0 Then
                 ConDevo = "NULL"
             Else
             End If
 
-            If ConTransfer = 0 Then
+            If Val(ConTransfer) = 0 Then
                 ConTransfer = "NULL"
             Else
             End If
 
-            If ConAjuste = 0 Then
+            If Val(ConAjuste) = 0 Then
                 ConAjuste = "NULL"
             Else
             End If
 
-            If ConTarje = 0 Then
+            If Val(ConTarje) = 0 Then
                 ConTarje = "NULL"
             Else
             End If
 
 
-            If ConDebito = 0 Then
+            If Val(ConDebito) = 0 Then
                 ConDebito = "NULL"
             Else
             End If
 
-            If ConCredito = 0 Then
+            If Val(ConCredito) = 0 Then
                 ConCredito = "NULL"
             Else
             End If
 
-            If ConRetenPro = 0 Then
+            If Val(ConRetenPro) = 0 Then
                 ConRetenPro = "NULL"
             Else
             End If
 
-            If ConRetenCli = 0 Then
+            If Val(ConRetenCli) = 0 Then
                 ConRetenCli = "NULL"
             Else
             End If
-            If CueDifCamPago = 0 Then
+            If Val(CueDifCamPago) = 0 Then
                 CueDifCamPago = "NULL"
             Else
             End If
 
-            If CueDifCamCobro = 0 Then
+            If Val(CueDifCamCobro) = 0 Then
                 CueDifCamCobro = "NULL"
             Else
             End If
@@ -1074,12 +1070,13 @@ Public Class Configuracion
 
         Try
             cmd = New SqlCommand(sql, cnn)
-            ' The reader stays open on cnn, and the caller must read and close it. No
-            ' CommandBehavior is passed, so closing the reader leaves the connection open. On
-            ' error the empty Catch makes the function return Nothing.
-            dr = cmd.ExecuteReader
+            ' The reader stays open on cnn, and the caller must read and close it. CloseConnection
+            ' closes cnn along with the reader. On error the connection is closed and the function
+            ' returns Nothing.
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Catch e As Exception
+            cnn.Close()
         Finally
         End Try
     End Function
@@ -1104,9 +1101,10 @@ Public Class Configuracion
 
         Try
             cmd = New SqlCommand(sql, cnn)
-            dr = cmd.ExecuteReader
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Catch e As Exception
+            cnn.Close()
         Finally
         End Try
     End Function
@@ -1125,9 +1123,10 @@ Public Class Configuracion
 
         Try
             cmd = New SqlCommand(sql, cnn)
-            dr = cmd.ExecuteReader
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Catch e As Exception
+            cnn.Close()
         Finally
         End Try
     End Function
@@ -1147,10 +1146,11 @@ Public Class Configuracion
 
         cmd = New SqlCommand(sql, cnn)
         ' Both keys go as nvarchar parameters, and SQL Server converts them. There is no Try, so
-        ' errors reach the caller, and the returned reader is left open for the caller to close.
+        ' errors reach the caller, and the returned reader is left open for the caller to close;
+        ' closing it closes the connection.
         cmd.Parameters.AddWithValue("@CODCONFIGURACION", Codconfiguracion)
         cmd.Parameters.AddWithValue("@CODEMPRESA", Codempresa)
-        dr = cmd.ExecuteReader
+        dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Return dr
     End Function
 
@@ -1167,6 +1167,7 @@ Public Class Configuracion
         Dim tabla As New DataTable
         da = New SqlDataAdapter(sql, cnn)
         da.Fill(tabla)
+        cnn.Close()
 
         DsRecuperarConfiguracionMail = tabla
 

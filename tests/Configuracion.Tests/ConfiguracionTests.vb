@@ -1,5 +1,6 @@
 Imports System.Data.SqlClient
 Imports System.Globalization
+Imports System.Net.NetworkInformation
 
 ' Trabajos de 005_SentConfiguracion contra el sustituto de SQL Server (empresas 91-99 propias de estas pruebas)
 <Collection("BD")>
@@ -48,13 +49,13 @@ Public Class ConfiguracionTests
         Assert.Equal(DBNull.Value, Columna(cod, "PRODUCTO2"))
         Assert.Equal(DBNull.Value, Columna(cod, "MONEDA1"))
         Assert.Equal(7, CInt(Columna(cod, "CODUSUARIO")))
-        ' FECGRA va como texto es-PY ("15/12/2026 9:05:03 p. m."): día primero y hora de la tarde
+        ' FECGRA: el día y la hora de ahora
         Assert.Equal(Today.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture), Columna(cod, "CONVERT(VARCHAR(10), FECGRA, 103)"))
         Assert.InRange(CDate(Columna(cod, "FECGRA")), Now.AddMinutes(-2), Now)
     End Sub
 
     <Fact>
-    Public Sub Modificar_ReescribeLaFilaYFallaConUnNumeroVacio()
+    Public Sub Modificar_ReescribeLaFilaYGuardaNuloConUnNumeroVacio()
         Dim v = Valores()
         v(2) = "5" : v(4) = "Viejo"
         Dim cod = Insertar(92, v)
@@ -67,10 +68,37 @@ Public Class ConfiguracionTests
         Assert.Equal(8, CInt(Columna(cod, "CODUSUARIO")))
         Assert.Equal(92, CInt(Columna(cod, "CODEMPRESA")))
 
-        ' "" no es un número: la comparación con 0 falla dentro del Try y la fila queda igual
+        ' Un número vacío se guarda como NULL
         v(4) = "Otro" : v(9) = ""
-        Assert.False(Modificar(cod, v))
-        Assert.Equal("Nuevo", Columna(cod, "PRODUCTO1"))
+        Assert.True(Modificar(cod, v))
+        Assert.Equal("Otro", Columna(cod, "PRODUCTO1"))
+        Assert.Equal(DBNull.Value, Columna(cod, "CALCIVA"))
+    End Sub
+
+    <Fact>
+    Public Sub InsertarYModificar_GuardanLaFechaDeHoyConCulturaMesDia()
+        Dim cultura = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New CultureInfo("en-US")
+        Try
+            Dim cod = Insertar(91, Valores())
+            Assert.InRange(CDate(Columna(cod, "FECGRA")), Now.AddMinutes(-2), Now)
+            bd.Ejecutar("UPDATE CONFIGURACION SET FECGRA = NULL WHERE CODCONFIGURACION = " & cod)
+            Assert.True(Modificar(cod, Valores()))
+            Assert.InRange(CDate(Columna(cod, "FECGRA")), Now.AddMinutes(-2), Now)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = cultura
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub InsertarYModificar_LeenElDescuentoConComaDecimal()
+        Dim v = Valores()
+        v(11) = "2,5"
+        Dim cod = Insertar(91, v)
+        Assert.Equal(2.5D, CDec(Columna(cod, "PORCENDESC")))
+        v(11) = "0,75"
+        Assert.True(Modificar(cod, v))
+        Assert.Equal(0.75D, CDec(Columna(cod, "PORCENDESC")))
     End Sub
 
     <Fact>
@@ -176,6 +204,27 @@ Public Class ConfiguracionTests
         Using dr As SqlDataReader = New SentConfiguracion.Configuracion().ObtenerCorreo("90001", "91")
             Assert.False(dr.Read())
         End Using
+    End Sub
+
+    ' Conexiones abiertas con el sustituto (sin pool, cada conexión cerrada suelta su socket)
+    Private Function Abiertas() As Integer
+        Dim puerto = CInt(New SqlConnectionStringBuilder(bd.Conexion).DataSource.Split(","c)(1))
+        Return IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpConnections().Count(Function(c) c.RemoteEndPoint.Port = puerto AndAlso c.State = TcpState.Established)
+    End Function
+
+    <Fact>
+    Public Sub Lecturas_NoDejanConexionesAbiertas()
+        ' Que ninguna conexión perdida por pruebas anteriores se cierre entre las dos cuentas
+        GC.Collect() : GC.WaitForPendingFinalizers()
+        Dim antes = Abiertas()
+        Dim cfg As New SentConfiguracion.Configuracion
+        cfg.BuscarConfiguracion(96).Close()
+        cfg.BuscarConfiguracionStock(98).Close()
+        cfg.BuscarConfiguracionProduccion(99).Close()
+        cfg.ObtenerCorreo("90001", "90").Close()
+        Call New SentConfiguracion.Configuracion().DsRecuperarConfiguracionMail()
+        Call New SentConfiguracion.Configuracion().DsRecuperarConfiguracionMail(1)
+        Assert.Equal(antes, Abiertas())
     End Sub
 
     ' CONFIGURACION_EMAIL guarda una sola configuración de correo: cada prueba la vacía primero
