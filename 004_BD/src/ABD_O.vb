@@ -42,6 +42,7 @@ Public Class ABD_O
             dba.Fill(dt)
             Return dt
         Finally
+            cnn.Close()
         End Try
     End Function
     Public Sub Leer()
