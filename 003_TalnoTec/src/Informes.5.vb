@@ -11,11 +11,11 @@ Partial Public Class Informes
         ds.Clear()
         sql = ""
         sql = sql & "   SELECT 123 AS MOVIMIENTO, /*ISNULL(SUM(CI.IMPORTE * CI.COTIZACION1),0) AS SALDOINGRESO,*/ " & vbNewLine
-        sql = sql & " CASE MAX(CI.CODMONEDA) WHEN " & codMoneda & " " & vbNewLine
-        sql = sql & " THEN ISNULL(SUM(CI.IMPORTE),0) - isnull(SUM(ci.vuelto), 0) " & vbNewLine
+        sql = sql & " ISNULL(SUM(CASE CI.CODMONEDA WHEN " & codMoneda & " " & vbNewLine
+        sql = sql & " THEN CI.IMPORTE - isnull(ci.vuelto, 0) " & vbNewLine
         sql = sql & " ELSE " & vbNewLine
-        sql = sql & "      ISNULL(SUM(CI.IMPORTE * CI.COTIZACION1), 0) - isnull(SUM(ci.vuelto* CI.COTIZACION1), 0) " & vbNewLine
-        sql = sql & "      End " & vbNewLine
+        sql = sql & "      (CI.IMPORTE - isnull(ci.vuelto, 0)) * CI.COTIZACION1 / @cotizacion " & vbNewLine
+        sql = sql & "      End), 0) " & vbNewLine
         sql = sql & " AS SALDOINGRESO, " & vbNewLine
         sql = sql & " @desdeFecha AS FECHA, " & vbNewLine
         sql = sql & "MAX(CAST(CI.FECINGRESO AS DATETIME)) AS FECHAORDEN, " & vbNewLine
@@ -45,14 +45,13 @@ Partial Public Class Informes
         sql = sql & "UNION ALL  " & vbNewLine
         sql = sql & "        " & vbNewLine
         sql = sql & "SELECT 123 AS MOVIMIENTO, /*ISNULL(SUM(CI.IMPORTE * CI.COTIZACION1),0) AS SALDOINGRESO,*/  " & vbNewLine
-        sql = sql & "CASE MAX(CI.CODMONEDA) WHEN " & codMoneda & "   " & vbNewLine
+        sql = sql & "ISNULL(SUM(CASE CI.CODMONEDA WHEN " & codMoneda & "   " & vbNewLine
         sql = sql & " THEN   " & vbNewLine
-        sql = sql & "ISNULL( SUM(CFC.IMPORTE) , 0) - " & vbNewLine
-        sql = sql & "(SELECT ISNULL(SUM(VUELTO),0) FROM CAJAINGRESOS CI2 WHERE NUMCAJA =(SELECT NUMCAJA FROM CAJA WHERE NUMEROCAJA=@desdeCaja) AND FECINGRESO < @desdeFecha AND (SELECT COUNT(*) FROM CAJAFORMACOBRO cfc3 WHERE cfc3.CODINGRESO = CI2.CODINGRESO) > 0)  " & vbNewLine
+        sql = sql & "CFC.IMPORTE " & vbNewLine
         sql = sql & "ELSE  " & vbNewLine
-        sql = sql & "ISNULL(SUM(CFC.IMPORTE), 0) * MAX(CI.COTIZACION1) - " & vbNewLine
-        sql = sql & "((SELECT ISNULL(SUM(VUELTO),0) FROM CAJAINGRESOS CI2 WHERE NUMCAJA =(SELECT NUMCAJA FROM CAJA WHERE NUMEROCAJA=@desdeCaja) AND FECINGRESO < @desdeFecha AND (SELECT COUNT(*) FROM CAJAFORMACOBRO cfc3 WHERE cfc3.CODINGRESO = CI2.CODINGRESO) > 0)  ) * MAX(ci.cotizacion1) " & vbNewLine
-        sql = sql & "       End " & vbNewLine
+        sql = sql & "CFC.IMPORTE * CI.COTIZACION1 / @cotizacion " & vbNewLine
+        sql = sql & "       End), 0) - " & vbNewLine
+        sql = sql & "(SELECT ISNULL(SUM(CASE CI2.CODMONEDA WHEN " & codMoneda & " THEN VUELTO ELSE VUELTO * CI2.COTIZACION1 / @cotizacion END),0) FROM CAJAINGRESOS CI2 WHERE NUMCAJA = CI.NUMCAJA AND FECINGRESO < @desdeFecha AND (SELECT COUNT(*) FROM CAJAFORMACOBRO cfc3 WHERE cfc3.CODINGRESO = CI2.CODINGRESO) > 0)  " & vbNewLine
         sql = sql & "AS SALDOINGRESO,  " & vbNewLine
         sql = sql & "    @desdeFecha AS FECHA,  " & vbNewLine
         sql = sql & "MAX(CAST(CI.FECINGRESO AS DATETIME)) AS FECHAORDEN,  " & vbNewLine
@@ -80,11 +79,11 @@ Partial Public Class Informes
         'EGRESOS
         sql = sql & "UNION ALL " & vbNewLine
         sql = sql & "SELECT 321 AS MOVIMIENTO, /*ISNULL(SUM(CE.IMPORTE * CE.COTIZACION1),0) AS SALDOINGRESO,*/ " & vbNewLine
-        sql = sql & " CASE MAX(CE.CODMONEDA) WHEN " & codMoneda & " " & vbNewLine
-        sql = sql & " THEN ISNULL(SUM(CE.IMPORTE),0) " & vbNewLine
+        sql = sql & " ISNULL(SUM(CASE CE.CODMONEDA WHEN " & codMoneda & " " & vbNewLine
+        sql = sql & " THEN CE.IMPORTE " & vbNewLine
         sql = sql & " ELSE " & vbNewLine
-        sql = sql & "      ISNULL(SUM(CE.IMPORTE * CE.COTIZACION1), 0) " & vbNewLine
-        sql = sql & "      End " & vbNewLine
+        sql = sql & "      CE.IMPORTE * CE.COTIZACION1 / @cotizacion " & vbNewLine
+        sql = sql & "      End), 0) " & vbNewLine
         sql = sql & " AS SALDOINGRESO, " & vbNewLine
         sql = sql & " @desdeFecha AS FECHA, " & vbNewLine
         sql = sql & "MAX(CAST(CE.FECHAMOVIMIENTO AS DATETIME)) AS FECHAORDEN, " & vbNewLine
@@ -146,7 +145,7 @@ Partial Public Class Informes
         sql = sql & "WHERE /*CI.TIPOINGRESO = 1 */" & vbNewLine
         sql = sql & "CE.CODEMPRESA = " & empCodigo & " " & vbNewLine
         sql = sql & condicionesEgreso & " " & vbNewLine
-        sql = sql & "ORDER BY FECHAORDEN, CAJA, NUMFORCOBRO, MOVIMIENTO, NUMERO"
+        sql = sql & "ORDER BY CAJA, FECHAORDEN, NUMFORCOBRO, MOVIMIENTO, NUMERO"
         Try
             ds.ReadXml(direccion)
             ser.Abrir(sqlc)
@@ -154,7 +153,7 @@ Partial Public Class Informes
             cmd.CommandText = sql
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@desdeFecha", If(desdeFecha, ""))
-            cmd.Parameters.AddWithValue("@desdeCaja", If(desdeCaja, ""))
+            cmd.Parameters.AddWithValue("@cotizacion", CDec(cotizacion))
             cmd.CommandTimeout = 999999999
             dr = cmd.ExecuteReader
             vContador = 0
@@ -165,7 +164,16 @@ Partial Public Class Informes
             Dim Contador2 As Integer = 0
             Dim vFecha As String
             Dim vCaja As String
+            Dim vCajaAnterior As String = ""
             Do While dr.Read
+                If dr("CAJA") <> vCajaAnterior Then
+                    'otra caja: su saldo anterior se cuenta desde cero
+                    vCajaAnterior = dr("CAJA")
+                    vContador = 0
+                    Contador2 = 0
+                    saldoIngreso = 0
+                    saldoEgreso = 0
+                End If
                 If dr("SALDOINGRESO") >= 0 Then
                     If dr("MOVIMIENTO") = 123 Then
                         Contador2 += 1

@@ -45,11 +45,11 @@ Partial Public Class Informes
                     "GROUP BY CI.NUMCAJA " & vbCrLf &
                     "--------------------------------------INGRESOS DISTINTO A GS--------------------------------------------------------------------------" & vbCrLf &
                     "  UNION All*/ SELECT 123 AS MOVIMIENTO, /*ISNULL(SUM(CI.IMPORTE * CI.COTIZACION1),0) AS SALDOINGRESO,*/ " & vbCrLf &
-                    " CASE MAX(CI.CODMONEDA) WHEN " & codMoneda & " " & vbCrLf &
-                    " THEN ISNULL(SUM(CI.IMPORTE),0) - isnull(SUM(ci.vuelto), 0) " & vbCrLf &
+                    " ISNULL(SUM(CASE CI.CODMONEDA WHEN " & codMoneda & " " & vbCrLf &
+                    " THEN CI.IMPORTE - isnull(ci.vuelto, 0) " & vbCrLf &
                     " ELSE " & vbCrLf &
-                    "      ISNULL(SUM(CI.IMPORTE * ci.cotizacion1), 0) - isnull(SUM(ci.vuelto*ci.cotizacion1), 0) " & vbCrLf &
-                    "      End " & vbCrLf &
+                    "      (CI.IMPORTE - isnull(ci.vuelto, 0)) * ci.cotizacion1 / @cotizacion " & vbCrLf &
+                    "      End), 0) " & vbCrLf &
                     " AS SALDOINGRESO, " & vbCrLf &
                     " @desdeFecha AS FECHA, " & vbCrLf &
                     "MAX(CAST(CI.FECINGRESO AS DATETIME)) AS FECHAORDEN, " & vbCrLf &
@@ -78,18 +78,15 @@ Partial Public Class Informes
                     "UNION ALL  " & vbCrLf &
                     "        " & vbCrLf &
                     "SELECT 123 AS MOVIMIENTO, /*ISNULL(SUM(CI.IMPORTE * CI.COTIZACION1),0) AS SALDOINGRESO,*/  " & vbCrLf &
-                    "CASE MAX(CI.CODMONEDA) WHEN " & codMoneda & "  " & vbCrLf &
+                    "ISNULL(SUM(CASE CI.CODMONEDA WHEN " & codMoneda & "  " & vbCrLf &
                     " THEN   " & vbCrLf &
-                     "ISNULL( SUM(CFC.IMPORTE) , 0) - " & vbCrLf &
-                    "(SELECT ISNULL(SUM(VUELTO),0) FROM CAJAINGRESOS CI2 WHERE NUMCAJA =(SELECT NUMCAJA FROM CAJA WHERE NUMEROCAJA=@desdeCaja" &
-                    ") AND FECINGRESO < @desdeFecha AND " &
-                    "(SELECT COUNT(*) FROM CAJAFORMACOBRO cfc3 WHERE cfc3.CODINGRESO = CI2.CODINGRESO) > 0)  " & vbCrLf &
+                     "CFC.IMPORTE " & vbCrLf &
                     "ELSE  " & vbCrLf &
-                    "ISNULL(SUM(CFC.IMPORTE* CI.COTIZACION1), 0)  - " & vbCrLf &
-                    "((SELECT ISNULL(SUM(VUELTO*ci2.cotizacion1),0) FROM CAJAINGRESOS CI2 WHERE NUMCAJA =(SELECT NUMCAJA FROM CAJA WHERE NUMEROCAJA=@desdeCaja" &
-                    ") AND FECINGRESO < @desdeFecha AND " &
-                    "(SELECT COUNT(*) FROM CAJAFORMACOBRO cfc3 WHERE cfc3.CODINGRESO = CI2.CODINGRESO) > 0)  )  " & vbCrLf &
-                    "       End " & vbCrLf &
+                    "CFC.IMPORTE* CI.COTIZACION1 / @cotizacion " & vbCrLf &
+                    "       End), 0) - " & vbCrLf &
+                    "(SELECT ISNULL(SUM(CASE CI2.CODMONEDA WHEN " & codMoneda & " THEN VUELTO ELSE VUELTO*ci2.cotizacion1 / @cotizacion END),0) FROM CAJAINGRESOS CI2 WHERE NUMCAJA = CI.NUMCAJA" &
+                    " AND FECINGRESO < @desdeFecha AND " &
+                    "(SELECT COUNT(*) FROM CAJAFORMACOBRO cfc3 WHERE cfc3.CODINGRESO = CI2.CODINGRESO) > 0)  " & vbCrLf &
                     "AS SALDOINGRESO,  " & vbCrLf &
                     "    @desdeFecha AS FECHA,  " & vbCrLf &
                     "MAX(CAST(CI.FECINGRESO AS DATETIME)) AS FECHAORDEN,  " & vbCrLf &
@@ -118,11 +115,11 @@ Partial Public Class Informes
                   "---------------------------------------------EGRESOS QUE NO SON EN GS------------------------------------------------------------------- " & vbCrLf &
                     "UNION ALL " & vbCrLf &
                     "SELECT 321 AS MOVIMIENTO, /*ISNULL(SUM(CE.IMPORTE * CE.COTIZACION1),0) AS SALDOINGRESO,*/ " & vbCrLf &
-                    " CASE MAX(CE.CODMONEDA) WHEN " & codMoneda & " " & vbCrLf &
-                    " THEN ISNULL(SUM(CE.IMPORTE),0) " & vbCrLf &
+                    " ISNULL(SUM(CASE CE.CODMONEDA WHEN " & codMoneda & " " & vbCrLf &
+                    " THEN CE.IMPORTE " & vbCrLf &
                     " ELSE " & vbCrLf &
-                    "      ISNULL(SUM(CE.IMPORTE * CE.COTIZACION1), 0) " & vbCrLf &
-                    "      End " & vbCrLf &
+                    "      CE.IMPORTE * CE.COTIZACION1 / @cotizacion " & vbCrLf &
+                    "      End), 0) " & vbCrLf &
                     " AS SALDOINGRESO, " & vbCrLf &
                     " @desdeFecha AS FECHA, " & vbCrLf &
                     "MAX(CAST(CE.FECHAMOVIMIENTO AS DATETIME)) AS FECHAORDEN, " & vbCrLf &
@@ -226,9 +223,8 @@ Partial Public Class Informes
             cmd.Connection = sqlc
             cmd.CommandText = sql
             cmd.Parameters.Clear()
-            cmd.Parameters.AddWithValue("@desdeCaja", If(desdeCaja, ""))
             cmd.Parameters.AddWithValue("@desdeFecha", If(desdeFecha, ""))
-            cmd.Parameters.AddWithValue("@cotizacion", If(cotizacion, ""))
+            cmd.Parameters.AddWithValue("@cotizacion", CDec(cotizacion))
             cmd.CommandTimeout = 999999999
             da = New SqlDataAdapter(cmd)
             da.Fill(dt)

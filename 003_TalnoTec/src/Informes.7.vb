@@ -58,10 +58,10 @@ Partial Public Class Informes
                     "CASE MAX(CI.CODMONEDA) WHEN 1  " & vbCrLf & _
                     " THEN   " & vbCrLf & _
                     "ISNULL( SUM(CFC.IMPORTE * CFC.COTIZACION1) , 0) - " & vbCrLf & _
-                    "(SELECT ISNULL(SUM(VUELTO * COTIZACION1),0) FROM CAJAINGRESOS CI2 WHERE NUMCAJA =(SELECT NUMCAJA FROM CAJA WHERE NUMEROCAJA=MAX(C.NUMEROCAJA)) AND FECINGRESO < @desdeFecha AND (SELECT COUNT(*) FROM CAJAFORMACOBRO cfc3 WHERE cfc3.CODINGRESO = CI2.CODINGRESO) > 0)  " & vbCrLf & _
+                    "(SELECT ISNULL(SUM(VUELTO * COTIZACION1),0) FROM CAJAINGRESOS CI2 WHERE NUMCAJA = CI.NUMCAJA AND FECINGRESO < @desdeFecha AND (SELECT COUNT(*) FROM CAJAFORMACOBRO cfc3 WHERE cfc3.CODINGRESO = CI2.CODINGRESO) > 0)  " & vbCrLf & _
                     "ELSE  " & vbCrLf & _
-                    "ISNULL(SUM(CFC.IMPORTE), 0) * MAX(CI.COTIZACION1) - " & vbCrLf & _
-                    "((SELECT ISNULL(SUM(VUELTO),0) FROM CAJAINGRESOS CI2 WHERE NUMCAJA =(SELECT NUMCAJA FROM CAJA WHERE NUMEROCAJA=MAX(C.NUMEROCAJA)) AND FECINGRESO < @desdeFecha AND (SELECT COUNT(*) FROM CAJAFORMACOBRO cfc3 WHERE cfc3.CODINGRESO = CI2.CODINGRESO) > 0)  ) * MAX(ci.cotizacion1) " & vbCrLf & _
+                    "ISNULL(SUM(CFC.IMPORTE * CI.COTIZACION1), 0) - " & vbCrLf & _
+                    "((SELECT ISNULL(SUM(VUELTO * COTIZACION1),0) FROM CAJAINGRESOS CI2 WHERE NUMCAJA = CI.NUMCAJA AND FECINGRESO < @desdeFecha AND (SELECT COUNT(*) FROM CAJAFORMACOBRO cfc3 WHERE cfc3.CODINGRESO = CI2.CODINGRESO) > 0)  ) " & vbCrLf & _
                     "       End " & vbCrLf & _
                     "AS SALDOINGRESO,  " & vbCrLf & _
                     "    @desdeFecha AS FECHA,  " & vbCrLf & _
@@ -150,10 +150,10 @@ Partial Public Class Informes
                     "CASE MAX(CI.CODMONEDA) WHEN " & codMoneda & "   " & vbCrLf & _
                     "THEN    " & vbCrLf & _
                     "ISNULL(SUM(CFC.IMPORTE* CFC.COTIZACION1), 0) - " & vbCrLf & _
-                    "(SELECT ISNULL(SUM(VUELTO * COTIZACION1),0) FROM CAJAINGRESOS CI2 WHERE NUMCAJA =(SELECT NUMCAJA FROM CAJA WHERE NUMEROCAJA=MAX(C.NUMEROCAJA)) " & condicionesFechaIng & " AND (SELECT COUNT(*) FROM CAJAFORMACOBRO cfc3 WHERE cfc3.CODINGRESO = CI2.CODINGRESO) > 0)   " & vbCrLf & _
+                    "(SELECT ISNULL(SUM(VUELTO * COTIZACION1),0) FROM CAJAINGRESOS CI2 WHERE NUMCAJA = CI.NUMCAJA " & condicionesFechaIng & " AND (SELECT COUNT(*) FROM CAJAFORMACOBRO cfc3 WHERE cfc3.CODINGRESO = CI2.CODINGRESO) > 0)   " & vbCrLf & _
                     "ELSE   " & vbCrLf & _
-                    "ISNULL(SUM(CFC.IMPORTE), 0) * MAX(CI.COTIZACION1) -  " & vbCrLf & _
-                    "((SELECT ISNULL(SUM(VUELTO * COTIZACION1),0) FROM CAJAINGRESOS CI2 WHERE NUMCAJA =(SELECT NUMCAJA FROM CAJA WHERE NUMEROCAJA=MAX(C.NUMEROCAJA)) " & condicionesFechaIng & " AND (SELECT COUNT(*) FROM CAJAFORMACOBRO cfc3 WHERE cfc3.CODINGRESO = CI2.CODINGRESO) > 0)  ) * MAX(ci.cotizacion1)  " & vbCrLf & _
+                    "ISNULL(SUM(CFC.IMPORTE * CI.COTIZACION1), 0) -  " & vbCrLf & _
+                    "((SELECT ISNULL(SUM(VUELTO * COTIZACION1),0) FROM CAJAINGRESOS CI2 WHERE NUMCAJA = CI.NUMCAJA " & condicionesFechaIng & " AND (SELECT COUNT(*) FROM CAJAFORMACOBRO cfc3 WHERE cfc3.CODINGRESO = CI2.CODINGRESO) > 0)  )  " & vbCrLf & _
                     "                End " & vbCrLf & _
                     "AS SALDOINGRESO,   " & vbCrLf & _
                     "        'fecha suma ing detalle' AS FECHA,   " & vbCrLf & _

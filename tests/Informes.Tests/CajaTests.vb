@@ -5,8 +5,75 @@ Public Class CajaTests
     Inherits PruebaInforme
     Private Const CI As String = " AND CI.FECINGRESO = '20260520' ", CE As String = " AND CE.FECHAMOVIMIENTO = '20260520' ", Caja1 As String = " AND C.NUMEROCAJA = 'CAJA01' "
 
+    Private ReadOnly bd As BaseDeDatos
+
     Public Sub New(bd As BaseDeDatos)
         MyBase.New(bd)
+        Me.bd = bd
+    End Sub
+
+    ''' <summary>Runs a test with further movements (codes from 900 on), removed afterwards so the other tests keep their data.</summary>
+    Private Sub ConMovimientos(datos As String, prueba As Action)
+        bd.Ejecutar(datos)
+        Try
+            prueba()
+        Finally
+            bd.Ejecutar("DELETE FROM CAJAINGRESOS WHERE CODINGRESO >= 900 DELETE FROM CAJAFORMACOBRO WHERE CODINGRESO >= 900 DELETE FROM CAJAEGRESOS WHERE CODEGRESO >= 900 " &
+                        "DELETE FROM CAJACHEQUESRECIBIDOS WHERE CODINGRESO >= 900 DELETE FROM COBRANZAS WHERE CODCOBRANZA >= 900")
+        End Try
+    End Sub
+
+    Private Const Ingreso As String = "INSERT INTO CAJAINGRESOS (CODINGRESO, TIPOINGRESO, CODUSUARIO, CODEMPRESA, NUMCAJA, CODMONEDA, COTIZACION1, IMPORTE, VUELTO, FECINGRESO, FECGRA, CODTIPOEGRESO, CODFORCOBRO) VALUES "
+    ''' <summary>CAJA02 on 19/05/2026: 73000 Gs. and 10 US$ without detail, 73000 Gs. in cash less 14600 change, 12 US$ in cash
+    ''' less 2 change, an expense of 7300 Gs.: 270100 Gs. or 37 US$ before 20/05.</summary>
+    Private Const Caja2 As String = Ingreso & "(901, 1, 1, 10, 2, 1, 1, 73000, 0, '20260519', '20260519', 1, 1) " & Ingreso & "(902, 1, 1, 10, 2, 2, 7300, 10, 0, '20260519', '20260519', 1, 1) " &
+        Ingreso & "(903, 0, 1, 10, 2, 1, 1, 73000, 14600, '20260519', '20260519', 1, 1) INSERT INTO CAJAFORMACOBRO VALUES (1, 903, 1, 1, 1, 1, 73000) " &
+        Ingreso & "(904, 0, 1, 10, 2, 2, 7300, 12, 2, '20260519', '20260519', 1, 1) INSERT INTO CAJAFORMACOBRO VALUES (1, 904, 1, 2, 7300, 1, 12) " &
+        "INSERT INTO CAJAEGRESOS VALUES (901, 2, 1, 1, 1, 1, 7300, '20260519', '20260519', '', NULL, 10)"
+
+    <Fact>
+    Public Sub ExtractosDeVariasCajas_SaldoAnteriorDeCadaCajaConSusVueltosEnLaMonedaDelInforme()
+        ConMovimientos(Caja2, Sub()
+            For Each galbefen In {False, True}
+                For Each m In {New With {.Cod = 1L, .Mon = "GS", .Cot = "1", .Saldo2 = 270100D}, New With {.Cod = 2L, .Mon = "USD", .Cot = "7300", .Saldo2 = 37D}}
+                    Dim ds = Correr(Function() If(galbefen, inf.infExtractoCajaGalbefen("CAJA01", "CAJA02", Dia, Dia, m.Cod, m.Mon, m.Cot, 2, CI, CE, " AND CI.FECINGRESO < '20260520' ", " AND CE.FECHAMOVIMIENTO < '20260520' ", ""),
+                                                                 inf.infExtractoCaja("CAJA01", "CAJA02", Dia, Dia, m.Cod, m.Mon, m.Cot, 2, CI, CE, " AND CI.FECINGRESO < '20260520' ", " AND CE.FECHAMOVIMIENTO < '20260520' ", "")))
+                    Dim filas = Det(ds).Cast(Of DataRow)()
+                    Fila(filas.Single(Function(r) r("Campo2").Equals("CAJA02 - MARIA LOPEZ")), "Numero6", m.Saldo2)
+                    If m.Cod = 1 Then Assert.All(filas.Where(Function(r) r("Campo2").Equals("CAJA01 - JUAN PEREZ")), Sub(r) Fila(r, "Numero6", 45000))
+                Next
+            Next
+        End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub SaldoAnterior_IngresosConDetalleEnDosMonedasYVueltoEnDolares()
+        ConMovimientos(Caja2, Sub()
+            Dim ds = Correr(Function() inf.infSaldoAnteriorCaja("CAJA02", "CAJA02", "TC1", "TC1", "19/05/2026", "19/05/2026", 1, "GS", "1", 0, " AND CI.FECINGRESO = '20260519' ", " AND CE.FECHAMOVIMIENTO = '20260519' ",
+                                                                " AND CI.FECINGRESO < '20260519' ", " AND CE.FECHAMOVIMIENTO < '20260519' ", " AND C.NUMEROCAJA = 'CAJA02' ", " AND FECINGRESO = '20260519' ", "", "001", "001", "1.1.1", "1.1.1", "CC1", "CC1"))
+            Fila(Det(ds).Cast(Of DataRow)().Single(), "Campo30", "CAJA02 - MARIA LOPEZ", "Numero2", 270100)
+        End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub PlanillasDeRecaudacionEnDolares_VueltoSoloDelEfectivoUnaLineaPorFormaYChequeEnSuMoneda()
+        ' 27/05: income 910 (73000 cash less 14600 change + 36500 card), income 911 (a 10 US$ cheque), receipt 910 (73000 cash less 14600 change + 36500 card).
+        Dim cobro = "INSERT INTO COBRANZAS VALUES (910, 10, 1, 1, 1, 2, '0010010000910', 1, 1, 1, 1, {0}, '20260527', {1}, 109500, 0, {2}, 1, 1, 1) "
+        ConMovimientos(Ingreso & "(910, 0, 1, 10, 1, 1, 1, NULL, 14600, '20260527', '20260527', 1, 1) INSERT INTO CAJAFORMACOBRO VALUES (1, 910, 1, 1, 1, 1, 73000) INSERT INTO CAJAFORMACOBRO VALUES (2, 910, 3, 1, 1, 1, 36500) " &
+                       Ingreso & "(911, 0, 1, 10, 1, 1, 1, NULL, 0, '20260527', '20260527', 1, 1) INSERT INTO CAJAFORMACOBRO VALUES (1, 911, 2, 2, 7300, 1, 10) " &
+                       "INSERT INTO CAJACHEQUESRECIBIDOS VALUES (1, 911, 1, 'CH-99', 2, 1, 1, 1, 10, '20260627', 10, 7300, 1, '20260527', 'LUIS GOMEZ') " &
+                       String.Format(cobro, 1, 73000, 14600) & String.Format(cobro, 3, 36500, 0), Sub()
+            Dim ds = Correr(Function() inf.infPlanillaRecaudacionCaja("CAJA01", "CAJA01", "27/05/2026", "27/05/2026", 2, "USD", "7300", 2, 1, " AND I.FECINGRESO = '20260527' ", ""))
+            Assert.Equal(3, Det(ds).Count)
+            Fila(Det(ds)(1), "Campo4", "EFE", "Numero3", 58400, "Numero4", 8)
+            Fila(Det(ds)(2), "Campo4", "TAR", "Numero3", 36500, "Numero4", 5)
+            ds = Correr(Function() inf.infPlanillaRecaudacionCobranzaCaja("CAJA01", "CAJA01", "27/05/2026", "27/05/2026", 2, "USD", "7300", 2, 1, " AND I.FECINGRESO = '20260527' ", " AND E.FECHAMOVIMIENTO = '20260527' ", " AND COB.FECHACOBRO = '20260527' "))
+            Assert.Equal(5, Det(ds).Count)
+            Fila(Det(ds)(0), "Campo4", "EFE", "Campo6", "0010010000910", "Numero3", 58400, "Numero4", 8)
+            Fila(Det(ds)(1), "Campo4", "TAR", "Numero3", 36500, "Numero4", 5)
+            Fila(Det(ds)(2), "Campo7", "CH-99", "Campo15", "USD", "Numero3", 10, "Numero4", 10)
+            Fila(Det(ds)(4), "Campo4", "TAR", "Numero3", 36500, "Numero4", 5)
+        End Sub)
     End Sub
 
     <Fact>
