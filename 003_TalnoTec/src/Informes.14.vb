@@ -20,10 +20,17 @@ Partial Public Class Informes
         s = s.ToUpperInvariant()
 
         ' Buscar inicio FFD8 (marcador SOI) y fin FFD9 (marcador EOI)
+        ' Only markers that start on a byte (an even position) count. The last FFD9 ends the image,
+        ' so an embedded thumbnail's FFD9 does not cut it, and data after it is dropped:
+        ' "00FFD8AAFFD911" keeps "FFD8AAFFD9", which is 5 bytes.
         Dim iStart As Integer = s.IndexOf("FFD8", StringComparison.Ordinal)
-        ' Only the first FFD9 counts, so any data after it is cut: "00FFD8AAFFD911" keeps
-        ' "FFD8AAFFD9", which is 5 bytes.
-        Dim iEnd As Integer = s.IndexOf("FFD9", StringComparison.Ordinal)
+        Do While iStart Mod 2 = 1
+            iStart = s.IndexOf("FFD8", iStart + 1, StringComparison.Ordinal)
+        Loop
+        Dim iEnd As Integer = s.LastIndexOf("FFD9", StringComparison.Ordinal)
+        Do While iEnd Mod 2 = 1
+            iEnd = s.LastIndexOf("FFD9", iEnd - 1, StringComparison.Ordinal)
+        Loop
 
         ' Both markers must exist and EOI must follow SOI, otherwise ArgumentException; blank
         ' input returns an empty array instead.

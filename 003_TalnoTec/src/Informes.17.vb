@@ -29,6 +29,10 @@ Partial Public Class Informes
             Else
                 sql = sql & condiciones & " GROUP BY C.CODCOBRADOR, C.FECHACOBRO ORDER BY NUMCOBRADORORDEN, C.FECHACOBRO "
             End If
+            ' The detail takes only the collections the query above selects, with the same conditions.
+            Dim cobranzas As String = "AND C.CODCOBRANZA IN (SELECT C.CODCOBRANZA FROM COBRANZAS C, SUCURSAL S, COBRADOR CB, CLIENTES CL, ZONA Z " & _
+                  "WHERE C.CODSUCURSAL = S.CODSUCURSAL AND C.CODCOBRADOR = CB.CODCOBRADOR AND C.CODCLIENTE = CL.CODCLIENTE AND CL.CODZONA = Z.CODZONA " & _
+                  "AND (SELECT COUNT(CFC.CODCOBRANZA) FROM CAJAFACTURASCREDITO CFC WHERE CFC.CODCOBRANZA = C.CODCOBRANZA) > 0 " & condiciones & ") "
 
             ds.ReadXml(direccion)
             ser.Abrir(sqlc)
@@ -48,7 +52,7 @@ Partial Public Class Informes
                           "AND C.CODFORCOBRO = TFC.CODFORCOBRO " & _
                           "AND TFC.NUMFORCOBRO = 'EFE' " & _
                           "AND C.FECHACOBRO = CAST('" & dr("FECHACREDITO") & "' AS DATETIME) " & _
-                          "AND C.CODCOBRADOR = " & dr("CODCOBRADOR") & " " & _
+                          "AND C.CODCOBRADOR = " & dr("CODCOBRADOR") & " " & cobranzas & _
                           "GROUP BY TFC.CODFORCOBRO " & _
                           "UNION ALL " & _
                           " SELECT 2 AS ORDEN, 0 AS BAN, MAX(C.FECHACOBRO) AS CAMPO0, MAX(RTRIM(B.DESBILLETE)) AS CAMPO1, LTRIM(STR(SUM(DBDD.CANTIDAD), 10, 0)) AS CAMPO2, " & _
@@ -61,7 +65,7 @@ Partial Public Class Informes
                     sql = sql & " AND C.CODFORCOBRO = TFC.CODFORCOBRO "
                     sql = sql & " AND TFC.NUMFORCOBRO = 'EFE' "
                     sql = sql & " AND C.FECHACOBRO = CAST('" & dr("FECHACREDITO") & "' AS DATETIME) "
-                    sql = sql & " AND C.CODCOBRADOR = " & dr("CODCOBRADOR") & " "
+                    sql = sql & " AND C.CODCOBRADOR = " & dr("CODCOBRADOR") & " " & cobranzas
                     sql = sql & " AND DB.CODCOBRANZA = C.CODCOBRANZA "
                     sql = sql & " AND DB.MON_CODMONEDA = C.MON_CODMONEDA "
                     sql = sql & " AND DB.CODFORCOBRO = C.CODFORCOBRO "
@@ -83,7 +87,7 @@ Partial Public Class Informes
                     sql = sql & "AND C.MON_CODMONEDA = CR.COB_CODMONEDA "
                     sql = sql & "AND C.CODFORCOBRO = CR.CODFORCOBRO "
                     sql = sql & "AND C.FECHACOBRO = CAST('" & dr("FECHACREDITO") & "' AS DATETIME) "
-                    sql = sql & "AND C.CODCOBRADOR = " & dr("CODCOBRADOR") & " "
+                    sql = sql & "AND C.CODCOBRADOR = " & dr("CODCOBRADOR") & " " & cobranzas
 
                     sql = sql & "UNION ALL "
                     sql = sql & "SELECT 4 AS ORDEN, 0 AS BAN, C.FECHACOBRO AS CAMPO0,RTRIM(TFC.DESFORCOBRO) AS CAMPO1, RTRIM(B.DESTARJETA) AS CAMPO2, RTRIM(CR.NUMTARJETA) AS CAMPO3, '' AS CAMPO4, "
@@ -97,7 +101,7 @@ Partial Public Class Informes
                     sql = sql & "AND C.MON_CODMONEDA = CR.CODMONEDA "
                     sql = sql & "AND C.CODFORCOBRO = CR.CODFORCOBRO "
                     sql = sql & "AND C.FECHACOBRO = CAST('" & dr("FECHACREDITO") & "' AS DATETIME) "
-                    sql = sql & "AND C.CODCOBRADOR = " & dr("CODCOBRADOR") & " "
+                    sql = sql & "AND C.CODCOBRADOR = " & dr("CODCOBRADOR") & " " & cobranzas
 
                     sql = sql & "UNION ALL "
                     sql = sql & "SELECT 5 AS ORDEN, 0 AS BAN, C.FECHACOBRO AS CAMPO0, RTRIM(TFC.DESFORCOBRO) AS CAMPO1, '' AS CAMPO2, RTRIM(CR.NUMNOTACREDITO) AS CAMPO3, '' AS CAMPO4, "
@@ -110,7 +114,7 @@ Partial Public Class Informes
                     sql = sql & "AND C.MON_CODMONEDA = CR.CODMONEDA "
                     sql = sql & "AND C.CODFORCOBRO = CR.CODFORCOBRO "
                     sql = sql & "AND C.FECHACOBRO = CAST('" & dr("FECHACREDITO") & "' AS DATETIME) "
-                    sql = sql & "AND C.CODCOBRADOR = " & dr("CODCOBRADOR") & " "
+                    sql = sql & "AND C.CODCOBRADOR = " & dr("CODCOBRADOR") & " " & cobranzas
 
                     sql = sql & "UNION ALL "
                     sql = sql & "SELECT 6 AS ORDEN, 0 AS BAN, C.FECHACOBRO AS CAMPO0, RTRIM(TFC.DESFORCOBRO) AS CAMPO1, RTRIM(D.DESDEFINIDO) AS CAMPO2, '' AS CAMPO3, '' AS CAMPO4, "
@@ -123,7 +127,7 @@ Partial Public Class Informes
                     sql = sql & "AND C.MON_CODMONEDA = D.CODMONEDA "
                     sql = sql & "AND C.CODCOBRANZA = D.CODCOBRANZA "
                     sql = sql & "AND C.FECHACOBRO = CAST('" & dr("FECHACREDITO") & "' AS DATETIME) "
-                    sql = sql & "AND C.CODCOBRADOR = " & dr("CODCOBRADOR") & " "
+                    sql = sql & "AND C.CODCOBRADOR = " & dr("CODCOBRADOR") & " " & cobranzas
 
                     sql = sql & " "
                     sql = sql & " UNION ALL "
@@ -140,7 +144,7 @@ Partial Public Class Informes
                     sql = sql & "AND C.MON_CODMONEDA = CR.COB_CODMONEDA "
                     sql = sql & "AND C.CODFORCOBRO = CR.CODFORCOBRO "
                     sql = sql & "AND C.FECHACOBRO = CAST('" & dr("FECHACREDITO") & "' AS DATETIME) "
-                    sql = sql & "AND C.CODCOBRADOR = " & dr("CODCOBRADOR") & " "
+                    sql = sql & "AND C.CODCOBRADOR = " & dr("CODCOBRADOR") & " " & cobranzas
                     sql = sql & " "
                     sql = sql & "ORDER BY CAMPO0, ORDEN"
 

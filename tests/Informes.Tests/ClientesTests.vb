@@ -28,4 +28,19 @@ Public Class ClientesTests
         Fila(Det(ds)(3), "Campo4", "ANULADO", "Campo5", "FAC - 0010010000004")
         Fila(Cab(ds), "Campo1", "EMPRESA PRUEBA", "Campo2", "CASA MATRIZ", "Campo4", "Del  20/05/2026 al 20/05/2026", "Campo5", "0010010000001", "Campo6", "001-001")
     End Sub
+
+    <Fact>
+    Public Sub ExtractoDeCuenta_CobroPosteriorAlCorteNoSeCuentaEnFacturaNiPagare()
+        ' CL02: sale 6 (80000) and promissory note PG-1 (50000) of 01/06, both paid by receipt 13 of 10/06.
+        bd.Ejecutar("INSERT INTO CLIENTES VALUES (2, 'CL02', 'ROJAS', 'ANA', '80022222-2', '2345678', 'CALLE 2', '0982', 1000000, 1, 1, 1, 1, 0, 10) " &
+            "INSERT INTO VENTAS (CODVENTA, CODMONEDA, CODEMPRESA, CODCLIENTE, CODCOMPROBANTE, NUMVENTA, FECHAVENTA, COTIZACION1) VALUES (6, 1, 10, 2, 1, '0010010000006', '20260601', 1) " &
+            "INSERT INTO FACTURACOBRAR VALUES (6, 1, 1, 10, '20260701', 80000, 0, '20260601') " &
+            "INSERT INTO PAGARE VALUES (1, 2, 1, 1, 'PG-1', 1, '20260601', '20260701') INSERT INTO PAGARECUOTAS VALUES (1, 1, 50000, 0, '20260701') " &
+            "INSERT INTO COBRANZAS VALUES (13, 10, 1, 1, 2, 2, '0010010000013', 1, 1, 1, 1, 1, '20260610', 130000, 130000, 0, 0, 1, 1, 1) " &
+            "INSERT INTO FACTURAAFECTADA VALUES (2, 13, 1, 1, 6, 1, 80000) INSERT INTO FACTURAAFECTADA2 VALUES (13, 1, 1, 1, 1, 50000)")
+        Dim ds = Correr(Function() inf.InfExtractoCuentasClientesResumen("1", "GUARANIES", "1", "", "", "", "", "CL02", "ROJAS ANA", "CL02", "ROJAS ANA", "V01", "ANA", "V01", "ANA", "05/06/2026", 1, 1, 0, 0, " AND C.NUMCLIENTE = 'CL02' "))
+        Assert.Equal(2, Det(ds).Count)
+        Fila(Det(ds)(0), "Campo11", "0010010000006", "Numero1", 80000, "Campo19", "", "Numero4", 0, "Numero5", 0)
+        Fila(Det(ds)(1), "Campo11", "PG-1", "Numero1", 50000, "Campo19", "", "Numero4", 0, "Numero5", 0)
+    End Sub
 End Class

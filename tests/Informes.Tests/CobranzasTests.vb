@@ -58,4 +58,16 @@ Public Class CobranzasTests
         Fila(Det(ds)(3), "Numero1", 150000, "Numero4", 150000, "Numero10", 250000, "Numero11", 250000)
         Fila(Cab(ds), "Campo1", "EMPRESA PRUEBA")
     End Sub
+
+    <Fact>
+    Public Sub RendicionFormasDeCobro_SoloLosCobrosDelFiltro()
+        ' 15/06: collector C01 takes 20000 cash from CL01 (receipt 14) and 30000 from CL03 (receipt 15), both credit collections.
+        Dim cobro = "INSERT INTO COBRANZAS VALUES ({0}, 10, 1, 1, {1}, 2, '00100100000{0}', 1, 1, 1, 1, 1, '20260615', {2}, {2}, 0, 0, 1, 1, 1) INSERT INTO CAJAFACTURASCREDITO VALUES ({0}, {0}) "
+        bd.Ejecutar("INSERT INTO CLIENTES VALUES (3, 'CL03', 'SOSA', 'EVA', '80033333-3', '3456789', 'CALLE 3', '0983', 1000000, 1, 1, 1, 1, 0, 10) " &
+            String.Format(cobro, 14, 1, 20000) & String.Format(cobro, 15, 3, 30000))
+        Dim ds = Correr(Function() inf.InfRendicionCobranzasFormaCobro(1, "GUARANIES", 1, 0, "CL01", "GOMEZ LUIS", "CL01", "GOMEZ LUIS", "C01", "JUAN PEREZ", "", "", "15/06/2026", "15/06/2026", 1,
+                                                                      " AND C.FECHACOBRO = '20260615' AND CL.NUMCLIENTE = 'CL01' "))
+        Assert.Equal(1, Det(ds).Count)
+        Fila(Det(ds)(0), "Campo1", "EFECTIVO", "Campo13", "15/06/2026", "Numero1", 20000, "Numero4", 20000)
+    End Sub
 End Class

@@ -8,9 +8,12 @@ Public MustInherit Class PruebaInforme
     Protected Const Dia As String = "20/05/2026", EMP As Long = 10
     Protected ReadOnly inf As New TalnoTec.Informes With {.empCodigo = EMP, .empDescripcion = "EMPRESA PRUEBA"}
     Protected Shared ReadOnly Carpeta As String = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c, "\"c) & "\"
+    ''' <summary>The stand-in, for a test's own rows (dated after the sample days, so other reports do not see them).</summary>
+    Protected ReadOnly bd As BaseDeDatos
     Private Shared cargado As Boolean
 
     Protected Sub New(bd As BaseDeDatos)
+        Me.bd = bd
         If cargado Then Return
         cargado = True
         bd.Ejecutar("INSERT INTO EMPRESA VALUES (1, 'OTRA EMPRESA', '80000002-2', 0x0101) " &

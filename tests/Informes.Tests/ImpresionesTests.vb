@@ -52,4 +52,13 @@ Public Class ImpresionesTests
              "Campo11", "GS", "Campo17", "TRANSFERENCIA", "Numero1", 5000)
         Assert.Equal("EMPRESA PRUEBA", Cab(ds)("Campo1"))
     End Sub
+
+    <Fact>
+    Public Sub ImagenHex_JpegConMiniaturaYMarcadoresFueraDeByte()
+        Dim aJpeg = GetType(TalnoTec.Informes).GetMethod("HexStringToJpegBytes", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        ' A preview thumbnail (FFD8 01 FFD9) inside the image, and trailing data after the image's own FFD9.
+        Assert.Equal(New Byte() {&HFF, &HD8, &HFF, &HD8, 1, &HFF, &HD9, 2, &HFF, &HD9}, aJpeg.Invoke(inf, {"0xFFD8FFD801FFD902FFD900"}))
+        ' Bytes AF FD 90 and 0F FD 8C hold FFD9 and FFD8 across two bytes, before and inside the image.
+        Assert.Equal(New Byte() {&HFF, &HD8, &HF, &HFD, &H8C, &HFF, &HD9}, aJpeg.Invoke(inf, {"AFFD90FFD80FFD8CFFD9"}))
+    End Sub
 End Class
