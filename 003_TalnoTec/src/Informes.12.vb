@@ -271,7 +271,7 @@ Partial Public Class Informes
               "MAX(CI.CODMONEDA) AS CODMONEDA, " & _
               "MAX(RTRIM(M.NUMMONEDA)) AS NUMMONEDA, " & _
               "SUM(CI.VUELTO) * -1 AS IMPORTE, " & _
-              "SUM(CI.VUELTO * CI.COTIZACION1) * -1 AS IMPORTEINFORME " & _
+              "ISNULL(SUM(CI.VUELTO * CI.COTIZACION1), 0) * -1 AS IMPORTEINFORME " & _
               "FROM CAJAINGRESOS CI, CAJA C, MONEDA M, COBRADOR CB " & _
               "WHERE CI.NUMCAJA = C.NUMCAJA " & _
               "AND C.CODCOBRADOR = CB.CODCOBRADOR " & _

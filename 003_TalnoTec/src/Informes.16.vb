@@ -79,6 +79,7 @@ Partial Public Class Informes
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
+            ser.Cerrar(sqlc)
         End Try
         Return ds
     End Function
@@ -158,6 +159,7 @@ Partial Public Class Informes
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
+            ser.Cerrar(sqlc)
         End Try
         Return ds
     End Function

@@ -179,6 +179,7 @@ Partial Public Class Informes
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
+            ser.Cerrar(sqlc)
         End Try
         Return ds
     End Function

@@ -30,6 +30,7 @@ Partial Public Class Informes
         Dim posVector As Integer
         Dim totalPorFormaCobro As Decimal
         Dim fechaAnterior As Date
+        Dim grupoEfectivo As String = ""
 
         Try
             Try
@@ -172,7 +173,7 @@ Partial Public Class Informes
                   " WHERE COB.CODFORCOBRO = C.CODFORCOBRO " & vbCrLf & _
                   " AND COB.FECHACOBRO = C.FECHACOBRO " & _
                   " AND COB.CODMONEDA = C.CODMONEDA " & _
-                  " AND COB.CODEMPRESA = 1) AS IMPORTEFORMACOBRO, " & _
+                  " AND COB.CODEMPRESA = @empCodigo" & condicionesCobrador & ") AS IMPORTEFORMACOBRO, " & _
                   " MAX(RTRIM(B.DESBANCO)) AS NUMBILLETE, MAX(RTRIM(CH.NUMDEPOSITO)) AS DESBILLETE, 1 AS CANTIDAD, SUM(CH.IMPORTE) AS IMPORTE, SUM(CH.IMPORTE) AS TOTAL, " & _
                   " 0 AS VUELTO, CONVERT(VARCHAR(10), MAX(CH.FECHAEMISION), 103) AS FECHAVENCIMIENTO " & vbCrLf & _
                   " FROM COBRANZAS C " & vbCrLf & _
@@ -217,6 +218,8 @@ Partial Public Class Informes
                 ser.Abrir(sqlc)
                 cmd.Connection = sqlc
                 cmd.CommandText = sql
+                cmd.Parameters.Clear()
+                cmd.Parameters.AddWithValue("@empCodigo", empCodigo)
 
                 totalFormaCobro = 0
                 totalForCobroPorFecha = 0
@@ -250,9 +253,13 @@ Partial Public Class Informes
                         row("Campo10") = dr("FECHAVENCIMIENTO")
 
                         If dr("NUMFORCOBRO") = "EFE" Then
-                            totalFormaCobro = totalFormaCobro + (dr("IMPORTEFORMACOBRO") - dr("VUELTO"))
-                            totalForCobroPorFecha = totalForCobroPorFecha + (dr("IMPORTEFORMACOBRO") - dr("VUELTO"))
-                            totalPorFormaCobro = totalPorFormaCobro + (dr("IMPORTEFORMACOBRO") - dr("VUELTO"))
+                            ' A credit collection comes as one row per banknote: the day's amount counts once.
+                            If grupoEfectivo <> dr("FECHAORDEN") & "|" & dr("ORDEN") & "|" & dr("CODMONEDA") Then
+                                totalFormaCobro = totalFormaCobro + (dr("IMPORTEFORMACOBRO") - dr("VUELTO"))
+                                totalForCobroPorFecha = totalForCobroPorFecha + (dr("IMPORTEFORMACOBRO") - dr("VUELTO"))
+                                totalPorFormaCobro = totalPorFormaCobro + (dr("IMPORTEFORMACOBRO") - dr("VUELTO"))
+                            End If
+                            grupoEfectivo = dr("FECHAORDEN") & "|" & dr("ORDEN") & "|" & dr("CODMONEDA")
                             row("Numero1") = totalFormaCobro
                             row("Numero2") = dr("CANTIDAD")
                             row("Numero3") = dr("IMPORTE") - dr("VUELTO")
@@ -292,6 +299,7 @@ Partial Public Class Informes
             Catch ex As Exception
                 MsgBox(ex.ToString())
             Finally
+                ser.Cerrar(sqlc)
             End Try
 
         Finally

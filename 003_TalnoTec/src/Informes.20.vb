@@ -217,6 +217,7 @@ Partial Public Class Informes
                         'si el timbrado  es mayor a 0 obtenemos x registro
                         If numeroVenta > "0" Then
                             row = ds.Tables("Detalle").NewRow
+                            numeroPuntoVenta = funcion.Descripcion_Tabla("NROTIMBRADO", "VENTAS", "NUMVENTA = '" & comprVenta.Trim & "'  AND CODCOMPROBANTE ", codigoComprobante, EmpCodigo)
                             row("Campo10") = numeroPuntoVenta
                             UltimoTimbrado = numeroPuntoVenta
                             row("Campo4") = "CONTADO"
@@ -251,14 +252,15 @@ Partial Public Class Informes
                             Dim fechaFactura1 As String = funcion.Descripcion_Tabla("CONVERT(VARCHAR(10),FECHAVENTA, 103)", "VENTAS", "NUMVENTA = '" & comprVenta.Trim & "'  AND CODCOMPROBANTE ", codigoComprobante, EmpCodigo)
                             row = ds.Tables("Detalle").NewRow
                             row("Campo4") = fechaFactura1
+                            numeroPuntoVenta = funcion.Descripcion_Tabla("NROTIMBRADO", "VENTAS", "NUMVENTA = '" & comprVenta.Trim & "'  AND CODCOMPROBANTE ", codigoComprobante, EmpCodigo)
                             row("Campo10") = numeroPuntoVenta
                             UltimoTimbrado = numeroPuntoVenta
 
 
                             fechaFactura1 = CDate(fechaFactura1)
                             'ponemos el formato de fecha x si hay problema
-                            desdeFecha = CDate(desdeFecha)
-                            hastaFecha = CDate(hastaFecha)
+                            If desdeFecha <> "" Then desdeFecha = CDate(desdeFecha)
+                            If hastaFecha <> "" Then hastaFecha = CDate(hastaFecha)
 
                             'buscamos la  fecha de la venta si esta dentro del filtro
 
@@ -267,7 +269,7 @@ Partial Public Class Informes
                                     row("Campo6") = ""
                                     'buscamos si es contado o credito
                                     If CDbl(funcion.Descripcion_Tabla("MODALIDADPAGO", "VENTAS V INNER JOIN SUCURSAL S ON S.CODSUCURSAL = V.CODSUCURSAL ",
-                                                                      "V.NUMVENTA = '" & comprVenta.Trim & "' AND V.CODCOMPROBANTE = " & codigoComprobante & condicionesSucursal & " AND V.FECHAVENTA ", desdeFecha & "' ---- ", EmpCodigo)) = 0 Then
+                                                                      "V.NUMVENTA = '" & comprVenta.Trim & "' AND V.CODCOMPROBANTE = " & codigoComprobante & condicionesSucursal & " AND V.FECHAVENTA ", fechaFactura1 & "' ---- ", EmpCodigo)) = 0 Then
                                         row("Campo4") = "CONTADO"
                                     Else
                                         row("Campo4") = "CREDITO"
@@ -275,18 +277,18 @@ Partial Public Class Informes
                                     'buscamos si es anulado
                                     If CDbl(funcion.Descripcion_Tabla("V.ESTADO", " VENTAS V INNER JOIN SUCURSAL S ON S.CODSUCURSAL = V.CODSUCURSAL ",
                                                                       "V.NUMVENTA = '" & comprVenta.Trim & "' AND V.CODCOMPROBANTE = " & codigoComprobante & condicionesSucursal & " AND V.FECHAVENTA ",
-                                                                      desdeFecha & "' ---- ", EmpCodigo)) = 1 Then
+                                                                      fechaFactura1 & "' ---- ", EmpCodigo)) = 1 Then
                                         row("Campo4") = "ANULADO"
                                     End If
                                 Else
                                     row("Campo6") = "FECHA"
                                 End If
                             ElseIf desdeFecha <> "" And hastaFecha = "" Then
-                                If fechaFactura1 >= desdeFecha Then
+                                If CDate(fechaFactura1) >= CDate(desdeFecha) Then
                                     row("Campo6") = ""
                                     'buscamos si es contado o credito
                                     If CDbl(funcion.Descripcion_Tabla("MODALIDADPAGO", "VENTAS V INNER JOIN SUCURSAL S ON S.CODSUCURSAL = V.CODSUCURSAL ",
-                                                                      "V.NUMVENTA = '" & comprVenta.Trim & "' AND V.CODCOMPROBANTE = " & codigoComprobante & condicionesSucursal & " AND V.FECHAVENTA ", desdeFecha & "' ---- ", EmpCodigo)) = 0 Then
+                                                                      "V.NUMVENTA = '" & comprVenta.Trim & "' AND V.CODCOMPROBANTE = " & codigoComprobante & condicionesSucursal & " AND V.FECHAVENTA ", fechaFactura1 & "' ---- ", EmpCodigo)) = 0 Then
                                         row("Campo4") = "CONTADO"
                                     Else
                                         row("Campo4") = "CREDITO"
@@ -294,7 +296,7 @@ Partial Public Class Informes
                                     'buscamos si es anulado
                                     If CDbl(funcion.Descripcion_Tabla("V.ESTADO", " VENTAS V INNER JOIN SUCURSAL S ON S.CODSUCURSAL = V.CODSUCURSAL ",
                                                                       "V.NUMVENTA = '" & comprVenta.Trim & "' AND V.CODCOMPROBANTE = " & codigoComprobante & condicionesSucursal & " AND V.FECHAVENTA ",
-                                                                      desdeFecha & "' ---- ", EmpCodigo)) = 1 Then
+                                                                      fechaFactura1 & "' ---- ", EmpCodigo)) = 1 Then
                                         row("Campo4") = "ANULADO"
                                     End If
 
@@ -302,11 +304,11 @@ Partial Public Class Informes
                                     row("Campo6") = "FECHA"
                                 End If
                             ElseIf desdeFecha = "" And hastaFecha <> "" Then
-                                If fechaFactura1 <= hastaFecha Then
+                                If CDate(fechaFactura1) <= CDate(hastaFecha) Then
                                     row("Campo6") = ""
                                     'buscamos si es contado o credito
                                     If CDbl(funcion.Descripcion_Tabla("MODALIDADPAGO", "VENTAS V INNER JOIN SUCURSAL S ON S.CODSUCURSAL = V.CODSUCURSAL ",
-                                                                      "V.NUMVENTA = '" & comprVenta.Trim & "' AND V.CODCOMPROBANTE = " & codigoComprobante & condicionesSucursal & " AND V.FECHAVENTA ", desdeFecha & "' ---- ", EmpCodigo)) = 0 Then
+                                                                      "V.NUMVENTA = '" & comprVenta.Trim & "' AND V.CODCOMPROBANTE = " & codigoComprobante & condicionesSucursal & " AND V.FECHAVENTA ", fechaFactura1 & "' ---- ", EmpCodigo)) = 0 Then
                                         row("Campo4") = "CONTADO"
                                     Else
                                         row("Campo4") = "CREDITO"
@@ -314,7 +316,7 @@ Partial Public Class Informes
                                     'buscamos si es anulado
                                     If CDbl(funcion.Descripcion_Tabla("V.ESTADO", " VENTAS V INNER JOIN SUCURSAL S ON S.CODSUCURSAL = V.CODSUCURSAL ",
                                                                       "V.NUMVENTA = '" & comprVenta.Trim & "' AND V.CODCOMPROBANTE = " & codigoComprobante & condicionesSucursal & " AND V.FECHAVENTA ",
-                                                                      desdeFecha & "' ---- ", EmpCodigo)) = 1 Then
+                                                                      fechaFactura1 & "' ---- ", EmpCodigo)) = 1 Then
                                         row("Campo4") = "ANULADO"
                                     End If
 

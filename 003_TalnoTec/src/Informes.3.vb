@@ -12,7 +12,7 @@ Partial Public Class Informes
         sql = ""
         sql = "SELECT CONVERT(VARCHAR(10), CI.FECINGRESO, 103) AS FECINGRESO, CI.NUMCAJA AS NUMCAJA, (RTRIM(C.NUMEROCAJA) + ' - ' + RTRIM(CB.DESCOBRADOR)) AS NUMEROCAJA, " & _
               "CI.CODINGRESO AS CODINGRESO, CI.CODMONEDA AS CODMONEDAINGRESO, RTRIM(MI.NUMMONEDA) AS NUMMONEDAINGRESO, RTRIM(MI.DESMONEDA) AS DESMONEDAINGRESO, " & _
-              "CI.VUELTO * -1 AS VUELTO, (CI.VUELTO * CI.COTIZACION1) * -1 AS VUELTOINFORME, CI.COTIZACION1 AS COTIZACION " & _
+              "CI.VUELTO * -1 AS VUELTO, (ISNULL(CI.VUELTO, 0) * CI.COTIZACION1) * -1 AS VUELTOINFORME, CI.COTIZACION1 AS COTIZACION " & _
               "FROM CAJAINGRESOS CI, CAJA C, SUCURSAL S, MONEDA MI, COBRADOR CB " & _
               "WHERE CI.NUMCAJA = C.NUMCAJA AND C.CODSUCURSAL = S.CODSUCURSAL AND C.CODCOBRADOR = CB.CODCOBRADOR " & _
               "AND CI.CODMONEDA = MI.CODMONEDA " & _
@@ -142,7 +142,7 @@ Partial Public Class Informes
                         row("Numero6") = dr1.Item("COTIZACION")
                         row("Numero2") = dr1.Item("IMPORTE")
                         If dr.Item("CODMONEDAINGRESO") = dr1.Item("CODMONEDA") Then
-                            row("Numero3") = Math.Round(dr1.Item("IMPORTE"), 0)
+                            row("Numero3") = dr1.Item("IMPORTE")
                         Else
                             If funcion.Descripcion_Tabla("DECIMALES", "MONEDA", "CODMONEDA", dr.Item("CODMONEDAINGRESO"), empCodigo) = 0 Then
                                 row("Numero3") = Math.Round(dr1.Item("IMPORTEFORMACOBROINGRESO"), 0)

@@ -397,8 +397,16 @@ Partial Public Class Informes
 
             ' Invoice i is written into Detalle row i, the same row as payment line i. The padding
             ' above leaves at least 11 rows, or as many rows as there are payment lines if that is
-            ' more. More invoices than Detalle rows would run past the table.
+            ' more. Each invoice past the last row gets a further blank row.
             For i = 0 To dV.Rows.Count - 1
+                If i = ds.Tables("Detalle").Rows.Count Then
+                    row = ds.Tables("Detalle").NewRow
+                    row.Item("Campo1") = 1
+                    row.Item("Campo11") = ""
+                    row.Item("Campo12") = ""
+                    row.Item("Campo13") = ""
+                    ds.Tables("Detalle").Rows.Add(row)
+                End If
                 row = ds.Tables("Detalle").Rows.Item(i)
                 vencimiento = dV.Rows(i).Item("FECHAVENTA").ToString
                 fechaAplicacion = dV.Rows(i).Item("FECHAPROCESO").ToString

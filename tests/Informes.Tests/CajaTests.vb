@@ -5,11 +5,8 @@ Public Class CajaTests
     Inherits PruebaInforme
     Private Const CI As String = " AND CI.FECINGRESO = '20260520' ", CE As String = " AND CE.FECHAMOVIMIENTO = '20260520' ", Caja1 As String = " AND C.NUMEROCAJA = 'CAJA01' "
 
-    Private ReadOnly bd As BaseDeDatos
-
     Public Sub New(bd As BaseDeDatos)
         MyBase.New(bd)
-        Me.bd = bd
     End Sub
 
     ''' <summary>Runs a test with further movements (codes from 900 on), removed afterwards so the other tests keep their data.</summary>
@@ -167,4 +164,29 @@ Public Class CajaTests
         ds = Correr(Function() inf.infcajaestado("CAJA01", "CAJA02", "001", "002", Dia, "21/05/2026", 1, "", "", "", "SI"))
         Fila(Det(ds).Cast(Of DataRow)().Single(), "Campo3", "A", "Campo4", "CAJA02", "Campo8", "MARIA LOPEZ")
     End Sub
+
+    <Fact>
+    Public Sub ControlDeCarga_PagoEnLaMonedaDelIngresoConservaLosCentavos()
+        Dim ds = ConIngresoEnDolares(Function() inf.infControlCargaMovimientosCaja("CAJA01", "CAJA01", "23/05/2026", "23/05/2026", 2, "USD", "7300", 2, 2, " AND CI.FECINGRESO = '20260523' ", "", ""))
+        Fila(Det(ds).Cast(Of DataRow)().Single(), "Campo5", "EFE", "Campo7", "USD", "Numero2", 100.5, "Numero3", 100.5)
+    End Sub
+
+    <Fact>
+    Public Sub VueltoNulo_EnOtraMonedaCuentaComoCero()
+        Dim ds = ConIngresoEnDolares(Function() inf.infRangoTotalConceptoCaja("CAJA01", "CAJA01", "23/05/2026", "23/05/2026", 1, "GS", "1", 0, 1, " AND CI.FECINGRESO = '20260523' ", " AND CE.FECHAMOVIMIENTO = '20260523' "))
+        Assert.Equal(733650D, Det(ds).Cast(Of DataRow)().Sum(Function(r) CDec(r("Numero2"))))
+        ds = ConIngresoEnDolares(Function() inf.infControlCargaMovimientosCaja("CAJA01", "CAJA01", "23/05/2026", "23/05/2026", 1, "GS", "1", 0, 2, " AND CI.FECINGRESO = '20260523' ", "", ""))
+        Fila(Det(ds).Cast(Of DataRow)().Single(), "Numero4", 733650, "Numero8", 0)
+    End Sub
+
+    ''' <summary>Runs a report with income 6 of 23/05/2026 in CAJA01: 100,50 dollars paid in dollars, no change amount (NULL).</summary>
+    Private Function ConIngresoEnDolares(informe As Func(Of DataSet)) As DataSet
+        bd.Ejecutar("INSERT INTO CAJAINGRESOS (CODINGRESO, TIPOINGRESO, CODUSUARIO, CODEMPRESA, NUMCAJA, CODMONEDA, COTIZACION1, IMPORTE, FECINGRESO, FECGRA, CODFORCOBRO) " &
+                    "VALUES (6, 0, 1, 10, 1, 2, 7300, 100.5, '20260523', '20260523', 1) INSERT INTO CAJAFORMACOBRO VALUES (1, 6, 1, 2, 7300, 1, 100.5)")
+        Try
+            Return Correr(informe)
+        Finally
+            bd.Ejecutar("DELETE FROM CAJAFORMACOBRO WHERE CODINGRESO = 6 DELETE FROM CAJAINGRESOS WHERE CODINGRESO = 6")
+        End Try
+    End Function
 End Class

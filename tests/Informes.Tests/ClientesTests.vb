@@ -43,4 +43,27 @@ Public Class ClientesTests
         Fila(Det(ds)(0), "Campo11", "0010010000006", "Numero1", 80000, "Campo19", "", "Numero4", 0, "Numero5", 0)
         Fila(Det(ds)(1), "Campo11", "PG-1", "Numero1", 50000, "Campo19", "", "Numero4", 0, "Numero5", 0)
     End Sub
+
+    <Fact>
+    Public Sub SecuenciaDeFacturas_TimbradoDeCadaFacturaYDeLaFaltante()
+        bd.Ejecutar("UPDATE VENTAS SET NROTIMBRADO = '12345678' WHERE CODEMPRESA = 10")
+        Dim ds = Correr(Function() inf.infControlSecuenciaFacturas("001", "001", Dia, Dia, " AND TC.NUMTIPOCOMPRO = 'FAC' ", "001-001", CInt(EMP), "0010010000001", "0010010000004"))
+        Assert.Equal(4, Det(ds).Count)
+        For Each r As DataRow In Det(ds)
+            Fila(r, "Campo10", "12345678")
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub SecuenciaDeFacturas_ConUnaSolaFechaCadaFacturaSeMideConSuFecha()
+        ' 20/05/2026 lies after 30/04/2026 and before 01/06/2026.
+        For Each fechas In {New String() {"30/04/2026", ""}, New String() {"", "01/06/2026"}}
+            Dim ds = Correr(Function() inf.infControlSecuenciaFacturas("001", "001", fechas(0), fechas(1), " AND TC.NUMTIPOCOMPRO = 'FAC' ", "001-001", CInt(EMP), "0010010000001", "0010010000004"))
+            Assert.Equal(4, Det(ds).Count)
+            Fila(Det(ds)(0), "Campo4", "CONTADO", "Campo5", "FAC - 0010010000001", "Campo6", "")
+            Fila(Det(ds)(1), "Campo4", "CREDITO", "Campo6", "")
+            Fila(Det(ds)(2), "Campo4", "FALTANTE")
+            Fila(Det(ds)(3), "Campo4", "ANULADO", "Campo6", "")
+        Next
+    End Sub
 End Class

@@ -70,4 +70,20 @@ Public Class CobranzasTests
         Assert.Equal(1, Det(ds).Count)
         Fila(Det(ds)(0), "Campo1", "EFECTIVO", "Campo13", "15/06/2026", "Numero1", 20000, "Numero4", 20000)
     End Sub
+
+    <Fact>
+    Public Sub ResumenDeValoresFormaCobro_CobroEnVariosBilletesSumaUnaVez()
+        ' Receipt 24 (27/05): 70000 cash in one note of 50000 and two of 10000.
+        bd.Ejecutar("INSERT INTO COBRANZAS VALUES (24, 10, 1, 1, 1, 2, '0010010000024', 1, 1, 1, 1, 1, '20260527', 70000, 70000, 70000, 0, 1, 1, 1) " &
+                    "INSERT INTO BILLETES VALUES (2, '10M', 'BILLETE 10.000') INSERT INTO DESGLOSEBILLETE VALUES (2, 24, 1, 1) INSERT INTO DESGLOSEBILLETEDETALLE VALUES (2, 1) " &
+                    "INSERT INTO DESGLOSEBILLETEDET VALUES (2, 1, 1, 1, 50000) INSERT INTO DESGLOSEBILLETEDET VALUES (2, 1, 2, 2, 10000)")
+        Try
+            Dim ds = Correr(Function() inf.InfResumenValoresFormaCobro("27/05/2026", "27/05/2026", "C01", "C01", "GS", "GS", 1, "GS", 1, " AND CI.FECINGRESO = '20260527' ", " AND C.FECHACOBRO = '20260527' ", "", 0))
+            Assert.Equal(2, Det(ds).Count)
+            Fila(Det(ds)(1), "Numero1", 70000, "Numero10", 70000, "Numero11", 70000)
+        Finally
+            bd.Ejecutar("DELETE FROM DESGLOSEBILLETEDET WHERE CODDESGLOSE = 2 DELETE FROM DESGLOSEBILLETEDETALLE WHERE CODDESGLOSE = 2 " &
+                        "DELETE FROM DESGLOSEBILLETE WHERE CODDESGLOSE = 2 DELETE FROM BILLETES WHERE CODBILLETE = 2 DELETE FROM COBRANZAS WHERE CODCOBRANZA = 24")
+        End Try
+    End Sub
 End Class

@@ -27,6 +27,23 @@ Public Class ImpresionesTests
     End Sub
 
     <Fact>
+    Public Sub Recibo2_MasFacturasQueLineas()
+        ' Receipt 23 (27/05) settles twelve instalments of sale 2 with one cash line.
+        Dim datos = "INSERT INTO COBRANZAS VALUES (23, 10, 1, 1, 1, 2, '0010010000023', 1, 1, 1, 1, 1, '20260527', 78000, 78000, 78000, 0, 1, 1, 1) "
+        For c = 1 To 12
+            datos &= String.Format("INSERT INTO FACTURAAFECTADA VALUES ({0}, 23, 1, 1, 2, {1}, {1}000) ", c + 1, c)
+        Next
+        bd.Ejecutar(datos)
+        Try
+            Dim ds = Correr(Function() inf.impRecibo2(23))
+            Assert.Equal(12, Det(ds).Count)
+            Assert.Equal(78000D, Det(ds).Cast(Of DataRow)().Sum(Function(r) CDec(r("Numero7"))))
+        Finally
+            bd.Ejecutar("DELETE FROM FACTURAAFECTADA WHERE CODCOBRANZA = 23 DELETE FROM COBRANZAS WHERE CODCOBRANZA = 23")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub Recibo_EmpresaLogoYSonEnLetras()
         ' As Module1 creates it, with no company set: the receipt takes the company from its argument.
         Dim ds = Correr(Function() New TalnoTec.Informes().impRecibo(10, Carpeta, EMP))
