@@ -358,19 +358,6 @@ Partial Public Class Informes
                 ds.Tables("Detalle").Rows.Add(row)
             Next
 
-            ' Blank rows bring the detail up to 11 lines for the fixed receipt layout. With 4
-            ' payment lines, 11 - 4 = 7 blank rows are added. With 11 or more lines the loop does
-            ' not run.
-            For p = 1 To (11 - dt.Rows.Count)
-                row = ds.Tables("Detalle").NewRow
-                row.Item("Campo1") = 1
-                row.Item("Campo11") = ""
-                row.Item("Campo12") = ""
-                row.Item("Campo13") = ""
-
-                ds.Tables("Detalle").Rows.Add(row)
-            Next
-
             ' The two APLICACIONRECIBO joins can repeat an invoice, and the GROUP BY folds those
             ' repeats back into one row. The sort uses the sale date as a datetime, not the
             ' dd/mm/yyyy text, so invoices come out in date order.
@@ -395,18 +382,22 @@ Partial Public Class Informes
             da = New SqlDataAdapter(cmd)
             da.Fill(dV)
 
+            ' Blank rows bring the detail up to 11 lines for the fixed receipt layout, or to one
+            ' line per invoice when there are more. With 4 payment lines and up to 11 invoices,
+            ' 11 - 4 = 7 blank rows are added. With more lines than that the loop does not run.
+            For p = 1 To (Math.Max(11, dV.Rows.Count) - dt.Rows.Count)
+                row = ds.Tables("Detalle").NewRow
+                row.Item("Campo1") = 1
+                row.Item("Campo11") = ""
+                row.Item("Campo12") = ""
+                row.Item("Campo13") = ""
+
+                ds.Tables("Detalle").Rows.Add(row)
+            Next
+
             ' Invoice i is written into Detalle row i, the same row as payment line i. The padding
-            ' above leaves at least 11 rows, or as many rows as there are payment lines if that is
-            ' more. Each invoice past the last row gets a further blank row.
+            ' above leaves a row for every invoice.
             For i = 0 To dV.Rows.Count - 1
-                If i = ds.Tables("Detalle").Rows.Count Then
-                    row = ds.Tables("Detalle").NewRow
-                    row.Item("Campo1") = 1
-                    row.Item("Campo11") = ""
-                    row.Item("Campo12") = ""
-                    row.Item("Campo13") = ""
-                    ds.Tables("Detalle").Rows.Add(row)
-                End If
                 row = ds.Tables("Detalle").Rows.Item(i)
                 vencimiento = dV.Rows(i).Item("FECHAVENTA").ToString
                 fechaAplicacion = dV.Rows(i).Item("FECHAPROCESO").ToString
