@@ -46,7 +46,7 @@ Partial Public Class Ventas
                 Dim file As String = Path + "\Temp_" + Now.ToShortDateString.Replace("/", "") + "_" + CStr(Now.Hour) + CStr(Now.Minute) + CStr(Now.Second) + ".pdf"
                 For Continuar = 1 To cantidad
                     Dim bytes As Byte() = Convert.FromBase64String(kude)
-                    If Continuar = 1 Then IO.File.WriteAllBytes(file, Convert.FromBase64String(kude))
+                    If Continuar = 1 Then IO.File.WriteAllBytes(file, bytes)
                     ' The "Print" verb sends to the default printer, so the target is made the
                     ' default first.
                     Shell(String.Format("rundll32 printui.dll,PrintUIEntry /y /n ""{0}""", Replace(Impresora, """", "")), AppWinStyle.Hide)
