@@ -1,5 +1,5 @@
 #!/usr/bin/env bash
-# ejemplo.sh: 004 ABD_O, 005 Configuracion, 007 FirmaDigital, 001 e-mail, 003 reports, 009 sales and 008 RUC queries, against the stand-ins
+# ejemplo.sh: 004 ABD_O, 005 Configuracion, 007 FirmaDigital, e-mail, 003 reports, 009 sales and 008 RUC queries, against the stand-ins
 set -e
 cd "$(dirname "$0")"
 dotnet build Integrador.sln -nologo -v q >/dev/null
@@ -29,7 +29,7 @@ class Ejemplo { static void Main(string[] a) {
   var firma = new FirmaDigital.ProcesosFirmaTxt(a[1], "prueba123", "cobrador prueba");
   Console.WriteLine("FirmaDigital: " + firma.Encriptar("Factura 001-001-0000001").Substring(0, 24) + "...");
   File.WriteAllText("firma.txt", firma.Firmar("Factura 001-001-0000001"));
-  // 001 EmailerMailKit: send the signature with that setup
+  // EmailerMailKit: send the signature with that setup
   var smtp = new System.Net.Mail.SmtpClient((string)m["HOST"], int.Parse((string)m["PUERTO"])) { Credentials = new System.Net.NetworkCredential((string)m["CREDENCIALMAIL"], (string)m["CREDENCIALPASSW"]) };
   new EmailerMailKit.EmailSender(smtp, (string)m["CorreoDeEnvio"]).SendEmailAsync("cliente@correo.com.py", "Factura 001-001-0000001", "<p>Adjuntamos la firma.</p>", new string[0], new string[0], new[] { "firma.txt" }, new Log(), 30, false).Wait();
   // 003 TalnoTec.Informes: the currency report of company 1, one Detalle row per currency

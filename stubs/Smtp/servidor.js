@@ -1,4 +1,4 @@
-// Stand-in for the mail (SMTP) server that 001_EmailerMailKit's EmailSender sends to: the npm package
+// Stand-in for the mail (SMTP) server that EmailerMailKit's EmailSender sends to: the npm package
 // smtp-server does the protocol (AUTH PLAIN/LOGIN, STARTTLS, implicit TLS). Listens on 127.0.0.1 on two
 // free ports: plain (with STARTTLS) and implicit TLS (as port 465 does, for EnviarCorreoSimple).
 // Keeps each message as <n>.eml in the folder, its envelope first as X-Envelope-From/X-Envelope-To
