@@ -1,5 +1,5 @@
 #!/usr/bin/env bash
-# ejemplo.sh: 004 ABD_O, 005 Configuracion, 007 FirmaDigital, e-mail, 003 reports, 009 sales and 008 RUC queries, against the stand-ins
+# ejemplo.sh: 004 ABD_O, 005 Configuracion, 007 FirmaDigital, e-mail, reports, 009 sales and 008 RUC queries, against the stand-ins
 set -e
 cd "$(dirname "$0")"
 dotnet build Integrador.sln -nologo -v q >/dev/null
@@ -32,7 +32,7 @@ class Ejemplo { static void Main(string[] a) {
   // EmailerMailKit: send the signature with that setup
   var smtp = new System.Net.Mail.SmtpClient((string)m["HOST"], int.Parse((string)m["PUERTO"])) { Credentials = new System.Net.NetworkCredential((string)m["CREDENCIALMAIL"], (string)m["CREDENCIALPASSW"]) };
   new EmailerMailKit.EmailSender(smtp, (string)m["CorreoDeEnvio"]).SendEmailAsync("cliente@correo.com.py", "Factura 001-001-0000001", "<p>Adjuntamos la firma.</p>", new string[0], new string[0], new[] { "firma.txt" }, new Log(), 30, false).Wait();
-  // 003 TalnoTec.Informes: the currency report of company 1, one Detalle row per currency
+  // TalnoTec.Informes: the currency report of company 1, one Detalle row per currency
   new SqlCommand("INSERT INTO MONEDA VALUES (1, 'GS', 'GUARANIES', 'Gs.', 0, 1, 1) INSERT INTO MONEDA VALUES (2, 'USD', 'DOLARES', 'U$S', 1, 0, 1)", cn).ExecuteNonQuery();
   foreach (DataRow f in new TalnoTec.Informes { empCodigo = 1, empDescripcion = "EMPRESA DEMO S.A." }.infMoneda(1).Tables["Detalle"].Rows) Console.WriteLine("Informes: " + f["Campo1"] + " " + f["Campo2"] + " " + f["Campo3"] + " decimales " + f["Campo4"]);
   // 009 MineNex.Ventas: a scale ticket as the scale hands it over, then its lines as the point of sale reads them
