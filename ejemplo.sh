@@ -1,5 +1,5 @@
 #!/usr/bin/env bash
-# ejemplo.sh: 004 ABD_O, 005 Configuracion, 007 FirmaDigital, e-mail, reports, 009 sales and 008 RUC queries, against the stand-ins
+# ejemplo.sh: ABD_O, 005 Configuracion, 007 FirmaDigital, e-mail, reports, 009 sales and 008 RUC queries, against the stand-ins
 set -e
 cd "$(dirname "$0")"
 dotnet build Integrador.sln -nologo -v q >/dev/null
@@ -16,7 +16,7 @@ cat >$T/Ejemplo.cs <<'EOF'
 using System; using System.Data; using System.Data.SqlClient; using System.IO;
 class Log : Emailer.ILog { public void Register(string t, int n = 0) { if (n > 0) Console.Write(t); } }
 class Ejemplo { static void Main(string[] a) {
-  // 004 BD.ABD_O: the "Oracle" connection, handed on to the database that appsettings.json names
+  // BD.ABD_O: the "Oracle" connection, handed on to the database that appsettings.json names
   var cn = new BD.ABD().Abrir();
   new SqlCommand("INSERT INTO ARTICULO VALUES (1, 'Pollo entero')", cn).ExecuteNonQuery();
   foreach (DataRow f in new BD.ABD_O().probarConexion().Rows) Console.WriteLine("ABD_O: " + f[0] + " " + f[1]);

@@ -1,5 +1,5 @@
 // Stand-in for Oracle.ManagedDataAccess (ODP.NET managed driver), which is not served for net48.
-// Only the members 004_BD/src/ABD_O.vb calls. The Oracle classes hand on to System.Data.SqlClient,
+// Only the members src/BD/ABD_O.vb calls. The Oracle classes hand on to System.Data.SqlClient,
 // so ABD_O's queries run against the SQL Server named by the settings (ABD_O takes its connection
 // string from appsettings.json, like ABD).
 using System.Data;

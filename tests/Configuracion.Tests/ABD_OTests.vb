@@ -2,7 +2,7 @@ Imports System.Data.SqlClient
 Imports BD
 Imports Oracle.ManagedDataAccess.Client
 
-' 004_BD ABD_O: la conexión "Oracle" del sustituto pasa al SQL Server que nombran los ajustes
+' BD ABD_O: la conexión "Oracle" del sustituto pasa al SQL Server que nombran los ajustes
 <Collection("BD")>
 Public Class ABD_OTests
     Private ReadOnly bd As BaseDeDatos
