@@ -1,5 +1,5 @@
 #!/usr/bin/env bash
-# ejemplo.sh: ABD_O, 005 Configuracion, 007 FirmaDigital, e-mail, reports, 009 sales and 008 RUC queries, against the stand-ins
+# ejemplo.sh: ABD_O, Configuracion, 007 FirmaDigital, e-mail, reports, 009 sales and 008 RUC queries, against the stand-ins
 set -e
 cd "$(dirname "$0")"
 dotnet build Integrador.sln -nologo -v q >/dev/null
@@ -20,7 +20,7 @@ class Ejemplo { static void Main(string[] a) {
   var cn = new BD.ABD().Abrir();
   new SqlCommand("INSERT INTO ARTICULO VALUES (1, 'Pollo entero')", cn).ExecuteNonQuery();
   foreach (DataRow f in new BD.ABD_O().probarConexion().Rows) Console.WriteLine("ABD_O: " + f[0] + " " + f[1]);
-  // 005 SentConfiguracion: store the outgoing mail setup and read it back
+  // SentConfiguracion: store the outgoing mail setup and read it back
   var cfg = new SentConfiguracion.Configuracion();
   cfg.InsertarConfiguracionMail(a[0], "127.0.0.1", "facturas@empresa.com.py", "clave", "facturas@empresa.com.py", "", "", "");
   DataRow m = cfg.DsRecuperarConfiguracionMail().Rows[0];

@@ -2,7 +2,7 @@ Imports System.Data.SqlClient
 Imports System.Globalization
 Imports System.Net.NetworkInformation
 
-' Trabajos de 005_SentConfiguracion contra el sustituto de SQL Server (empresas 91-99 propias de estas pruebas)
+' Trabajos de SentConfiguracion contra el sustituto de SQL Server (empresas 91-99 propias de estas pruebas)
 <Collection("BD")>
 Public Class ConfiguracionTests
     Private ReadOnly bd As BaseDeDatos
