@@ -6,7 +6,7 @@ dotnet build Integrador.sln -nologo -v q >/dev/null
 [ -d stubs/Smtp/node_modules ] || (cd stubs/Smtp && npm ci --silent)
 T=$(mktemp -d) P=$(shuf -i 20000-60000 -n 1) R=$PWD
 W=$((P + 1))
-cp -r 006_Sistema/src/bin/Debug/net48/. $T && sed -i "s/127.0.0.1,14330/127.0.0.1,$P/" $T/appsettings.json
+cp -r src/Sistema/bin/Debug/net48/. $T && sed -i "s/127.0.0.1,14330/127.0.0.1,$P/" $T/appsettings.json
 dotnet stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll --port $P --data $T/ejemplo.db --script db/schema.sql >/dev/null & SQL=$!
 node stubs/Smtp/servidor.js $T/correo facturas@empresa.com.py clave >$T/smtp & SMTP=$!
 dotnet stubs/MiFactura/bin/Debug/net10.0/MiFactura.dll --port $W >/dev/null & WS=$!

@@ -13,6 +13,6 @@ dotnet stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll "${SQL[@]}" & SQLPID=$!
 dotnet stubs/MiFactura/bin/Debug/net10.0/MiFactura.dll --port 18080 --data "$DATOS/mifactura" & WSPID=$!
 trap 'kill $SQLPID $WSPID 2>/dev/null' EXIT
 sleep 3
-cd 006_Sistema/src/bin/Debug/net48
+cd src/Sistema/bin/Debug/net48
 export LANG=es_PY.UTF-8 MONO_IOMAP=all
 if [ -n "${DISPLAY:-}" ]; then mono Sistema.exe; else xvfb-run -a -s "-screen 0 1600x900x24" mono Sistema.exe; fi

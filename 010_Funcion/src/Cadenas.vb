@@ -1,5 +1,5 @@
 ''' <summary>
-''' String helpers. The callers (006 Module1, TalnoTec's Informes) only create it; no member is called.
+''' String helpers. The callers (Sistema's Module1, TalnoTec's Informes) only create it; no member is called.
 ''' </summary>
 Public Class Cadenas
 End Class

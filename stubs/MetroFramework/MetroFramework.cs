@@ -1,5 +1,5 @@
 // Stands in for MetroModernUI (MetroFramework.dll, namespaces MetroFramework, .Forms, .Controls), which is
-// not served. Only what FacturacionElectronica and 006_Sistema use: each Metro control is the matching
+// not served. Only what FacturacionElectronica and Sistema use: each Metro control is the matching
 // WinForms control plus the Metro-only properties their designers set; MetroMessageBox is a MessageBox.
 using System.Drawing;
 using System.Windows.Forms;
