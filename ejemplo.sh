@@ -1,5 +1,5 @@
 #!/usr/bin/env bash
-# ejemplo.sh: ABD_O, Configuracion, 007 FirmaDigital, e-mail, reports, 009 sales and 008 RUC queries, against the stand-ins
+# ejemplo.sh: ABD_O, Configuracion, FirmaDigital, e-mail, reports, 009 sales and 008 RUC queries, against the stand-ins
 set -e
 cd "$(dirname "$0")"
 dotnet build Integrador.sln -nologo -v q >/dev/null
@@ -25,7 +25,7 @@ class Ejemplo { static void Main(string[] a) {
   cfg.InsertarConfiguracionMail(a[0], "127.0.0.1", "facturas@empresa.com.py", "clave", "facturas@empresa.com.py", "", "", "");
   DataRow m = cfg.DsRecuperarConfiguracionMail().Rows[0];
   Console.WriteLine("Configuracion: " + m["HOST"] + ":" + m["PUERTO"] + " " + m["CREDENCIALMAIL"]);
-  // 007 FirmaDigital: encrypt and sign a text with the .p12 certificate
+  // FirmaDigital: encrypt and sign a text with the .p12 certificate
   var firma = new FirmaDigital.ProcesosFirmaTxt(a[1], "prueba123", "cobrador prueba");
   Console.WriteLine("FirmaDigital: " + firma.Encriptar("Factura 001-001-0000001").Substring(0, 24) + "...");
   File.WriteAllText("firma.txt", firma.Firmar("Factura 001-001-0000001"));

@@ -1,5 +1,5 @@
 // Stands in for Crystal Reports (CrystalDecisions.CrystalReports.Engine / CrystalDecisions.Shared), which
-// cannot be had: only what 007_FirmaDigital calls. ExportToDisk(PortableDocFormat, path) writes a small,
+// cannot be had: only what FirmaDigital calls. ExportToDisk(PortableDocFormat, path) writes a small,
 // valid one-page PDF (hand-written, standard Helvetica font) in place of the rendered report.
 using System;
 using System.IO;

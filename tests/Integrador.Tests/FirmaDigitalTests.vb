@@ -4,7 +4,7 @@ Imports System.Security.Cryptography.Pkcs
 Imports System.Text.RegularExpressions
 Imports FirmaDigital
 
-' Pruebas de 007_FirmaDigital: certificado de prueba Datos\FirmaPrueba.p12 (RSA 2048, autofirmado)
+' Pruebas de FirmaDigital: certificado de prueba Datos\FirmaPrueba.p12 (RSA 2048, autofirmado)
 Public Class FirmaDigitalTests
     Private Const Clave As String = "prueba123"
     Private Const AliasCert As String = "cobrador prueba"
@@ -97,7 +97,7 @@ Public Class FirmaDigitalTests
     End Sub
 End Class
 
-' Trabajos de 007 contra la tabla CERTIFICADO del sustituto de SQL Server
+' Trabajos de FirmaDigital contra la tabla CERTIFICADO del sustituto de SQL Server
 <Collection("BD")>
 Public Class FirmaDigitalBDTests
     Private ReadOnly bd As BaseDeDatos
