@@ -1,5 +1,5 @@
 #!/usr/bin/env bash
-# ejemplo.sh: ABD_O, Configuracion, FirmaDigital, e-mail, reports, 009 sales and 008 RUC queries, against the stand-ins
+# ejemplo.sh: ABD_O, Configuracion, FirmaDigital, e-mail, reports, 009 sales and RUC queries, against the stand-ins
 set -e
 cd "$(dirname "$0")"
 dotnet build Integrador.sln -nologo -v q >/dev/null
@@ -41,7 +41,7 @@ class Ejemplo { static void Main(string[] a) {
   ticket.Rows.Add("T001", "15/12/2026", "1", 1, "P01", 2.4m, 25000m, 60000m, "10:30");
   var ventas = new MineNex.Ventas(); Console.WriteLine("Ventas: InsertarDeBalanza " + ventas.InsertarDeBalanza(ticket, 1, 1));
   foreach (DataRow f in ventas.DsRecorrerBalanza("T001", "15/12/2026", "10:30", 1, 1).Rows) Console.WriteLine("Ventas: ticket " + f["CODTICKET"] + " " + f["DESPRODUCTO"] + " " + f["PESOTOTAL"] + " kg " + f["IMPORTE"]);
-  // 008 MiFacturaServices.RucConsulta: a taxpayer's name and state from the e-invoicing service
+  // MiFacturaServices.RucConsulta: a taxpayer's name and state from the e-invoicing service
   var ruc = new MiFacturaServices.RucConsulta(a[2]).RetornoClienteDatos("80000002-1", 1);
   Console.WriteLine("RucConsulta: " + ruc.Ruc + " " + ruc.RazonSocial + " " + ruc.EstadoRucTxT);
 } }

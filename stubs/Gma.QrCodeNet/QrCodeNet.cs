@@ -1,5 +1,5 @@
 // Stands in for QrCode.Net (Gma.QrCodeNet.Encoding, .Encoding.Windows.Render), which is not served.
-// Only what 008 Funcion.getQR uses: the code itself is made by QRCoder; the renderer paints its modules.
+// Only what MiFacturaServices' Funcion.getQR uses: the code itself is made by QRCoder; the renderer paints its modules.
 using System.Drawing;
 using System.Drawing.Imaging;
 using System.IO;

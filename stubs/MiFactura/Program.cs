@@ -1,5 +1,5 @@
 // Stand-in for the MiFactura e-invoicing web service (SOAP 1.1 over HTTP, namespace
-// http://ws.efactura.isaltda.py/) that 008_MiFacturaServices (Ws, ReEnvio_ReConsulta, RucConsulta)
+// http://ws.efactura.isaltda.py/) that MiFacturaServices (Ws, ReEnvio_ReConsulta, RucConsulta)
 // calls with RestSharp. Answers are SOAP envelopes with ns2: elements, computed from the documents it
 // has been sent (kept by Almacen) and from contribuyentes.csv for RUC queries. Any path is accepted.
 // Start: dotnet run --project stubs/MiFactura -- --port 18080 [--data folder]
@@ -143,7 +143,7 @@ public static class Program
             new XElement(Soap + "Body", new XElement(Ns + (operacion + "Response"), new XAttribute(XNamespace.Xmlns + "ns2", Ns), contenido)))
         .ToString(SaveOptions.DisableFormatting);
 
-    /// <summary>An ns2: element, or nothing for an empty value (008 reads each element's first text node).</summary>
+    /// <summary>An ns2: element, or nothing for an empty value (MiFacturaServices reads each element's first text node).</summary>
     static XElement E(string nombre, string valor) => string.IsNullOrEmpty(valor) ? null : new XElement(Ns + nombre, valor);
 
     static XmlNode Hijo(XmlNode nodo, string nombre) =>

@@ -9,7 +9,7 @@ using Xunit;
 namespace MiFacturaServices.Tests
 {
     /// <summary>
-    /// What 008 writes to the database: the answer's KuDE and signed XML on the document, and the
+    /// What MiFacturaServices writes to the database: the answer's KuDE and signed XML on the document, and the
     /// service errors in LOG_FAC_ELECTRONICA (from Ws.Anular and the RUC queries).
     /// </summary>
     [Collection("BD")]
