@@ -1,5 +1,5 @@
 #!/usr/bin/env bash
-# ejemplo.sh: ABD_O, Configuracion, FirmaDigital, e-mail, reports, 009 sales and RUC queries, against the stand-ins
+# ejemplo.sh: ABD_O, Configuracion, FirmaDigital, e-mail, reports, sales and RUC queries, against the stand-ins
 set -e
 cd "$(dirname "$0")"
 dotnet build Integrador.sln -nologo -v q >/dev/null
@@ -35,7 +35,7 @@ class Ejemplo { static void Main(string[] a) {
   // TalnoTec.Informes: the currency report of company 1, one Detalle row per currency
   new SqlCommand("INSERT INTO MONEDA VALUES (1, 'GS', 'GUARANIES', 'Gs.', 0, 1, 1) INSERT INTO MONEDA VALUES (2, 'USD', 'DOLARES', 'U$S', 1, 0, 1)", cn).ExecuteNonQuery();
   foreach (DataRow f in new TalnoTec.Informes { empCodigo = 1, empDescripcion = "EMPRESA DEMO S.A." }.infMoneda(1).Tables["Detalle"].Rows) Console.WriteLine("Informes: " + f["Campo1"] + " " + f["Campo2"] + " " + f["Campo3"] + " decimales " + f["Campo4"]);
-  // 009 MineNex.Ventas: a scale ticket as the scale hands it over, then its lines as the point of sale reads them
+  // MineNex.Ventas: a scale ticket as the scale hands it over, then its lines as the point of sale reads them
   new SqlCommand("INSERT INTO PRODUCTOS (CODPRODUCTO, DESPRODUCTO, CODIGOORIGINAL, CODEMPRESA) VALUES (1, 'POLLO ENTERO', 'P01', 1)", cn).ExecuteNonQuery();
   var ticket = new DataTable(); foreach (var c in "ticket,Fecha,SucPertenece,vendedor,CodigoOriginal,Cantidad,Precio,Importe,Hora".Split(',')) ticket.Columns.Add(c, typeof(object));
   ticket.Rows.Add("T001", "15/12/2026", "1", 1, "P01", 2.4m, 25000m, 60000m, "10:30");
