@@ -36,18 +36,18 @@ namespace EmailerMailKit
         /// </summary>
         public void SendEmail(string emailTo, string subject, string message, string cc, string bcc, string[] attachment, Hashtable embeddedImages)
         {
-            MimeMessage message2 = new MimeMessage();
-            message2.From.Add(new MailboxAddress("", this._emailFrom));
-            message2.To.Add(new MailboxAddress("", emailTo));
-            message2.Subject = subject;
-            BodyBuilder bodyBuilder1 = new BodyBuilder();
-            bodyBuilder1.HtmlBody = message;
+            MimeMessage messageToSend = new MimeMessage();
+            messageToSend.From.Add(new MailboxAddress("", this._emailFrom));
+            messageToSend.To.Add(new MailboxAddress("", emailTo));
+            messageToSend.Subject = subject;
+            BodyBuilder builder = new BodyBuilder();
+            builder.HtmlBody = message;
             // An empty or blank CC string is skipped. A null one throws on Trim, so callers must
             // pass a string.
             if (!cc.Trim().Equals(""))
             {
                 foreach (InternetAddress mailbox in InternetAddressList.Parse(cc))
-                    message2.Cc.Add(mailbox);
+                    messageToSend.Cc.Add(mailbox);
             }
             if (embeddedImages != null)
             {
@@ -56,23 +56,23 @@ namespace EmailerMailKit
                     // Every inline image gets the same file name. The HTML body tells them apart
                     // only by the ContentId set from the table key on the next line. Each value
                     // must be a byte array, or the cast throws.
-                    MimeEntity mimeEntity = bodyBuilder1.LinkedResources.Add("image.png", new MemoryStream((byte[]) embeddedImages[(object) (string) key]), new CancellationToken());
+                    MimeEntity mimeEntity = builder.LinkedResources.Add("image.png", new MemoryStream((byte[]) embeddedImages[(string) key]), new CancellationToken());
                     mimeEntity.ContentId = key.ToString();
                 }
             }
             if (!bcc.Trim().Equals(""))
             {
                 foreach (InternetAddress mailbox in InternetAddressList.Parse(bcc))
-                    message2.Bcc.Add(mailbox);
+                    messageToSend.Bcc.Add(mailbox);
             }
             // Attachment paths are added as given. A missing file throws here and stops the send,
             // because this overload has no catch.
             if (attachment.Length != 0)
             {
                 foreach (string fileName in attachment)
-                    bodyBuilder1.Attachments.Add(fileName, new CancellationToken());
+                    builder.Attachments.Add(fileName, new CancellationToken());
             }
-            message2.Body = bodyBuilder1.ToMessageBody();
+            messageToSend.Body = builder.ToMessageBody();
             using (MailKit.Net.Smtp.SmtpClient client = new MailKit.Net.Smtp.SmtpClient())
             {
                 // Dropping XOAUTH2 keeps MailKit from choosing the OAuth mechanism, so
@@ -84,8 +84,8 @@ namespace EmailerMailKit
                 // The credentials are looked up by host and port on the System.Net.Mail client,
                 // which holds only settings here. The actual connection is made by the MailKit
                 // client.
-                client.Authenticate(this._smtpClient.Credentials.GetCredential(this._smtpClient.Host, this._smtpClient.Port, (string) null).UserName, this._smtpClient.Credentials.GetCredential(this._smtpClient.Host, this._smtpClient.Port, (string) null).Password);
-                client.Send(message2);
+                client.Authenticate(this._smtpClient.Credentials.GetCredential(this._smtpClient.Host, this._smtpClient.Port, null).UserName, this._smtpClient.Credentials.GetCredential(this._smtpClient.Host, this._smtpClient.Port, null).Password);
+                client.Send(messageToSend);
                 client.Disconnect(true);
             }
         }
@@ -104,21 +104,21 @@ namespace EmailerMailKit
           ref string log,
           Hashtable embeddedImages)
         {
-            MimeMessage message2 = new MimeMessage();
-            message2.From.Add(new MailboxAddress("", this._emailFrom));
+            MimeMessage messageToSend = new MimeMessage();
+            messageToSend.From.Add(new MailboxAddress("", this._emailFrom));
             // emailTo may hold several addresses in one string, and all of them become To
             // recipients.
             foreach (InternetAddress mailbox in InternetAddressList.Parse(emailTo))
-                message2.To.Add(mailbox);
-            log = log + "Para = " + message2.To.ToString(true) + "  \n";
-            message2.Subject = subject;
-            BodyBuilder bodyBuilder1 = new BodyBuilder();
-            bodyBuilder1.HtmlBody = message;
+                messageToSend.To.Add(mailbox);
+            log = log + "Para = " + messageToSend.To.ToString(true) + "  \n";
+            messageToSend.Subject = subject;
+            BodyBuilder builder = new BodyBuilder();
+            builder.HtmlBody = message;
             if (embeddedImages != null)
             {
                 foreach (object key in embeddedImages.Keys)
                 {
-                    MimeEntity mimeEntity = bodyBuilder1.LinkedResources.Add("image.png", new MemoryStream((byte[]) embeddedImages[(object) (string) key]), new CancellationToken());
+                    MimeEntity mimeEntity = builder.LinkedResources.Add("image.png", new MemoryStream((byte[]) embeddedImages[(string) key]), new CancellationToken());
                     mimeEntity.ContentId = key.ToString();
                 }
             }
@@ -133,12 +133,12 @@ namespace EmailerMailKit
                         try
                         {
                             foreach (InternetAddress mailbox in InternetAddressList.Parse(dir))
-                                message2.Cc.Add(mailbox);
-                            log = log + "--Con copia = " + message2.Cc.ToString(true) + "  \n";
+                                messageToSend.Cc.Add(mailbox);
+                            log = log + "--Con copia = " + messageToSend.Cc.ToString(true) + "  \n";
                         }
                         catch (Exception ex)
                         {
-                            log = log + "--Error al agregar con copia= " + ((object)cc)?.ToString() + ((object)ex)?.ToString() + "  \n";
+                            log = log + "--Error al agregar con copia= " + cc + ex + "  \n";
                         }
                     }
                 }
@@ -152,11 +152,11 @@ namespace EmailerMailKit
                         try
                         {
                             foreach (InternetAddress mailbox in InternetAddressList.Parse(dir))
-                                message2.Bcc.Add(mailbox);
+                                messageToSend.Bcc.Add(mailbox);
                         }
                         catch (Exception ex)
                         {
-                            log = log + "--Error al agregar bcc= " + ((object)cc)?.ToString() + ((object)ex)?.ToString() + "  \n";
+                            log = log + "--Error al agregar bcc= " + cc + ex + "  \n";
                         }
                     }
                 }
@@ -169,15 +169,15 @@ namespace EmailerMailKit
                 {
                     try
                     {
-                        bodyBuilder1.Attachments.Add(fileName, new CancellationToken());
+                        builder.Attachments.Add(fileName, new CancellationToken());
                     }
                     catch (Exception ex)
                     {
-                        log = log + "--Error al agregar atachment= " + fileName + " " + ((object)ex)?.ToString() + "  \n";
+                        log = log + "--Error al agregar atachment= " + fileName + " " + ex + "  \n";
                     }
                 }
             }
-            message2.Body = bodyBuilder1.ToMessageBody();
+            messageToSend.Body = builder.ToMessageBody();
             using (MailKit.Net.Smtp.SmtpClient client = new MailKit.Net.Smtp.SmtpClient())
             {
                 client.AuthenticationMechanisms.Remove("XOAUTH2");
@@ -188,10 +188,10 @@ namespace EmailerMailKit
                 client.Connect(this._smtpClient.Host, this._smtpClient.Port, SecureSocketOptions.Auto);
                 log = log + "--Host Conectado\n";
                 log = log + "--Se procederá a la autenticación puerto + " + this._smtpClient.Port.ToString() + " \n";
-                client.Authenticate(this._smtpClient.Credentials.GetCredential(this._smtpClient.Host, this._smtpClient.Port, (string) null).UserName, this._smtpClient.Credentials.GetCredential(this._smtpClient.Host, this._smtpClient.Port, (string) null).Password);
+                client.Authenticate(this._smtpClient.Credentials.GetCredential(this._smtpClient.Host, this._smtpClient.Port, null).UserName, this._smtpClient.Credentials.GetCredential(this._smtpClient.Host, this._smtpClient.Port, null).Password);
                 log = log + "--Autenticado Correctamente\n";
                 log = log + "--Se procederá a enviar el correo\n";
-                client.Send(message2);
+                client.Send(messageToSend);
                 log = log + "--Correo Enviado \n";
                 log = log + "--Se procederá a desconectar del servidor \n";
                 client.Disconnect(true);
@@ -225,7 +225,7 @@ namespace EmailerMailKit
             {
                 foreach (object entry in embeddedImages.Keys)
                 {
-                    MimeEntity imagen = builder.LinkedResources.Add("image.png", new MemoryStream((byte[]) embeddedImages[(object) (string) entry]), new CancellationToken());
+                    MimeEntity imagen = builder.LinkedResources.Add("image.png", new MemoryStream((byte[]) embeddedImages[(string) entry]), new CancellationToken());
                     imagen.ContentId = entry.ToString();
                 }
             }
@@ -243,7 +243,7 @@ namespace EmailerMailKit
                         }
                         catch (Exception ex)
                         {
-                            log.Register("--Error al agregar con copia= " + ((object)cc)?.ToString() + ((object)ex)?.ToString() + "  \n", 2);
+                            log.Register("--Error al agregar con copia= " + cc + ex + "  \n", 2);
                         }
                     }
                 }
@@ -261,7 +261,7 @@ namespace EmailerMailKit
                         }
                         catch (Exception ex)
                         {
-                            log.Register("--Error al agregar bcc= " + ((object)cc)?.ToString() + ((object)ex)?.ToString() + "  \n", 2);
+                            log.Register("--Error al agregar bcc= " + cc + ex + "  \n", 2);
                         }
                     }
                 }
@@ -276,7 +276,7 @@ namespace EmailerMailKit
                     }
                     catch (Exception ex)
                     {
-                        log.Register("--Error al agregar atachment= " + fileName + " " + ((object)ex)?.ToString() + "  \n", 2);
+                        log.Register("--Error al agregar atachment= " + fileName + " " + ex + "  \n", 2);
                     }
                 }
             }
@@ -291,7 +291,7 @@ namespace EmailerMailKit
                 await client.ConnectAsync(this._smtpClient.Host, this._smtpClient.Port, SecureSocketOptions.Auto);
                 log.Register("--Host Conectado\n", 0);
                 log.Register("--Se procederá a la autenticación\n", 0);
-                await client.AuthenticateAsync(this._smtpClient.Credentials.GetCredential(this._smtpClient.Host, this._smtpClient.Port, (string) null).UserName, this._smtpClient.Credentials.GetCredential(this._smtpClient.Host, this._smtpClient.Port, (string) null).Password);
+                await client.AuthenticateAsync(this._smtpClient.Credentials.GetCredential(this._smtpClient.Host, this._smtpClient.Port, null).UserName, this._smtpClient.Credentials.GetCredential(this._smtpClient.Host, this._smtpClient.Port, null).Password);
                 log.Register("--Autenticado Correctamente\n", 0);
                 log.Register("--Se procederá a enviar el correo\n", 0);
                 await client.SendAsync(messageToSend);
