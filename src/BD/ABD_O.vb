@@ -34,8 +34,7 @@ Public Class ABD_O
         Dim bd As New ABD_O
         ' A new ABD_O rereads both settings sources, and its open connection replaces Me.cnn.
         Me.cnn = bd.Abrir
-        Dim sSQL As String = ""
-        sSQL = "select * from articulo"
+        Dim sSQL As String = "select * from articulo"
         Dim dt As New DataTable("dtResultado")
         Try
             Dim dba As New OracleDataAdapter(sSQL, cnn)
@@ -47,11 +46,8 @@ Public Class ABD_O
     End Function
     Public Sub Leer()
         Dim ConexionStr As New OracleConnectionStringBuilder()
-        Dim assembly1 As Reflection.Assembly = Reflection.Assembly.GetExecutingAssembly()
-        Dim Location As String = assembly1.Location
-        Dim Dir As String
-        Dir = Location
-        Dir = Path.GetDirectoryName(Location)
+        Dim Location As String = Reflection.Assembly.GetExecutingAssembly().Location
+        Dim Dir As String = Path.GetDirectoryName(Location)
         Dim File As New FileInfo(Dir & "\Total.xml")
         Dim xDoc As New XmlDocument
         xDoc.Load(File.FullName)
