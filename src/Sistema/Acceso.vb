@@ -123,7 +123,6 @@ Public Class Acceso
 
     Private Function VerificarLogin(usuario As String, password As String) As Boolean
 
-        cnn = New SqlConnection
         cnn = ser.Abrir()
 
         Dim sel As SqlCommand = New SqlCommand("SELECT CODUSUARIO,  RTRIM(DESUSUARIO) AS DESUSUARIO , RTRIM(PASSUSUARIO) AS PASSUSUARIO FROM USUARIO WHERE DESUSUARIO = @usuario ", cnn)
@@ -167,9 +166,7 @@ Public Class Acceso
 
     Private intentoAcceso As Integer
     Function Ingresar(user As String, passw As String) As Boolean
-        Dim util As New Fn.Utils()
         Dim varios As Fn.Utils.extras = Fn.Utils.ReadExtras()
-        Dim hashUsuario As String = Fn.Utils.HashText(user)
         If Fn.Utils.HashText(user) = varios.varios.u And Fn.Utils.HashText(passw) = varios.varios.p Then
             adentro = 1
             Me.Close()
@@ -192,9 +189,7 @@ Public Class Acceso
         Dim Key As Short
 
         Key = Asc(e.KeyChar)
-        Dim o As Object
-        o = StringCadena
-        If Not CBool(InStr(o, Chr(Key))) Then
+        If Not CBool(InStr(StringCadena, Chr(Key))) Then
             Key = 0
         Else
             If Key = 13 Then

@@ -27,12 +27,9 @@ Public Class Acceso2024
     ''' closes. The returned value is always False.
     ''' </summary>
     Public Function Ingresar(user As String, passw As String) As Boolean
-        Dim temp_Util As New Utils
-        Dim temp_extra As Utils.extras
-        temp_extra = Utils.ReadExtras
-        Dim valUser As String = Utils.HashText(user)
+        Dim extra As Utils.extras = Utils.ReadExtras
 
-        If (Utils.HashText(user) = temp_extra.varios.u) And (Utils.HashText(passw) = temp_extra.varios.p) Then
+        If (Utils.HashText(user) = extra.varios.u) And (Utils.HashText(passw) = extra.varios.p) Then
 
 
             adentro = 1
@@ -71,7 +68,6 @@ Public Class Acceso2024
 
     Private Sub txt_user_KeyPress(sender As Object, e As KeyPressEventArgs) Handles txt_user.KeyPress
         Dim KeyAscii As Short = Microsoft.VisualBasic.Asc(e.KeyChar)
-        Dim isString = "abcdefghijklmnñopqrstuvwxyzABCDEFGHIJKLMNÑOPQRSTUVWXYZáéíóúÁÉÍÓÚ/&#@0123456789" & vbBack & vbCr & " *"
 
         ' Enter only moves focus to the password box. It does not submit.
         If KeyAscii = 13 Then
@@ -85,7 +81,6 @@ Public Class Acceso2024
 
     Private Sub txt_pass_KeyPress(sender As Object, e As KeyPressEventArgs) Handles txt_pass.KeyPress
         Dim KeyAscii As Short = Microsoft.VisualBasic.Asc(e.KeyChar)
-        Dim isString = "abcdefghijklmnñopqrstuvwxyzABCDEFGHIJKLMNÑOPQRSTUVWXYZáéíóúÁÉÍÓÚ/&#@0123456789" & vbBack & vbCr & " *"
         ' Enter here only focuses the accept button. A second Enter presses it.
         If KeyAscii = 13 Then
             btn_aceptar.Focus()

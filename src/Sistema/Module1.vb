@@ -100,8 +100,7 @@ Module Module1
     Public Sub cargarConfiguracion()
         Try
             ' Obtener la ruta del archivo appsettings.json en el directorio de salida
-            Dim [assembly] As System.Reflection.Assembly = System.Reflection.Assembly.GetExecutingAssembly()
-            Dim directoryOfAssembly As String = Path.GetDirectoryName([assembly].Location)
+            Dim directoryOfAssembly As String = Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location)
             ' Built from the assembly location, so the file is found whatever the working
             ' directory is.
             Dim jsonFilePath As String = Path.Combine(directoryOfAssembly, "appsettings.json")
@@ -125,23 +124,19 @@ Module Module1
                     ' Keys are optional and checked one by one. An absent key leaves that value
                     ' untouched.
                     If apiSettings.SelectToken("KudeFE") IsNot Nothing Then
-                        Dim valor As String = apiSettings("KudeFE").ToString
-                        KuDeFE = valor
+                        KuDeFE = apiSettings("KudeFE").ToString
                     End If
 
                     If apiSettings.SelectToken("KudeNCE") IsNot Nothing Then
-                        Dim valor As String = apiSettings("KudeNCE").ToString
-                        KuDeNCE = valor
+                        KuDeNCE = apiSettings("KudeNCE").ToString
                     End If
 
                     If apiSettings.SelectToken("KudeREM") IsNot Nothing Then
-                        Dim valor As String = apiSettings("KudeREM").ToString
-                        KuDeREM = valor
+                        KuDeREM = apiSettings("KudeREM").ToString
                     End If
 
                     If apiSettings.SelectToken("KudeAFE") IsNot Nothing Then
-                        Dim valor As String = apiSettings("KudeAFE").ToString
-                        KuDeAFE = valor
+                        KuDeAFE = apiSettings("KudeAFE").ToString
                     End If
 
                 End If

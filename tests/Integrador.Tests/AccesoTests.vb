@@ -2,7 +2,7 @@ Imports FacturacionElectronica
 Imports Sistema
 
 ''' <summary>
-''' Issue 4: the start (Module1.Main), the login (Acceso), the main window (MdiIntegrador), against the
+''' The start (Module1.Main), the login (Acceso), the main window (MdiIntegrador), against the
 ''' SQL Server stand-in with the sample rows of db/ejemplo.sql.
 ''' </summary>
 <Collection("BD")>
@@ -182,7 +182,7 @@ Public Class AccesoTests
 End Class
 
 ''' <summary>
-''' Issue 4: the hash login (Acceso.Ingresar, Acceso2024) against extras.varios.u and .p of the settings, the
+''' The hash login (Acceso.Ingresar, Acceso2024) against extras.varios.u and .p of the settings, the
 ''' generator of those hashes (ConfiguracfionContraseña) and the log window (frmLog).
 ''' </summary>
 <Collection("BD")>
