@@ -343,8 +343,7 @@ Public Class ProcesosArchivos
                 cmd.Connection = cnn
                 cmd.Transaction = tran
 
-                Dim talla = "  "
-                cmd.CommandText = talla
+                cmd.CommandText = "  "
                 cmd.ExecuteNonQuery()
 
 

@@ -40,8 +40,8 @@ Public Class ProcesosFirmaTxt
             lByteDatos = Encoding.UTF8.GetBytes(cadenaAEncriptar)
 
             'Obtenemos la llave privada del certificado
-            Dim publicKey As AsymmetricKeyParameter = storeCert.GetKey(_CertAlias).Key
-            Dim keyParameter As New RsaKeyParameters(publicKey.IsPrivate, CType(publicKey, RsaKeyParameters).Modulus, CType(publicKey, RsaKeyParameters).Exponent)
+            Dim privateKey As AsymmetricKeyParameter = storeCert.GetKey(_CertAlias).Key
+            Dim keyParameter As New RsaKeyParameters(privateKey.IsPrivate, CType(privateKey, RsaKeyParameters).Modulus, CType(privateKey, RsaKeyParameters).Exponent)
 
             'Configuramos el tipo de algoritmo para la encriptación
             Dim lOAEP As New OaepEncoding(New RsaEngine, New Org.BouncyCastle.Crypto.Digests.Sha256Digest, New Org.BouncyCastle.Crypto.Digests.Sha256Digest, Nothing)
@@ -149,7 +149,7 @@ Public Class ProcesosFirmaTxt
             signer.Init(False, keyParameter)
 
             'Convertimos la firma de BASE-64 a arreglo de bytes
-            Dim firmaTextoBASE64 As Byte() = Convert.FromBase64String(cadenaFirmada)
+            Dim firma As Byte() = Convert.FromBase64String(cadenaFirmada)
 
             'Pasar la cadena a arreglo de bytes
             Dim lByteDatos As Byte() = Encoding.UTF8.GetBytes(cadenaAFirmar)
@@ -158,7 +158,7 @@ Public Class ProcesosFirmaTxt
             signer.BlockUpdate(lByteDatos, 0, lByteDatos.Length)
 
             'Devolvemos true o false si la firma es válida
-            Dim resultadoFirmaValida As Boolean = signer.VerifySignature(firmaTextoBASE64)
+            Dim resultadoFirmaValida As Boolean = signer.VerifySignature(firma)
 
             Return resultadoFirmaValida
         Catch ex As Exception
