@@ -200,7 +200,6 @@ Public Class IntegradorFe
                 IDENTIFICADOR = "CODDEVOLUCION"
         End Select
 
-        sql = ""
         sql = "UPDATE " & tabla & " SET ID_ELECTRONICA = '" & idelectronica & "', " &
               "XML_FIRMADO = @xmlfirmado , MIFACTURA_OK = 'true' " & vbNewLine &
               ", KUDE = @kude, CDC = @cdc" & vbNewLine &
@@ -252,7 +251,6 @@ Public Class IntegradorFe
         End Select
 
         Try
-            sql = ""
             sql = "UPDATE " & tabla & " SET ID_ELECTRONICA = '" & idelectronica & "', " &
                   "XML_FIRMADO = @xmlfirmado , MIFACTURA_OK = 'true' " & vbNewLine &
                   ", KUDE = @kude, CDC = @cdc" & vbNewLine &

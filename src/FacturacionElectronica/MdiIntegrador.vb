@@ -104,7 +104,6 @@ Public Class MdiIntegrador
     Public Sub AbreForm(formulario As MetroFramework.Forms.MetroForm)
         Dim veces As Integer
         Dim fmdi As Form
-        veces = 0
         For veces = 0 To Me.MdiChildren.Length - 1
             fmdi = Me.MdiChildren(veces)
             If fmdi.Name Is formulario.Name Then
