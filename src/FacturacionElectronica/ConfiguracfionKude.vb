@@ -103,9 +103,8 @@ Public Class ConfiguracfionKude
 
         acceso = Asc(e.KeyChar)
         'verificamos que el carácter pulsado solo sean permitidos declarando anteriormente
-        Dim cadenaPermitida As Object = StringCadena
         'Si no es ninguno de los permitidos y/o introducidos entonces acceso se quedaría con valor 0.
-        If InStr(CStr(cadenaPermitida), Chr(acceso)) = 0 Then
+        If InStr(StringCadena, Chr(acceso)) = 0 Then
             acceso = 0
         Else
             If acceso = 13 Then 'si presiona Enter
