@@ -228,24 +228,20 @@ Public Class ConfiguracfionKude
 
                 ' Verificar y leer KudeFE
                 If apiSettings.SelectToken("KudeFE") IsNot Nothing Then
-                    Dim SetProxy As String = apiSettings("KudeFE").ToString()
-                    Me.TxtKudeFac.Text = SetProxy
+                    Me.TxtKudeFac.Text = apiSettings("KudeFE").ToString()
                 End If
 
                 ' Verificar y leer KudeNCE
                 If apiSettings.SelectToken("KudeNCE") IsNot Nothing Then
-                    Dim SetProxyPuerto As String = apiSettings("KudeNCE").ToString()
-                    Me.TxtKudeNCE.Text = SetProxyPuerto
+                    Me.TxtKudeNCE.Text = apiSettings("KudeNCE").ToString()
                 End If
                 If apiSettings.SelectToken("KudeREM") IsNot Nothing Then
-                    Dim SetProxyPuerto As String = apiSettings("KudeREM").ToString()
-                    Me.TxtKudeREM.Text = SetProxyPuerto
+                    Me.TxtKudeREM.Text = apiSettings("KudeREM").ToString()
                 End If
 
                 ' Verificar y leer KudeAFE
                 If apiSettings.SelectToken("KudeAFE") IsNot Nothing Then
-                    Dim SetProductionEnabled As String = apiSettings("KudeAFE").ToString()
-                    Me.TxtKudeAFE.Text = SetProductionEnabled
+                    Me.TxtKudeAFE.Text = apiSettings("KudeAFE").ToString()
                 End If
             End If
         Catch ex As Exception

@@ -27,17 +27,13 @@ Module MdBuscador
         Campo2_clave = 0
         Campo3_clave = 0
         Campo4_clave = 0
-        Dim campo_codigo As String = nombre_campo_codigo
-        Dim campo_numcodigo As String = nombre_campo_numcodigo
-        Dim campo_descripcion As String = nombre_campo_descripcion
-        Dim nombre_tabla_buscar As String = nombre_tabla
 
 
         Buscador.Titulo_Buscador = Titulo_Buscador
-        Buscador.nombre_tabla = nombre_tabla_buscar
-        Buscador.campo_codigo = campo_codigo
-        Buscador.campo_numcodigo = campo_numcodigo
-        Buscador.campo_descripcion = campo_descripcion
+        Buscador.nombre_tabla = nombre_tabla
+        Buscador.campo_codigo = nombre_campo_codigo
+        Buscador.campo_numcodigo = nombre_campo_numcodigo
+        Buscador.campo_descripcion = nombre_campo_descripcion
 
         Buscador.sentencia_where = sentencia_where
         Buscador.group_by = group_by

@@ -176,12 +176,10 @@ Public Class TiempoEspera
                 If apiSettings.SelectToken("Periodo") IsNot Nothing Then
                     ' Assigning Text raises TextChanged, which refreshes the minutes label beside
                     ' the field.
-                    Dim Periodo As String = apiSettings("Periodo").ToString()
-                    Me.txt_envios.Text = Periodo
+                    Me.txt_envios.Text = apiSettings("Periodo").ToString()
                 End If
                 If apiSettings.SelectToken("TiempoPorFactura") IsNot Nothing Then
-                    Dim TiempoPorFactura As String = apiSettings("TiempoPorFactura").ToString()
-                    txt_envio_fac.Text = TiempoPorFactura
+                    txt_envio_fac.Text = apiSettings("TiempoPorFactura").ToString()
                 End If
             End If
 
