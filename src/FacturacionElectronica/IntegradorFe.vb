@@ -652,29 +652,29 @@ Public Class IntegradorFe
         Try
             Select Case responseType
                 Case Fn.Utils.ResponseTypes.EnvioDe
-                    Dim obj As List(Of Esquemas.EnvioDEresponse) = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of Esquemas.EnvioDEresponse))(mensaje)
-                    result.Append(String.Format("Numero de Comprobante: {0}, estado: {1}", obj(0).numeroComprobante, obj(0).estado) & vbNewLine)
-                    result.Append(String.Format("Respuesta: {0}", obj(0).descripcionResultado) & vbNewLine)
+                    Dim resp As List(Of Esquemas.EnvioDEresponse) = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of Esquemas.EnvioDEresponse))(mensaje)
+                    result.Append(String.Format("Numero de Comprobante: {0}, estado: {1}", resp(0).numeroComprobante, resp(0).estado) & vbNewLine)
+                    result.Append(String.Format("Respuesta: {0}", resp(0).descripcionResultado) & vbNewLine)
                 Case Fn.Utils.ResponseTypes.Consulta
-                    Dim obj As Esquemas.ConsultasResponse = Newtonsoft.Json.JsonConvert.DeserializeObject(Of Esquemas.ConsultasResponse)(mensaje)
-                    result.Append(String.Format("Numero de Comprobante: {0}, estado: {1}", obj.dE_List(0).numeroComprobante, obj.dE_List(0).estado) & vbNewLine)
-                    result.Append(String.Format("Respuesta: {0}", obj.dE_List(0).descripcionResultado) & vbNewLine)
+                    Dim resp As Esquemas.ConsultasResponse = Newtonsoft.Json.JsonConvert.DeserializeObject(Of Esquemas.ConsultasResponse)(mensaje)
+                    result.Append(String.Format("Numero de Comprobante: {0}, estado: {1}", resp.dE_List(0).numeroComprobante, resp.dE_List(0).estado) & vbNewLine)
+                    result.Append(String.Format("Respuesta: {0}", resp.dE_List(0).descripcionResultado) & vbNewLine)
                 Case Fn.Utils.ResponseTypes.Cancelacion
-                    Dim obj As List(Of Esquemas.CancelacionResponse) = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of Esquemas.CancelacionResponse))(mensaje)
-                    result.Append(String.Format("Numero de Comprobante: {0}, estado del comprobante: {1}", obj(0).numeroComprobante, obj(0).estado) & vbNewLine)
-                    result.Append(String.Format("Respuesta: {0}", obj(0).descripcionResultado) & vbNewLine)
+                    Dim resp As List(Of Esquemas.CancelacionResponse) = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of Esquemas.CancelacionResponse))(mensaje)
+                    result.Append(String.Format("Numero de Comprobante: {0}, estado del comprobante: {1}", resp(0).numeroComprobante, resp(0).estado) & vbNewLine)
+                    result.Append(String.Format("Respuesta: {0}", resp(0).descripcionResultado) & vbNewLine)
                 Case Fn.Utils.ResponseTypes.Inutilizacion
-                    Dim obj As List(Of Esquemas.InutilizacionResponse) = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of Esquemas.InutilizacionResponse))(mensaje)
-                    result.Append(String.Format("Numero de Comprobante: {0}, estado del comprobante: {1}", obj(0).numeroComprobante, obj(0).estado) & vbNewLine)
-                    result.Append(String.Format("Respuesta: {0}", obj(0).descripcionResultado) & vbNewLine)
+                    Dim resp As List(Of Esquemas.InutilizacionResponse) = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of Esquemas.InutilizacionResponse))(mensaje)
+                    result.Append(String.Format("Numero de Comprobante: {0}, estado del comprobante: {1}", resp(0).numeroComprobante, resp(0).estado) & vbNewLine)
+                    result.Append(String.Format("Respuesta: {0}", resp(0).descripcionResultado) & vbNewLine)
                 Case Fn.Utils.ResponseTypes.Estado
-                    Dim obj As List(Of Esquemas.EnvioDEresponse) = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of Esquemas.EnvioDEresponse))(mensaje)
+                    Dim resp As List(Of Esquemas.EnvioDEresponse) = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of Esquemas.EnvioDEresponse))(mensaje)
                     ' Estado returns only the status word, with no trailing newline, unlike
                     ' EstadoConsulta.
-                    result.Append(String.Format("{0}", obj(0).estado))
+                    result.Append(String.Format("{0}", resp(0).estado))
                 Case Fn.Utils.ResponseTypes.EstadoConsulta
-                    Dim obj As Esquemas.ConsultasResponse = Newtonsoft.Json.JsonConvert.DeserializeObject(Of Esquemas.ConsultasResponse)(mensaje)
-                    result.Append(String.Format("{0}", obj.dE_List(0).estado) & vbNewLine)
+                    Dim resp As Esquemas.ConsultasResponse = Newtonsoft.Json.JsonConvert.DeserializeObject(Of Esquemas.ConsultasResponse)(mensaje)
+                    result.Append(String.Format("{0}", resp.dE_List(0).estado) & vbNewLine)
             End Select
         Catch ex As Exception
             result.Append(mensaje & vbNewLine)
