@@ -758,7 +758,7 @@ Public Class IntegradorFe
 
         Console.WriteLine(veces)
         Dim respuesta As Boolean = False
-        Dim CDC As Integer = 0
+        Dim codigo As Integer = 0
         Dim cod As String = ""
         Dim Comprobante As Integer = 0
         Dim movimiento As Integer = 0
@@ -785,7 +785,7 @@ Public Class IntegradorFe
                 End If
 
 
-                CDC = dtcomprobantes.Rows(i)("CODIGO")
+                codigo = dtcomprobantes.Rows(i)("CODIGO")
                 Comprobante = 1
                 If dtcomprobantes.Rows(i)("TIPOMOVIMIENTO") = "Factura" Then
                     movimiento = codigoMovVenta
@@ -794,7 +794,7 @@ Public Class IntegradorFe
                     FECCOMP = dtcomprobantes.Rows(i)("FECHA")
                     FECGRA = dtcomprobantes.Rows(i)("FECGRA")
                     FECENV = Date.Now
-                    CDC = dtcomprobantes.Rows(i)("CODIGO")
+                    codigo = dtcomprobantes.Rows(i)("CODIGO")
 
                     Nrotimbrado = sentFuncion.Descripcion_Tabla("NROTIMBRADO", "VENTAS", "CODVENTA", dtcomprobantes.Rows(i)("CODIGO"), 1)
                     URL_FAC = sentFuncion.Descripcion_Tabla("FAC_URL3", "VENTASCONFIG", " CODEMPRESA = " & 1 & "---AVE MARIA", "", 1)
@@ -1023,7 +1023,7 @@ Public Class IntegradorFe
                 mensajeLog = vbNewLine & "Fecha Comprobante: " & FECCOMP & vbNewLine
                 mensajeLog = mensajeLog & "Fecha Grabacion Comprobante: " & FECGRA & vbNewLine
                 mensajeLog = mensajeLog & "Fecha Envio: " & FECENV & vbNewLine
-                mensajeLog = mensajeLog & "EnvioDE: " & dtcomprobantes.Rows(i)("TIPOMOVIMIENTO") & " - " & CDC & vbNewLine
+                mensajeLog = mensajeLog & "EnvioDE: " & dtcomprobantes.Rows(i)("TIPOMOVIMIENTO") & " - " & codigo & vbNewLine
                 mensajeLog = mensajeLog & dtcomprobantes.Rows(i)("TIPOMOVIMIENTO") & " Nº: " & dtcomprobantes.Rows(i)("NUMERO") & vbNewLine
                 Select Case caso
                     Case 1
@@ -1173,7 +1173,7 @@ Public Class IntegradorFe
 
         Console.WriteLine(veces)
         Dim respuesta As Boolean = False
-        Dim CDC As Integer = 0
+        Dim codigo As Integer = 0
         Dim cod As String = ""
         Dim Comprobante As Integer = 0
         Dim movimiento As Integer = 0
@@ -1191,7 +1191,7 @@ Public Class IntegradorFe
             End If
 
 
-            CDC = dtcomprobantes.Rows(i)("CODIGO")
+            codigo = dtcomprobantes.Rows(i)("CODIGO")
             Comprobante = 1
             If dtcomprobantes.Rows(i)("TIPOMOVIMIENTO") = "Factura" Then
                 movimiento = codigoMovVenta
@@ -1210,7 +1210,7 @@ Public Class IntegradorFe
             Try
                 ' Awaited instead of blocked on with .Result, so the pool thread is released while
                 ' the call is pending.
-                respuesta = Await ws.ProcesarLotePorFactura(CDC, cod, Comprobante, movimiento, URL_FAC)
+                respuesta = Await ws.ProcesarLotePorFactura(codigo, cod, Comprobante, movimiento, URL_FAC)
             Catch ex As Exception
                 respuesta = False
             End Try
@@ -1221,7 +1221,7 @@ Public Class IntegradorFe
                 error_msg = "Comprobante Enviado"
             End If
 
-            mensajeLog = vbNewLine & "EnvioDE: " & dtcomprobantes.Rows(i)("TIPOMOVIMIENTO") & " - " & CDC & vbNewLine
+            mensajeLog = vbNewLine & "EnvioDE: " & dtcomprobantes.Rows(i)("TIPOMOVIMIENTO") & " - " & codigo & vbNewLine
             mensajeLog = mensajeLog & vbNewLine & dtcomprobantes.Rows(i)("TIPOMOVIMIENTO") & " - " & dtcomprobantes.Rows(i)("NUMERO") & vbNewLine
             mensajeLog = mensajeLog & GetResponseMessage(error_msg, Fn.Utils.ResponseTypes.EnvioDe)
             BeginInvoke(Sub() agregarLog(mensajeLog))
@@ -1242,7 +1242,7 @@ Public Class IntegradorFe
         veces += 1
         Console.WriteLine(veces)
         Dim respuesta As Boolean = False
-        Dim CDC As Integer = 0
+        Dim codigo As Integer = 0
         Dim cod As String = ""
         Dim Comprobante As Integer = 0
         Dim movimiento As Integer = 0
@@ -1274,7 +1274,7 @@ Public Class IntegradorFe
 
                 ' A TIPOMOVIMIENTO that matches none of the four names sends nothing, but the row
                 ' still gets a log entry and the pause.
-                CDC = dtcomprobantes.Rows(i)("CODIGO")
+                codigo = dtcomprobantes.Rows(i)("CODIGO")
                 Comprobante = 1
                 If dtcomprobantes.Rows(i)("TIPOMOVIMIENTO") = "Factura" Then
                     movimiento = codigoMovVenta
@@ -1283,7 +1283,7 @@ Public Class IntegradorFe
                     FECCOMP = dtcomprobantes.Rows(i)("FECHA")
                     FECGRA = dtcomprobantes.Rows(i)("FECGRA")
                     FECENV = Date.Now
-                    CDC = dtcomprobantes.Rows(i)("CODIGO")
+                    codigo = dtcomprobantes.Rows(i)("CODIGO")
 
                     Nrotimbrado = sentFuncion.Descripcion_Tabla("NROTIMBRADO", "VENTAS", "CODVENTA", dtcomprobantes.Rows(i)("CODIGO"), 1)
                     ' Status queries go to FAC_URL3 and submissions go to FAC_URL. URL_FAC is
@@ -1539,7 +1539,7 @@ Public Class IntegradorFe
                 mensajeLog = vbNewLine & "Fecha Comprobante: " & FECCOMP & vbNewLine
                 mensajeLog = mensajeLog & "Fecha Grabacion Comprobante: " & FECGRA & vbNewLine
                 mensajeLog = mensajeLog & "Fecha Envio: " & FECENV & vbNewLine
-                mensajeLog = mensajeLog & "EnvioDE: " & dtcomprobantes.Rows(i)("TIPOMOVIMIENTO") & " - " & CDC & vbNewLine
+                mensajeLog = mensajeLog & "EnvioDE: " & dtcomprobantes.Rows(i)("TIPOMOVIMIENTO") & " - " & codigo & vbNewLine
                 mensajeLog = mensajeLog & dtcomprobantes.Rows(i)("TIPOMOVIMIENTO") & " Nº: " & dtcomprobantes.Rows(i)("NUMERO") & vbNewLine
                 Select Case caso
                     Case 1
