@@ -121,10 +121,10 @@ Public Class ConfiguracfionContraseña
 
                 ' Convierte el arreglo de bytes del hash en una cadena hexadecimal
                 Dim builder As New StringBuilder()
-                For Each link As Byte In hash
+                For Each octeto As Byte In hash
                     ' "x2" gives two lowercase hex digits per byte, so 10 becomes "0a" and the 32
                     ' hash bytes make a 64-character string.
-                    builder.Append(link.ToString("x2"))
+                    builder.Append(octeto.ToString("x2"))
                 Next
 
                 Return builder.ToString()
