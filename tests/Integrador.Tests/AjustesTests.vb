@@ -2,7 +2,7 @@ Imports FacturacionElectronica
 Imports Sistema
 
 ''' <summary>
-''' Issue 6: the settings screens (TiempoEspera, ConfiguracfionKude) read and write appsettings.json
+''' The settings screens (TiempoEspera, ConfiguracfionKude) read and write appsettings.json
 ''' beside the program, where the sending reads them.
 ''' </summary>
 <Collection("BD")>

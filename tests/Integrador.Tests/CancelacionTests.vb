@@ -1,7 +1,7 @@
 Imports FacturacionElectronica
 
 ''' <summary>
-''' Issue 6: cancelling a sent document by its CDC (CancelacionDeComprobantes_CDC) at the e-invoicing
+''' Cancelling a sent document by its CDC (CancelacionDeComprobantes_CDC) at the e-invoicing
 ''' service stand-in, and the grid search (MdBuscador.Buscar_Tabla, BuscadoresGrilla).
 ''' </summary>
 <Collection("BD")>
