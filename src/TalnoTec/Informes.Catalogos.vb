@@ -36,7 +36,6 @@ Partial Public Class Informes
 
     Public Function infCiudad(ByVal tipo As Byte) As DataSet
         ds.Clear()
-        sql = ""
         sql = "SELECT REPLICATE('0',5-LEN(RTRIM(C.NUMCIUDAD)))+LTRIM(RTRIM(C.NUMCIUDAD)) AS NUMERO, RTRIM(C.NUMCIUDAD) AS CODIGO, RTRIM(C.DESCIUDAD) AS DESCRIPCION," & _
             " REPLICATE('0',5-LEN(RTRIM(D.NUMDEPARTAMENTO)))+LTRIM(RTRIM(D.NUMDEPARTAMENTO)) AS DEPARTAMENTO," & _
             " RTRIM(D.NUMDEPARTAMENTO) AS CODIGODEPARTAMENTO," & _
@@ -73,7 +72,6 @@ Partial Public Class Informes
     End Function
     Public Function infPais(ByVal tipo As Byte) As DataSet
         ds.Clear()
-        sql = ""
         sql = "SELECT REPLICATE('0',5-LEN(RTRIM(NUMPAIS)))+LTRIM(RTRIM(NUMPAIS)) AS NUMERO, RTRIM(NUMPAIS) AS CODIGO, RTRIM(DESPAIS) AS DESCRIPCION FROM PAIS WHERE CODEMPRESA = " & empCodigo & _
             " ORDER BY "
         If tipo = 1 Then sql += " NUMERO" Else sql += " CODIGO"
@@ -104,7 +102,6 @@ Partial Public Class Informes
     End Function
     Public Function infDepartamento(ByVal tipo As Byte) As DataSet
         ds.Clear()
-        sql = ""
         sql = "SELECT REPLICATE('0',5-LEN(RTRIM(D.NUMDEPARTAMENTO)))+LTRIM(RTRIM(D.NUMDEPARTAMENTO)) AS NUMERO, RTRIM(D.NUMDEPARTAMENTO) AS CODIGO, RTRIM(D.DESDEPARTAMENTO) AS DESCRIPCION," & _
             " REPLICATE('0',5-LEN(RTRIM(P.NUMPAIS)))+LTRIM(RTRIM(P.NUMPAIS)) AS PAIS, RTRIM(P.NUMPAIS) AS CODIGOPAIS, RTRIM(P.DESPAIS) AS DESPAIS" & _
             " FROM DEPARTAMENTO D INNER JOIN PAIS P ON D.CODPAIS = P.CODPAIS" & _
@@ -139,7 +136,6 @@ Partial Public Class Informes
     End Function
     Public Function infZona(ByVal tipo As Byte) As DataSet
         ds.Clear()
-        sql = ""
         sql = "SELECT REPLICATE('0',5-LEN(RTRIM(Z.NUMZONA)))+LTRIM(RTRIM(Z.NUMZONA)) AS NUMERO, RTRIM(Z.NUMZONA) AS CODIGO, RTRIM(Z.DESZONA) AS DESCRIPCION," & _
             " REPLICATE('0',5-LEN(RTRIM(C.NUMCIUDAD)))+LTRIM(RTRIM(C.NUMCIUDAD)) AS CIUDAD, RTRIM(C.NUMCIUDAD) AS CODIGOCIUDAD, RTRIM(C.DESCIUDAD) AS DESCIUDAD" & _
             " FROM ZONA Z INNER JOIN CIUDAD C ON Z.CODCIUDAD = C.CODCIUDAD" & _
@@ -174,7 +170,6 @@ Partial Public Class Informes
     End Function
     Public Function infTipoComprobante(ByVal tipo As Byte) As DataSet
         ds.Clear()
-        sql = ""
         sql = " SELECT REPLICATE('0',5-LEN(RTRIM(NUMTIPOCOMPRO)))+LTRIM(RTRIM(NUMTIPOCOMPRO)) AS NUMERO," & _
             " RTRIM(TC.NUMTIPOCOMPRO) AS CODIGO," & _
             " RTRIM(TC.DESCOMPROBANTE) AS DESCRIPCION, " & _
@@ -263,7 +258,6 @@ Partial Public Class Informes
     End Function
     Public Function InfRangoMonedaCotizacion(ByVal desdeMoneda As String, ByVal hastaMoneda As String, ByVal desdeFecha As String, ByVal hastaFecha As String, ByVal condicion As String) As DataSet
         ds.Clear()
-        sql = ""
         sql = "SELECT REPLICATE('0',5-LEN(RTRIM(M.NUMMONEDA)))+LTRIM(RTRIM(M.NUMMONEDA)) AS NUMERO, RTRIM(M.NUMMONEDA)AS CODIGO, RTRIM(M.DESMONEDA) AS DESCRIPCION," & _
             " C.FACTORCOBRO AS COMPRA, C.FACTORVENTA AS VENTA," & _
             " CONVERT(VARCHAR (10), C.FECHAMOVIMIENTO, 103) AS FECHA" & _
@@ -305,7 +299,6 @@ Partial Public Class Informes
     End Function
     Public Function InfTransferenciaCaja(ByVal CodigoIngreso As String, ByVal codEmpresa As String) As DataSet
         ds.Clear()
-        sql = ""
         sql = " SELECT CE.CODEGRESO as CODIGO, " & _
             " CONVERT(VARCHAR(10), CE.FECHAMOVIMIENTO, 103) AS FECHA, " & _
             " CAST((ROUND(CE.IMPORTE, 2)) AS VARCHAR(20)) AS IMPORTE, " & _

@@ -13,7 +13,6 @@ Partial Public Class Informes
                                            ByVal condiciones As String, _
                                            ByVal resumen As Byte) As DataSet
         ds.Clear()
-        sql = ""
         sql = " SELECT CONVERT(VARCHAR, CI.FECINGRESO, 103) AS FECHA, " & _
               " C.NUMCAJA AS NUMCAJA, (RTRIM(C.NUMEROCAJA) + ' - ' + RTRIM(CB.DESCOBRADOR)) AS CAJA, " & _
               " CI.FECINGRESO AS FECINGRESO, " & _
@@ -115,7 +114,6 @@ Partial Public Class Informes
                                       ByVal condicionesIngreso As String, _
                                       ByVal condicionesEgreso As String) As DataSet
         ds.Clear()
-        sql = ""
         sql = " /*COBRO DE FACTURAS CONTADO*/ " & _
               " SELECT 1 AS ORDEN, 'COBRO DE FACTURAS CONTADO' AS TITULO, " & _
               " CONVERT(VARCHAR, MAX(CI.FECINGRESO), 103) AS FECHA, MAX(CI.FECINGRESO) AS FECHAORDEN, " & _

@@ -11,7 +11,6 @@ Partial Public Class Informes
         ser = New BD.ABD
         ser.Abrir(sqlc)
         Try
-            sql = ""
             sql = " SELECT CA.TIPO AS TIPO, CONVERT(VARCHAR(10), CA.FECHACOMPROBANTE, 103) AS FECHA, " &
                   " CA.FECHACOMPROBANTE AS FECHAORDEN, " &
                   " RTRIM(TC.NUMTIPOCOMPRO) AS NUMTIPOCOMPRO, RTRIM(TC.DESCOMPROBANTE) AS DESCOMPROBANTE, " &
@@ -75,7 +74,6 @@ Partial Public Class Informes
 
     Public Function impValores(ByVal codInventario As Long) As DataSet
         ds.Clear()
-        sql = ""
         sql = "SELECT CA.NUMCAJA, RTRIM(CA.NUMEROCAJA) AS CAJA, CO.CODCOBRADOR, RTRIM(CO.NUMCOBRADOR) AS NUMCOBRADOR, " &
            "RTRIM(CO.DESCOBRADOR) AS DESCOBRADOR, TC.CODCOMPROBANTE, RTRIM(TC.NUMTIPOCOMPRO) AS NUMCOMPROBANTE, " &
            "RTRIM(TC.DESCOMPROBANTE) AS DESCOMPROBANTE, RTRIM(VA.NUMERO) AS NUMEROINVENTARIO, " &
@@ -157,7 +155,6 @@ Partial Public Class Informes
         Dim librosestado As Integer = 1
 
         'BUSCAMOS LA CANTIDAD DE FACTURAS TIMBRADAS
-        sql = ""
         sql = " SELECT RTRIM(S.NUMSUCURSAL) AS NUMSUCURSAL, RTRIM(S.DESSUCURSAL) AS SUCURSAL,  " &
               " CONVERT(VARCHAR(10), V.FECHAVENTA, 103) AS FECHA, RTRIM(TC.NUMTIPOCOMPRO) AS NUMCOMPROBANTE, V.NUMVENTA AS NUMERO, " &
               "     CASE WHEN V.ESTADO = 1 THEN 'ANULADO' " &

@@ -9,7 +9,6 @@ Partial Public Class Informes
     Public Function infControlCargaMovimientosCaja(ByVal desdeCaja As String, ByVal hastaCaja As String, ByVal desdeFecha As String, ByVal hastaFecha As String, ByVal codMoneda As Long, ByVal moneda As String, ByVal cotizacion As String, ByVal canDecimalesInforme As Integer, ByVal canDecimalesIngreso As Integer, ByVal condiciones As String, ByVal DesdeForCobro As String, ByVal hastaforCobro As String) As DataSet
         Call ds.Clear()
 
-        sql = ""
         sql = "SELECT CONVERT(VARCHAR(10), CI.FECINGRESO, 103) AS FECINGRESO, CI.NUMCAJA AS NUMCAJA, (RTRIM(C.NUMEROCAJA) + ' - ' + RTRIM(CB.DESCOBRADOR)) AS NUMEROCAJA, " & _
               "CI.CODINGRESO AS CODINGRESO, CI.CODMONEDA AS CODMONEDAINGRESO, RTRIM(MI.NUMMONEDA) AS NUMMONEDAINGRESO, RTRIM(MI.DESMONEDA) AS DESMONEDAINGRESO, " & _
               "CI.VUELTO * -1 AS VUELTO, (ISNULL(CI.VUELTO, 0) * CI.COTIZACION1) * -1 AS VUELTOINFORME, CI.COTIZACION1 AS COTIZACION " & _
@@ -47,7 +46,6 @@ Partial Public Class Informes
             dr = cmd.ExecuteReader
 
             Do While dr.Read
-                sql = ""
                 sql = "SELECT CF.CODVENTA AS CODVENTA, RTRIM(TC.NUMTIPOCOMPRO) AS COMPROBANTE, RTRIM(V.NUMVENTA) AS NUMVENTA, " & _
                         "V.CODMONEDA AS CODMONEDA, RTRIM(MV.NUMMONEDA) AS NUMMONEDAVENTA, RTRIM(MV.DESMONEDA) AS DESMONEDAVENTA, " & _
                         "V.COTIZACION1 AS COTIZACION, (V.TOTALEXENTA + V.TOTALGRAVADA + V.TOTALIVA - V.TOTALDESCUENTO) AS IMPORTE, " & _
@@ -108,7 +106,6 @@ Partial Public Class Informes
                     dr1.Close()
                 End Try
 
-                sql = ""
                 sql = "SELECT RTRIM(TF.NUMFORCOBRO) AS NUMFORCOBRO, CFC.CODMONEDA AS CODMONEDA, RTRIM(MF.NUMMONEDA) AS NUMMONEDAFORMACOBRO, " & _
                         "RTRIM(MF.DESMONEDA) AS DESMONEDAFORMACOBRO, CFC.COTIZACION1 AS COTIZACION, CFC.IMPORTE AS IMPORTE, " & _
                         "(CFC.IMPORTE * CFC.COTIZACION1) AS IMPORTEFORMACOBRO, " & _
@@ -189,7 +186,6 @@ Partial Public Class Informes
     Public Function infControlCargaMovimientosIngresoEgreso(ByVal desdeCaja As String, ByVal hastaCaja As String, ByVal desdeFecha As String, ByVal hastaFecha As String, ByVal codMoneda As Long, ByVal moneda As String, ByVal cotizacion As String, ByVal canDecimales As Integer, ByVal condicionesIngreso As String, ByVal condicionesEgreso As String) As DataSet
         Call ds.Clear()
 
-        sql = ""
         sql = "SELECT 1 AS MOVIMIENTO, CONVERT(VARCHAR(10), CI.FECINGRESO, 103) AS FECHA, CAST(CI.FECINGRESO AS DATETIME) AS FECHAORDEN, " & _
               "(RTRIM(C.NUMEROCAJA) + ' - ' + RTRIM(CB.DESCOBRADOR)) AS CAJA, CI.CODINGRESO AS NUMERO, CI.OBSERVACION AS OBSERVACION, RTRIM(TE.NUMTIPOEGRESO) AS NUMCONCEPTO, " & _
               "RTRIM(TE.DESTIPOEGRESO) AS CONCEPTO, CI.CODMONEDA AS CODMONEDA, RTRIM(M.NUMMONEDA) AS NUMMONEDA, RTRIM(M.DESMONEDA) AS DESMONEDA, " & _

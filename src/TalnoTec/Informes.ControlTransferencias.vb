@@ -17,7 +17,6 @@ Partial Public Class Informes
 
         ds.Clear()
 
-        sql = ""
         sql = "SELECT 2 AS MOVIMIENTO, CC.NUMCENTRO+' - '+CC.DESCENTRO AS CCCAJA1, " & _
               "CC2.NUMCENTRO+' - '+CC2.DESCENTRO AS CCCAJA2, " & _
               "CONVERT(VARCHAR(10), CE.FECHAMOVIMIENTO, 103) AS FECHA, " & _

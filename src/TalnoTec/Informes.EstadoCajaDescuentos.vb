@@ -263,7 +263,6 @@ Partial Public Class Informes
         ds.ReadXml(Direccion)
         'recuperamos los datos en la base de datos
         cnn = ser.Abrir()
-        sql = ""
         sql = " SELECT T.CODTIPOPAGO AS CODTIPOPAGO," & _
               "RTRIM(T.NUMTIPOPAGO) AS NUMTIPOPAGO, RTRIM(T.DESTIPOPAGO) AS DESTIPOPAGO," & _
               "RTRIM(T.PRIORIDAD) AS PRIORIDAD,RTRIM(T.FECGRA) AS FECGRA, RTRIM(U.DESUSUARIO) AS DESUSUARIO, " & _
@@ -319,7 +318,6 @@ Partial Public Class Informes
         ds.ReadXml(Direccion)
         'recuperamos los datos en la base de datos
         cnn = ser.Abrir()
-        sql = ""
         sql = " SELECT T.CODTIPOCAJA AS CODTIPOCAJA," & _
               "RTRIM(T.NUMTIPOCAJA) AS NUMTIPOCAJA, RTRIM(T.DESTIPOCAJA) AS DESTIPOCAJA," & _
               "RTRIM(T.disponibilidad) AS disponibilidad, " & _

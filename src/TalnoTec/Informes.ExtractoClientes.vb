@@ -27,7 +27,6 @@ Partial Public Class Informes
             Else
                 resto = ""
             End If
-            sql = ""
             sql = "SELECT MAX(C.CODCLIENTE) AS CODCLIENTE, MAX(RTRIM(C.NUMCLIENTE)) AS NUMCLIENTE, RTRIM(MAX(RTRIM(C.APELLIDO))" & _
                   " + ' ' + MAX(RTRIM(C.NOMBRE))) AS CLIENTE, ISNULL(MAX(RTRIM(C.DIRECCION)),'') AS DIRECCION, MAX(C.LIMCREDITO) AS LIMITECREDITO," & _
                   " ISNULL(MAX(RTRIM(C. TELEFONO)),'') AS TELEFONO, MAX(RTRIM(TIP.DESTIPOCLIENTE)) AS TIPOCLIENTE," & _
@@ -167,7 +166,6 @@ Partial Public Class Informes
 
             Try
                 If estado_cuenta = 0 Then
-                    sql = ""
                     sql = "SELECT MAX(C.CODCLIENTE) AS CODCLIENTE, MAX(RTRIM(C.NUMCLIENTE)) AS NUMCLIENTE, RTRIM(MAX(RTRIM(C.APELLIDO))" & _
                             " + ' ' + MAX(RTRIM(C.NOMBRE))) AS CLIENTE, ISNULL(MAX(RTRIM(C.DIRECCION)),'') AS DIRECCION, MAX(C.LIMCREDITO) AS LIMITECREDITO," & _
                             " ISNULL(MAX(RTRIM(C. TELEFONO)),'') AS TELEFONO, MAX(RTRIM(TIP.DESTIPOCLIENTE)) AS TIPOCLIENTE," & _
@@ -227,7 +225,6 @@ Partial Public Class Informes
                         dr.Close()
                     End Try
                 Else
-                    sql = ""
                     sql = "SELECT MAX(C.CODCLIENTE) AS CODCLIENTE, MAX(RTRIM(C.NUMCLIENTE)) AS NUMCLIENTE, RTRIM(MAX(RTRIM(C.APELLIDO))" & _
                             " + ' ' + MAX(RTRIM(C.NOMBRE))) AS CLIENTE, ISNULL(MAX(RTRIM(C.DIRECCION)),'') AS DIRECCION, MAX(C.LIMCREDITO) AS LIMITECREDITO," & _
                             " ISNULL(MAX(RTRIM(C. TELEFONO)),'') AS TELEFONO, MAX(RTRIM(TIP.DESTIPOCLIENTE)) AS TIPOCLIENTE," & _
@@ -300,7 +297,6 @@ Partial Public Class Informes
                 Else
                     resto = ""
                 End If
-                sql = ""
                 sql = "SELECT MAX(C.CODCLIENTE) AS CODCLIENTE, MAX(RTRIM(C.NUMCLIENTE)) AS NUMCLIENTE, RTRIM(MAX(RTRIM(C.APELLIDO))" & _
                       " + ' ' + MAX(RTRIM(C.NOMBRE))) AS CLIENTE, ISNULL(MAX(RTRIM(C.DIRECCION)),'') AS DIRECCION, MAX(C.LIMCREDITO) AS LIMITECREDITO," & _
                       " ISNULL(MAX(RTRIM(C. TELEFONO)),'') AS TELEFONO, MAX(RTRIM(TIP.DESTIPOCLIENTE)) AS TIPOCLIENTE," & _
@@ -398,7 +394,6 @@ Partial Public Class Informes
                 End Try
 
                 If cheque = 1 Then
-                    sql = ""
                     sql = "SELECT C.CODCLIENTE AS CODCLIENTE, RTRIM(C.NUMCLIENTE) AS NUMCLIENTE, (RTRIM(C.APELLIDO)" & _
                             " + ' ' + RTRIM(C.NOMBRE)) AS CLIENTE, ISNULL(RTRIM(C.DIRECCION),'') AS DIRECCION, C.LIMCREDITO AS LIMITECREDITO," & _
                             " ISNULL(RTRIM(C. TELEFONO),'') AS TELEFONO, RTRIM(TIP.DESTIPOCLIENTE) AS TIPOCLIENTE," & _

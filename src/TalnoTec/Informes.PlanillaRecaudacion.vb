@@ -8,7 +8,6 @@ Partial Public Class Informes
                                                ByVal codMoneda As Int64, ByVal moneda As String, ByVal cotizacion As String, ByVal canDecimales As Int32, _
                                                ByVal tipo As Integer, ByVal condicionesIngreso As String, ByVal condicionesEgreso As String) As DataSet
         ds.Clear()
-        sql = ""
         sql = "/*FACTURAS CONTADO COBRADAS EN CAJA*/ " & _
                  " SELECT CAST(I.FECINGRESO AS DATETIME) AS FECHAORDEN, " & _
                  "CONVERT(VARCHAR(10), I.FECINGRESO, 103) AS FECHA, " & _
@@ -146,7 +145,6 @@ Partial Public Class Informes
                                                ByVal codMoneda As Int64, ByVal moneda As String, ByVal cotizacion As String, ByVal canDecimales As Int32, _
                                                ByVal tipo As Integer, ByVal condicionesIngreso As String, ByVal condicionesEgreso As String, ByVal condicionesCobranza As String) As DataSet
         ds.Clear()
-        sql = ""
         sql = " SELECT MAX(COB.FECHACOBRO) AS FECHAORDEN, 1 AS ORDEN,  MAX(CONVERT(VARCHAR(10), COB.FECHACOBRO, 103)) AS FECHA,  MAX(RTRIM(C.NUMCOBRADOR)) AS NUMCOBRADOR, MAX(RTRIM(C.DESCOBRADOR)) AS COBRADOR, " & _
                     " MAX(RTRIM(TC.NUMFORCOBRO)) AS NUMFORCOBRO, MAX(RTRIM(TC.DESFORCOBRO)) AS FORMACOBRO,  CAST(MAX(COB.NUMCOMPROBANTE) AS VARCHAR) AS COMPROBANTE, " & _
                     " MAX(ISNULL(RTRIM(B.NUMBANCO), '')) AS NUMBANCO, MAX(ISNULL(RTRIM(B.DESBANCO), RTRIM(TC.DESFORCOBRO))) AS BANCO,  MAX(ISNULL(RTRIM(CH.NUMCHEQUE), '')) AS NUMERO, MAX(ISNULL(RTRIM(CH.LIBRADOR), '')) AS LIBRADOR, " & _
@@ -278,7 +276,6 @@ Partial Public Class Informes
 
     Function infSucursal(ByVal tipo As Byte) As DataSet
         ds.Clear()
-        sql = ""
         sql = "SELECT REPLICATE('0',5-LEN(S.NUMSUCURSAL))+LTRIM(RTRIM(S.NUMSUCURSAL)) AS NUMERO," & _
               "RTRIM(S.NUMSUCURSAL) AS CODIGO, " & _
               "RTRIM(S.DESSUCURSAL) AS DESCRIPCION, " & _

@@ -10,7 +10,6 @@ Partial Public Class Informes
     Public Function impRecibo(ByVal codCobranza As Long, ByVal direc As String, ByVal empcod As Long) As DataSet
         ' ds is shared, so rows from an earlier call are cleared before this receipt is built.
         ds.Clear()
-        sql = ""
         ' One SELECT per payment method, joined with UNION ALL: cash, methods outside the four
         ' known codes, cheque, deposit and card. Column names come from the first SELECT, so the
         ' card number aliased NUMTARJETA lands in the CHEQUE column. For deposits, VENCIMIENTO

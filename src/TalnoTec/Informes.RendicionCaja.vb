@@ -16,7 +16,6 @@ Partial Public Class Informes
                                              ByVal condicionesVenta As String) As DataSet
 
         ds.Clear()
-        sql = ""
 
         sql = " SELECT CONVERT(VARCHAR, CI.FECINGRESO, 103) AS FECHA, " & _
               " C.NUMCAJA AS NUMCAJA, (RTRIM(C.NUMEROCAJA) + ' - ' + RTRIM(CB.DESCOBRADOR)) AS CAJA, " & _
@@ -191,7 +190,6 @@ Partial Public Class Informes
                                               ByVal condicionesEgreso As String) As DataSet
 
         ds.Clear()
-        sql = ""
 
         sql = "/*INGRESOS*/ " & _
               "SELECT MAX(1) AS MOVIMIENTO, " & _

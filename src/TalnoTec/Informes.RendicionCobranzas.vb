@@ -14,7 +14,6 @@ Partial Public Class Informes
         ds.Clear()
 
         Try
-            sql = ""
             sql = "SELECT MAX(CB.NUMCOBRADOR) AS NUMCOBRADOR, REPLICATE('0',10-LEN(MAX(CB.NUMCOBRADOR)))+LTRIM(RTRIM(MAX(CB.NUMCOBRADOR))) AS NUMCOBRADORORDEN, " & _
                   "MAX(RTRIM(CB.NUMCOBRADOR)) AS NUMCOBRADOR, MAX(RTRIM(CB.DESCOBRADOR)) AS COBRADOR, MAX(C.MONEDARECIBO) AS CODMONEDA, C.CODCOBRANZA AS CODCOBRANZA, " & _
                   "MAX(CONVERT(VARCHAR(10), C.FECHACOBRO,103)) AS FECHACREDITO, ISNULL(MAX(RTRIM(TC.NUMTIPOCOMPRO)),'') AS TIPOCREDITO, " & _
@@ -47,7 +46,6 @@ Partial Public Class Informes
             dr = cmd.ExecuteReader()
             Try
                 While dr.Read
-                    sql = ""
                     sql = "SELECT 0 AS BAN, C.CODCOBRANZA AS CAMPO0, RTRIM(TFC.DESFORCOBRO) AS CAMPO1, '' AS CAMPO2, '' AS CAMPO3, " & _
                           "'' AS CAMPO4, C.IMPORTECOBRO AS CAMPO5, C.COTIZACION1 AS CAMPO6, C.CODMONEDA AS CAMPO7, " & _
                           "ISNULL((SELECT RTRIM(M.NUMMONEDA)+'.'  FROM MONEDA M WHERE M.CODMONEDA = C.CODMONEDA), '') AS CAMPO8 " & _

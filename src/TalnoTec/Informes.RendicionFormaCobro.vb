@@ -11,7 +11,6 @@ Partial Public Class Informes
                                                  Optional ByVal condiciones As String = "", Optional ByVal orden As String = "") As System.Data.DataSet
         ds.Clear()
         Try
-            sql = ""
 
             sql = "SELECT MAX(C.CODCOBRADOR) AS CODCOBRADOR, MAX(CB.NUMCOBRADOR) AS NUMCOBRADOR, " & _
                   "REPLICATE('0',10-LEN(MAX(CB.NUMCOBRADOR)))+LTRIM(RTRIM(MAX(CB.NUMCOBRADOR))) AS NUMCOBRADORORDEN, " & _
@@ -43,7 +42,6 @@ Partial Public Class Informes
             Try
                 While dr.Read()
 
-                    sql = ""
                     sql = "SELECT 1 AS ORDEN, 0 AS BAN, MAX(C.FECHACOBRO) AS CAMPO0, MAX(RTRIM(TFC.DESFORCOBRO)) AS CAMPO1, '' AS CAMPO2, '' AS CAMPO3, '' AS CAMPO4, " & _
                           "SUM(C.IMPORTECOBRO) AS CAMPO5, MAX(C.COTIZACION1) AS CAMPO6, MAX(C.CODMONEDA) AS CAMPO7, " & _
                           "ISNULL((SELECT RTRIM(M.NUMMONEDA)+'.'  FROM MONEDA M WHERE M.CODMONEDA = MAX(C.CODMONEDA)), '') AS CAMPO8 " & _

@@ -13,7 +13,6 @@ Partial Public Class Informes
         Try
             ds.ReadXml(direccion)
 
-            sql = ""
             sql = " SELECT MAX(CONVERT(VARCHAR(10), C.FECHACOBRO, 103)) AS FECHA, "
             sql = sql & " MAX(C.FECHACOBRO) AS FECHAORDEN, "
             sql = sql & " ISNULL(RTRIM(MAX(PL.NUMPLANCUENTA)), '0') AS NUMPLANCUENTA, "
@@ -93,7 +92,6 @@ Partial Public Class Informes
         Try
             ds.ReadXml(direccion)
 
-            sql = ""
             sql = " SELECT MAX(MONTH(C.FECHACOBRO)) AS MES, "
             sql = sql & " ISNULL(RTRIM(MAX(PL.NUMPLANCUENTA)), '0') AS NUMPLANCUENTA, "
             sql = sql & " ISNULL(RTRIM(MAX(PL.DESPLANCUENTA)), 'SIN CUENTA') AS DESPLANCUENTA, "

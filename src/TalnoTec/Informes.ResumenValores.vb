@@ -13,7 +13,6 @@ Partial Public Class Informes
             ds.ReadXml(direccion)
 
             'Contado: Efectivo, Cheque
-            sql = ""
             sql = " /*RESUMEN DE VALORES COBRO CONTADO*/ "
             sql += " SELECT CONVERT(VARCHAR(10), MAX(CI.FECINGRESO), 103) AS FECHA, "
             sql += " MAX(CI.FECINGRESO) AS FECHAORDEN, "

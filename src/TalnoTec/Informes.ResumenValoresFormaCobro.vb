@@ -36,7 +36,6 @@ Partial Public Class Informes
             Try
 
                 ds.ReadXml(direccion)
-                sql = ""
 
                 sql = " /*RESUMEN DE VALORES COBRO CONTADO*/ " & vbCrLf & _
                   " SELECT CONVERT(VARCHAR(10), MAX(CI.FECINGRESO), 103) AS FECHA, " & vbCrLf & _

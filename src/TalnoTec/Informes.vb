@@ -79,7 +79,6 @@ Partial Public Class Informes
         'definiedo el archivo de donde saca la esctructura de informe
         ds.ReadXml(direccion)
 
-        sql = ""
         sql = "SELECT RTRIM(C.NUMEROCAJA) AS NUMEROCAJA, RTRIM(S.NUMSUCURSAL) AS NUMSUCURSAL, RTRIM(S.DESSUCURSAL) AS DESSUCURSAL, " _
         & "ISNULL(RTRIM(CAST((SELECT PLA.NUMPLANCUENTA FROM PLANCUENTAS PLA WHERE PLA.CODEMPRESA = " & empCodigo & " AND C.CODPLANCUENTA = PLA.CODPLANCUENTA) AS VARCHAR(40))),'')  AS NUMPLANCUENTA, " _
         & "ISNULL(RTRIM(CAST((SELECT PLA.DESPLANCUENTA FROM PLANCUENTAS PLA WHERE PLA.CODEMPRESA = " & empCodigo & " AND C.CODPLANCUENTA = PLA.CODPLANCUENTA) AS VARCHAR(40))),'')  AS DESPLANCUENTA, " _
@@ -154,7 +153,6 @@ Partial Public Class Informes
         empCod = funcion.ExecuteScalar("SELECT MAX(CODEMPRESA) FROM EMPRESA")
         ds.Clear()
 
-        sql = ""
         ' The five branches are joined with UNION ALL, one per payment method. Cash (EFE) gives
         ' one row per note in its breakdown; methods other than EFE, CHE, TAR and DEP come from
         ' DEFINIDOS; then cheques, deposits and cards. The result takes its column names from the
