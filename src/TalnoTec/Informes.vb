@@ -286,7 +286,7 @@ Partial Public Class Informes
             da = New SqlDataAdapter(cmd)
             da.Fill(dt)
 
-            Dim vencimiento As String
+            Dim fechaVenta As String
             Dim fechaAplicacion As String
 
             'cargando los datos leidos en el DataSet para su impresion
@@ -397,13 +397,13 @@ Partial Public Class Informes
             ' above leaves a row for every invoice.
             For i = 0 To dV.Rows.Count - 1
                 row = ds.Tables("Detalle").Rows.Item(i)
-                vencimiento = dV.Rows(i).Item("FECHAVENTA").ToString
+                fechaVenta = dV.Rows(i).Item("FECHAVENTA").ToString
                 fechaAplicacion = dV.Rows(i).Item("FECHAPROCESO").ToString
                 row.Item("Campo4") = dV.Rows(i).Item("NUMMONEDA").ToString.Trim
 
-                ' VENCIMIENTO holds text in style 103, dd/mm/yyyy. Characters 0-1, 3-4 and 8-9
+                ' FECHAVENTA holds text in style 103, dd/mm/yyyy. Characters 0-1, 3-4 and 8-9
                 ' rebuild it as dd/mm/yy.
-                row.Item("Campo14") = vencimiento.Substring(0, 2) & "/" & vencimiento.Substring(3, 2) & "/" & vencimiento.Substring(8, 2)
+                row.Item("Campo14") = fechaVenta.Substring(0, 2) & "/" & fechaVenta.Substring(3, 2) & "/" & fechaVenta.Substring(8, 2)
                 ' FECHAPROCESO is NULL when no application row matched. DBNull.ToString gives an
                 ' empty string, so Campo16 stays unset.
                 If fechaAplicacion.Length > 0 Then
