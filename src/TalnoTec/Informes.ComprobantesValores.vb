@@ -151,7 +151,7 @@ Partial Public Class Informes
         ds.Clear()
         Dim comprEmpresa As String = ""
         Dim comprVenta As String = ""
-        Dim desde As String = ""
+        Dim ultimoNumero As String = ""
         Dim librosestado As Integer = 1
 
         'BUSCAMOS LA CANTIDAD DE FACTURAS TIMBRADAS
@@ -168,7 +168,7 @@ Partial Public Class Informes
               " WHERE V.CODEMPRESA = " & EmpCodigo & condiciones & " ORDER BY V.NUMVENTA, S.NUMSUCURSAL, TC.NUMTIPOCOMPRO "
 
         Dim codigoComprobante As Integer
-        Dim numeroComprobante, numeroVenta, numeroPuntoVenta As String
+        Dim numeroComprobante, numeroVenta, numeroTimbrado As String
 
         Try
             ds.ReadXml(direccion)
@@ -177,7 +177,7 @@ Partial Public Class Informes
             cmd.CommandText = sql
             dr = cmd.ExecuteReader
             While dr.Read
-                desde = CStr(dr("NUMERO"))
+                ultimoNumero = CStr(dr("NUMERO"))
                 If comprEmpresa = "" Then
                     comprEmpresa = CStr(dr("NUMERO"))
                 End If
@@ -188,7 +188,7 @@ Partial Public Class Informes
             End While
             'si la descripcion de la venta es mayor a 0 y diferentes a vacio
             'buscar el final de la secuencia
-            If desde.Trim <> "" And comprEmpresa.Trim <> "" And comprVenta.Trim <> "" Then
+            If ultimoNumero.Trim <> "" And comprEmpresa.Trim <> "" And comprVenta.Trim <> "" Then
                 'VERIFICAMOS SI SE ENCUENTRA TODAS LAS FACTURAS QUE SE TIMBRARON
                 For x As Integer = 0 To 9999999
                     x = x + 1
@@ -214,9 +214,9 @@ Partial Public Class Informes
                         'si el timbrado  es mayor a 0 obtenemos x registro
                         If numeroVenta > "0" Then
                             row = ds.Tables("Detalle").NewRow
-                            numeroPuntoVenta = funcion.Descripcion_Tabla("NROTIMBRADO", "VENTAS", "NUMVENTA = '" & comprVenta.Trim & "'  AND CODCOMPROBANTE ", codigoComprobante, EmpCodigo)
-                            row("Campo10") = numeroPuntoVenta
-                            UltimoTimbrado = numeroPuntoVenta
+                            numeroTimbrado = funcion.Descripcion_Tabla("NROTIMBRADO", "VENTAS", "NUMVENTA = '" & comprVenta.Trim & "'  AND CODCOMPROBANTE ", codigoComprobante, EmpCodigo)
+                            row("Campo10") = numeroTimbrado
+                            UltimoTimbrado = numeroTimbrado
                             row("Campo4") = "CONTADO"
                             'buscamos si es contado o credito
                             If CDbl(funcion.Descripcion_Tabla("MODALIDADPAGO", "VENTAS V INNER JOIN SUCURSAL S ON S.CODSUCURSAL = V.CODSUCURSAL ",
@@ -249,9 +249,9 @@ Partial Public Class Informes
                             Dim fechaFactura1 As String = funcion.Descripcion_Tabla("CONVERT(VARCHAR(10),FECHAVENTA, 103)", "VENTAS", "NUMVENTA = '" & comprVenta.Trim & "'  AND CODCOMPROBANTE ", codigoComprobante, EmpCodigo)
                             row = ds.Tables("Detalle").NewRow
                             row("Campo4") = fechaFactura1
-                            numeroPuntoVenta = funcion.Descripcion_Tabla("NROTIMBRADO", "VENTAS", "NUMVENTA = '" & comprVenta.Trim & "'  AND CODCOMPROBANTE ", codigoComprobante, EmpCodigo)
-                            row("Campo10") = numeroPuntoVenta
-                            UltimoTimbrado = numeroPuntoVenta
+                            numeroTimbrado = funcion.Descripcion_Tabla("NROTIMBRADO", "VENTAS", "NUMVENTA = '" & comprVenta.Trim & "'  AND CODCOMPROBANTE ", codigoComprobante, EmpCodigo)
+                            row("Campo10") = numeroTimbrado
+                            UltimoTimbrado = numeroTimbrado
 
 
                             fechaFactura1 = CDate(fechaFactura1)
@@ -337,7 +337,7 @@ Partial Public Class Informes
 
                     'si encontro nuestro limite superior detenemos el ciclo para evitar problemas en bucle infinito
 
-                    If CDec(comprVenta) = CDec(desde) Then
+                    If CDec(comprVenta) = CDec(ultimoNumero) Then
                         Exit For
                     Else
                         comprVenta = CDec(comprVenta) + 1
