@@ -205,8 +205,8 @@ Partial Public Class Informes
         Dim totImporte As Decimal
         Dim totIngreso As Decimal
         Dim totEgreso As Decimal
-        Dim totProdCot As Decimal
-        Dim totCotizacion As Decimal
+        Dim totIngresoPeriodo As Decimal
+        Dim totEgresoPeriodo As Decimal
         Dim cuenta As Integer
         Dim cuentaIng As Integer
         Dim cuentaTot As Integer
@@ -238,8 +238,8 @@ Partial Public Class Informes
             totImporte = 0
             totIngreso = 0
             totEgreso = 0
-            totProdCot = 0
-            totCotizacion = 0
+            totIngresoPeriodo = 0
+            totEgresoPeriodo = 0
             cuentaTot = 0
             cuenta = 0
             cuentaIng = 0
@@ -271,18 +271,18 @@ Partial Public Class Informes
                             row("Numero1") = totIngreso - totEgreso
                         End If
 
-                        If totProdCot <> 0 Then
+                        If totIngresoPeriodo <> 0 Then
                             row("Campo30") = detCaja
-                            row("Numero2") = totProdCot - totCotizacion
+                            row("Numero2") = totIngresoPeriodo - totEgresoPeriodo
                         End If
-                        If totCotizacion <> 0 Then
+                        If totEgresoPeriodo <> 0 Then
                             row("Campo30") = detCaja
-                            row("Numero2") = totProdCot - totCotizacion
+                            row("Numero2") = totIngresoPeriodo - totEgresoPeriodo
 
                         End If
-                        If totProdCot <> 0 And totCotizacion <> 0 Then
+                        If totIngresoPeriodo <> 0 And totEgresoPeriodo <> 0 Then
                             row("Campo30") = detCaja
-                            row("Numero2") = totProdCot - totCotizacion
+                            row("Numero2") = totIngresoPeriodo - totEgresoPeriodo
                         End If
 
                         If Not huboMovIng Then
@@ -297,8 +297,8 @@ Partial Public Class Informes
 
                         totIngreso = 0
                         totEgreso = 0
-                        totCotizacion = 0
-                        totProdCot = 0
+                        totEgresoPeriodo = 0
+                        totIngresoPeriodo = 0
                         vContador = 0
                         cuenta = 0
                         cuentaIng = 0
@@ -332,7 +332,7 @@ Partial Public Class Informes
                         If cuentaIng = 1 Then
                             vContador = vContador + 1
                         End If
-                        totProdCot = totProdCot + dr("SALDOINGRESO")
+                        totIngresoPeriodo = totIngresoPeriodo + dr("SALDOINGRESO")
                         huboMovEgr = True
                     End If
                 End If
@@ -340,7 +340,7 @@ Partial Public Class Informes
                 If dr("SALDOINGRESO") <> 0 Then
                     If dr("MOVIMIENTO") = 666 Then
                         vContador = vContador + 1
-                        totCotizacion = totCotizacion + dr("SALDOINGRESO")
+                        totEgresoPeriodo = totEgresoPeriodo + dr("SALDOINGRESO")
                         huboMovEgr = True
                     End If
                 End If
@@ -373,18 +373,18 @@ Partial Public Class Informes
                         row("Numero1") = totIngreso - totEgreso
                     End If
 
-                    If totProdCot <> 0 Then
+                    If totIngresoPeriodo <> 0 Then
                         row("Campo30") = detCaja
-                        row("Numero2") = totProdCot - totCotizacion
+                        row("Numero2") = totIngresoPeriodo - totEgresoPeriodo
                     End If
-                    If totCotizacion <> 0 Then
+                    If totEgresoPeriodo <> 0 Then
                         row("Campo30") = detCaja
-                        row("Numero2") = totProdCot - totCotizacion
+                        row("Numero2") = totIngresoPeriodo - totEgresoPeriodo
 
                     End If
-                    If totProdCot <> 0 And totCotizacion <> 0 Then
+                    If totIngresoPeriodo <> 0 And totEgresoPeriodo <> 0 Then
                         row("Campo30") = detCaja
-                        row("Numero2") = totProdCot - totCotizacion
+                        row("Numero2") = totIngresoPeriodo - totEgresoPeriodo
                     End If
 
                     If Not huboMovIng Then
@@ -398,8 +398,8 @@ Partial Public Class Informes
 
                     totIngreso = 0
                     totEgreso = 0
-                    totCotizacion = 0
-                    totProdCot = 0
+                    totEgresoPeriodo = 0
+                    totIngresoPeriodo = 0
                     vContador = 0
                     cuenta = 0
                     huboMovIng = False
