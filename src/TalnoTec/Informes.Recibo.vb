@@ -351,11 +351,11 @@ ORDER BY DESFORCOBRO
                 Else
                     row.Item("Numero9") = Math.Round(CDec(dt.Rows(i).Item("IMPORTERECIBO")), 2)
                 End If
-                Dim estado As String() = {"EFE", "CHE", "TAR", "DEP"}
+                Dim formasCobro As String() = {"EFE", "CHE", "TAR", "DEP"}
                 ' Codes outside the four known methods print only the code, with no bank, number
                 ' or due date. Cash prints the code. Cheque, deposit and card print "code-bank"
                 ' plus the document number.
-                If Array.IndexOf(estado, dt.Rows(i).Item("DESFORCOBRO").ToString) = -1 Then
+                If Array.IndexOf(formasCobro, dt.Rows(i).Item("DESFORCOBRO").ToString) = -1 Then
 
                     row.Item("Campo12") = dt.Rows(i).Item("DESFORCOBRO")
                 Else
