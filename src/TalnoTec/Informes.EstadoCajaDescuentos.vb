@@ -85,7 +85,7 @@ Partial Public Class Informes
     End Function
     Public Function infPlanillaRecaudacionDescuentoConcedido(ByVal empCodigo As Long, ByVal empDescripcion As String, ByVal desdeCaja As String, ByVal hastaCaja As String, ByVal desdeFecha As String, ByVal hastaFecha As String, ByVal codMoneda As Long, ByVal moneda As String, ByVal cotizacion As String, ByVal canDecimales As Integer, ByVal tipo As Integer, ByVal condicionesIngreso As String, ByVal condicionesEgreso As String, ByVal condicionesCobranza As String) As DataSet
         Dim numeroCaja As Long
-        Dim ordenante, numCaja As String
+        Dim primeraFecha, numCaja As String
         Dim TotCob As Decimal
 
         TotCob = 0
@@ -189,8 +189,8 @@ Partial Public Class Informes
             dr = cmd.ExecuteReader()
 
             While dr.Read
-                If ordenante = "" Then
-                    ordenante = dr.Item("FECHA")
+                If primeraFecha = "" Then
+                    primeraFecha = dr.Item("FECHA")
                     numCaja = dr.Item("NUMCAJA")
                 End If
                 row = ds.Tables("Detalle").NewRow
@@ -280,7 +280,7 @@ Partial Public Class Informes
             cmd = New SqlCommand(sql, cnn)
             dar = cmd.ExecuteReader
             Try
-                Dim A As Long = 0
+                Dim cantidad As Long = 0
                 While dar.Read
                     dr = ds.Tables("Detalle").NewRow
                     dr.Item("Campo1") = dar("NUMTIPOPAGO")
@@ -289,11 +289,11 @@ Partial Public Class Informes
                     dr.Item("Campo3") = dar("NUMPLANCUENTA")
                     dr.Item("Campo4") = dar("DESPLANCUENTA")
                     ds.Tables("Detalle").Rows.Add(dr)
-                    A = A + 1
+                    cantidad = cantidad + 1
                 End While
                 dr = ds.Tables("Cabecera").NewRow
                 dr.Item("Campo1") = EmpDescripcion
-                dr.Item("Numero1") = A
+                dr.Item("Numero1") = cantidad
                 ds.Tables("Cabecera").Rows.Add(dr)
             Catch
             Finally
@@ -334,18 +334,18 @@ Partial Public Class Informes
             cmd = New SqlCommand(sql, cnn)
             dar = cmd.ExecuteReader
             Try
-                Dim A As Long = 0
+                Dim cantidad As Long = 0
                 While dar.Read
                     dr = ds.Tables("Detalle").NewRow
                     dr.Item("Campo1") = dar("NUMTIPOCAJA")
                     dr.Item("Campo2") = dar("DESTIPOCAJA")
                     dr.Item("Campo5") = dar("DISPONIBILIDAD")
                     ds.Tables("Detalle").Rows.Add(dr)
-                    A = A + 1
+                    cantidad = cantidad + 1
                 End While
                 dr = ds.Tables("Cabecera").NewRow
                 dr.Item("Campo1") = EmpDescripcion
-                dr.Item("Numero1") = A
+                dr.Item("Numero1") = cantidad
                 ds.Tables("Cabecera").Rows.Add(dr)
             Catch
             Finally
