@@ -14,7 +14,7 @@ namespace MiFacturaServices
         private string log = "";
         private int intentos = 0;
         MiFacturaServices.Funcion funcion = new MiFacturaServices.Funcion();
-        global::Funcion.Sistema funcion2 = new global::Funcion.Sistema();
+        global::Funcion.Sistema sistema = new global::Funcion.Sistema();
         int maxIntentos = 1;
         MineNex.Ventas mineNex = new MineNex.Ventas();
         public ReEnvio_ReConsulta(string url)

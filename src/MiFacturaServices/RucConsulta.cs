@@ -41,7 +41,7 @@ namespace MiFacturaServices
         int intentos = 0;
 
         Funcion funcion = new Funcion();
-        global::Funcion.Sistema funcion2 = new global::Funcion.Sistema();
+        global::Funcion.Sistema sistema = new global::Funcion.Sistema();
 
         int maxIntentos = 1;
 

@@ -16,7 +16,7 @@ namespace MiFacturaServices
         int intentos = 1;
         private string log = "";
         Funcion funcion = new Funcion();
-		global::Funcion.Sistema funcion2 = new global::Funcion.Sistema();
+		global::Funcion.Sistema sistema = new global::Funcion.Sistema();
         Ventas mineNex = new Ventas();
 
         int maxIntentos = 1;
@@ -206,8 +206,8 @@ namespace MiFacturaServices
                     Addlog("--Insertando KuDe, CDC, ID y XmlFirmado en la cabecera");
                     funcion.InsertarKuDE(RecuperarKude(responseXml), XmlFirmado, RecuperarID(responseXml), RecuperarOK(responseXml), codigo , codtipomov);
                     Addlog("+Insertado");
-                    mineNex.guardarCDCInsitu(codigo, codEmpresa,funcion2.AppPath (false) , codtipomov, cdc);
-                    mineNex.EnviarComprobanteElectronico(codigo, funcion2.AppPath(false), 1,  codtipomov);
+                    mineNex.guardarCDCInsitu(codigo, codEmpresa,sistema.AppPath (false) , codtipomov, cdc);
+                    mineNex.EnviarComprobanteElectronico(codigo, sistema.AppPath(false), 1,  codtipomov);
 
 
 
