@@ -92,14 +92,14 @@ namespace MiFacturaServices
 
             Addlog("+Respuesta recibida, estado <<" + respuesta.StatusCode.ToString() + ">>");
             XmlDocument respons = new XmlDocument();
-            XmlDocument responedJSON = new XmlDocument();
+            XmlDocument responseXml = new XmlDocument();
             if (respuesta.IsSuccessful)
             {
                 Addlog("+La respuesta fue exitosa");
                 Addlog("--Cargando XML");
                 try
                 {
-                    responedJSON.LoadXml(respuesta.Content);
+                    responseXml.LoadXml(respuesta.Content);
                 }
                 catch (Exception ex)
                 {
@@ -107,22 +107,22 @@ namespace MiFacturaServices
                     REReConsulta.Resultado = "0";
                     return REReConsulta;
                 }
-                if (funcion.ExistNode(responedJSON,"ns2:mensajeError"))
+                if (funcion.ExistNode(responseXml,"ns2:mensajeError"))
                 {
-                    Addlog("-Error en validaciones de la web service " + Environment.NewLine + "<" + funcion.GetValue(responedJSON, "ns2:mensajeError") + ">");
+                    Addlog("-Error en validaciones de la web service " + Environment.NewLine + "<" + funcion.GetValue(responseXml, "ns2:mensajeError") + ">");
                     REReConsulta.Resultado = "0";
                     return REReConsulta;
                 }
-                REReConsulta.Resultado = funcion.GetValue(responedJSON, "ns2:cantidadResultados") ?? "";
+                REReConsulta.Resultado = funcion.GetValue(responseXml, "ns2:cantidadResultados") ?? "";
                 if (REReConsulta.Resultado == "0")
                     return REReConsulta;
 
-                REReConsulta.ID_ELECTRONICA = funcion.GetValue(responedJSON, "ns2:id") ?? "";
-                REReConsulta.CDC = funcion.GetValue(responedJSON, "ns2:cdc") ?? "";
-                REReConsulta.XML_FIRMADO = funcion.GetValue(responedJSON, "ns2:xmlFirmado") ?? "";
-                REReConsulta.KUDE = funcion.GetValue(responedJSON, "ns2:kuDE") ?? "";
-                REReConsulta.EstadoProceso = funcion.GetValue(responedJSON, "ns2:estado") ?? "";
-                REReConsulta.Estado = funcion.GetValue(responedJSON, "ns2:estadoAnulacion") ?? "";
+                REReConsulta.ID_ELECTRONICA = funcion.GetValue(responseXml, "ns2:id") ?? "";
+                REReConsulta.CDC = funcion.GetValue(responseXml, "ns2:cdc") ?? "";
+                REReConsulta.XML_FIRMADO = funcion.GetValue(responseXml, "ns2:xmlFirmado") ?? "";
+                REReConsulta.KUDE = funcion.GetValue(responseXml, "ns2:kuDE") ?? "";
+                REReConsulta.EstadoProceso = funcion.GetValue(responseXml, "ns2:estado") ?? "";
+                REReConsulta.Estado = funcion.GetValue(responseXml, "ns2:estadoAnulacion") ?? "";
 
                 return REReConsulta;
             }
@@ -172,14 +172,14 @@ namespace MiFacturaServices
             string xmlResponse = respuesta.Content;
             Addlog("+Respuesta recibida, estado <<" + respuesta.StatusCode.ToString() + ">>");
             XmlDocument nodo1 = new XmlDocument();
-            XmlDocument responedJSON = new XmlDocument();
+            XmlDocument responseXml = new XmlDocument();
             if (respuesta.IsSuccessful)
             {
                 Addlog("+La respuesta fue exitosa");
                 Addlog("--Cargando XML");
                 try
                 {
-                    responedJSON.LoadXml(respuesta.Content);
+                    responseXml.LoadXml(respuesta.Content);
                 }
                 catch (Exception ex)
                 {
@@ -187,21 +187,21 @@ namespace MiFacturaServices
                     REReConsulta.Resultado =  "0" ;
                     return REReConsulta;
                 }
-                if (funcion.ExistNode(responedJSON, "ns2:mensajeError"))
+                if (funcion.ExistNode(responseXml, "ns2:mensajeError"))
                 {
-                    Addlog("-Error en validaciones de la web service " + Environment.NewLine + "<" + funcion.GetValue(responedJSON, "ns2:mensajeError") + ">");
+                    Addlog("-Error en validaciones de la web service " + Environment.NewLine + "<" + funcion.GetValue(responseXml, "ns2:mensajeError") + ">");
                     REReConsulta.Resultado =  "0" ;
                     return REReConsulta;
                 }
                 
-                REReConsulta.ExisteComprobante = funcion.GetValue(responedJSON, "ns2:mensajeRespuesta") ?? "";
+                REReConsulta.ExisteComprobante = funcion.GetValue(responseXml, "ns2:mensajeRespuesta") ?? "";
                 if (REReConsulta.ExisteComprobante == "CDC encontrado")
                 {
-                    REReConsulta.FechaProceso = funcion.GetValue(responedJSON, "ns2:respuestaOriginal") ?? "";
+                    REReConsulta.FechaProceso = funcion.GetValue(responseXml, "ns2:respuestaOriginal") ?? "";
                 }
                 else
                 {
-                    Addlog("-Error en validaciones de la web service " + Environment.NewLine + "<" + funcion.GetValue(responedJSON, "ns2:mensajeError") + ">");
+                    Addlog("-Error en validaciones de la web service " + Environment.NewLine + "<" + funcion.GetValue(responseXml, "ns2:mensajeError") + ">");
                     REReConsulta.ExisteComprobante =  "0" ;
                     return REReConsulta;
                 }
