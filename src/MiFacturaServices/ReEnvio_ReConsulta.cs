@@ -91,7 +91,6 @@ namespace MiFacturaServices
             var respuesta = client.Execute(request);
 
             Addlog("+Respuesta recibida, estado <<" + respuesta.StatusCode.ToString() + ">>");
-            XmlDocument respons = new XmlDocument();
             XmlDocument responseXml = new XmlDocument();
             if (respuesta.IsSuccessful)
             {
@@ -171,7 +170,6 @@ namespace MiFacturaServices
             var respuesta = client.Execute(request);
             string xmlResponse = respuesta.Content;
             Addlog("+Respuesta recibida, estado <<" + respuesta.StatusCode.ToString() + ">>");
-            XmlDocument nodo1 = new XmlDocument();
             XmlDocument responseXml = new XmlDocument();
             if (respuesta.IsSuccessful)
             {
