@@ -459,7 +459,7 @@ namespace MiFacturaServices
             }
             else
             {
-                DatosRuc RetornoDatos2 = new DatosRuc("No_Existe_Conexion", "", "", "");
+                DatosRuc datosSinConexion = new DatosRuc("No_Existe_Conexion", "", "", "");
 
                 try
                 {
@@ -473,7 +473,7 @@ namespace MiFacturaServices
                         content = "";
                     }
                     funcion.InsertarLogRuc(response.ErrorMessage + System.Environment.NewLine + content, 99, ruc);
-                    return RetornoDatos2;
+                    return datosSinConexion;
                 }
 
                 catch (Exception ex)
@@ -481,7 +481,7 @@ namespace MiFacturaServices
 
                     funcion.InsertarLogRuc(response.StatusCode.ToString() + System.Environment.NewLine + body, 1, ruc);
                     ConsultarRucConReintento(ruc, codempresa);
-                    return RetornoDatos2;
+                    return datosSinConexion;
                 }
             }
                         
