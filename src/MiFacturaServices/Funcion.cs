@@ -207,8 +207,7 @@ namespace MiFacturaServices
         /// </summary>
         public bool ExistNode(XmlNode doc, string field)
         {
-            XmlNode node = null;
-            node = doc.SelectSingleNode(field);
+            XmlNode node = doc.SelectSingleNode(field);
             if (node == null)
             {
                 return false;
@@ -294,7 +293,6 @@ namespace MiFacturaServices
         /// <returns>Imagen del QR</returns>
         public static Image getQR4(string enlace)
         {
-            string data = enlace;
             var QR = new QRCodeGenerator();
             var Datos = QR.CreateQrCode(enlace, QRCodeGenerator.ECCLevel.H);
             var render = new QRCode(Datos);
