@@ -297,8 +297,8 @@ namespace MiFacturaServices
             var Datos = QR.CreateQrCode(enlace, QRCodeGenerator.ECCLevel.H);
             var render = new QRCode(Datos);
             System.Web.UI.WebControls.Image ptbxImage = new System.Web.UI.WebControls.Image();
-            ptbxImage.Height = (Unit)150;
-            ptbxImage.Width = (Unit)150;
+            ptbxImage.Height = 150;
+            ptbxImage.Width = 150;
             using (Bitmap bm = render.GetGraphic(20))
             {
                 using (MemoryStream memoryStream = new MemoryStream())
