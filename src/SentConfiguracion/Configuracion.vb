@@ -413,7 +413,6 @@ Public Class Configuracion
                 CueDifCamCobro = Str(Val(CueDifCamCobro)).Trim()
             End If
 
-            sql = ""
             ' The column list and the VALUES list must stay in the same order. ConCostopp goes to
             ' COSTOPP, ConDebito to CONNDEBITO and ConCredito to CONNCREDITO. FECGRA sits between
             ' FORMATOFECHA and CONCOMPRAS and gets its opening quote from the ",'" after
@@ -545,7 +544,6 @@ Public Class Configuracion
 
         cnn = ser.Abrir
 
-        sql = ""
         Try
 
             sql = "DELETE FROM CONFIGURACION WHERE CODCONFIGURACION = @CODCONFIGURACION"
@@ -892,7 +890,6 @@ Public Class Configuracion
             Else
             End If
 
-            sql = ""
             ' CODEMPRESA and CODCONFIGURACION are never changed here. SET order does not matter,
             ' but each name must match its column, for example ConDebito to CONNDEBITO. The method
             ' returns True even when no row has codConfiguracion.
@@ -970,8 +967,6 @@ Public Class Configuracion
 
         cnn = ser.Abrir
 
-        da = New SqlDataAdapter
-
         ' Returns one table with zero or more CODCONFIGURACION rows for the company. There is no
         ' Try, so errors reach the caller.
         da = New SqlDataAdapter("SELECT CODCONFIGURACION FROM CONFIGURACION WHERE CODEMPRESA = " & codigo_empresa & "", cnn)
@@ -988,9 +983,6 @@ Public Class Configuracion
 
             cnn = New SqlConnection
             cnn = ser.Abrir
-            da = New SqlDataAdapter
-
-            sql = ""
 
 
             ' RTRIM turns numeric results into text, so most numeric columns come back as strings
@@ -1039,8 +1031,6 @@ Public Class Configuracion
         ser = New BD.ABD
         cnn = ser.Abrir
 
-        sql = ""
-
 
         ' Same columns as DsRecorrerDescripcion, plus FORMATOCUENTA from the company's
         ' CONPARAMETRO row, which is '' when there is no such row. That lookup must also match at
@@ -1087,8 +1077,6 @@ Public Class Configuracion
         ser = New BD.ABD
         cnn = ser.Abrir
 
-        sql = ""
-
         ' NULLs read as 0. CLIENTE is returned under the alias CLIENTES, so callers must read it
         ' by that name.
         sql = "SELECT V.CODCONFIG, V.CODEMPRESA, ISNULL(V.VENCIMIENTOFACTURA, 0) AS VENCIMIENTOFACTURA, " _
@@ -1114,8 +1102,6 @@ Public Class Configuracion
         ser = New BD.ABD
         cnn = ser.Abrir
 
-        sql = ""
-
         ' There is no ISNULL, so CODPOLLITO and CODPOLLO can be DBNull. A company without a row
         ' gives an empty reader.
         sql = "SELECT PC.CODPOLLITO, PC.CODPOLLO FROM PRODUCCIONCONFIG PC" _
@@ -1136,7 +1122,6 @@ Public Class Configuracion
         cnn = New SqlConnection
         ser = New BD.ABD
         cnn = ser.Abrir
-        sql = ""
         ' These mail settings belong to one configuration and company in CONFIGURACION. They are
         ' separate from the set kept in CONFIGURACION_EMAIL. SSL reads as 0 when NULL.
         sql = "SELECT ISNULL(USUARIOEMAIL, '') AS USUARIOEMAIL, ISNULL(PASSEMAIL, '') AS PASSEMAIL, ISNULL(PUERTO, 0) AS PUERTO, " & vbCrLf _
