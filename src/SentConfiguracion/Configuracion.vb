@@ -20,7 +20,7 @@ Public Class Configuracion
     Dim cnn As SqlConnection
     Dim codPlanes As Long
     Dim strFecha As String
-    Dim fecha, b As Date
+    Dim fecha, ahora As Date
 
     Public Sub New()
         ser = New BD.ABD()
@@ -109,10 +109,10 @@ Public Class Configuracion
             codConfiguracion = 1
         End If
 
-        b = Now
+        ahora = Now
         ' strFecha is written quoted into FECGRA as yyyyMMdd HH:mm:ss, which SQL Server reads the
         ' same under any language or date format and whatever the machine's culture.
-        strFecha = b.ToString("yyyyMMdd HH:mm:ss", CultureInfo.InvariantCulture)
+        strFecha = ahora.ToString("yyyyMMdd HH:mm:ss", CultureInfo.InvariantCulture)
 
         Try
 
@@ -625,8 +625,8 @@ Public Class Configuracion
         cnn = New SqlConnection
         cnn = ser.Abrir
 
-        b = Now
-        strFecha = b.ToString("yyyyMMdd HH:mm:ss", CultureInfo.InvariantCulture)
+        ahora = Now
+        strFecha = ahora.ToString("yyyyMMdd HH:mm:ss", CultureInfo.InvariantCulture)
         Try
             ' As in Insertar, Val reads only the leading number, so Nothing, "" and non-numeric
             ' text become NULL. A non-zero value is written into the SQL exactly as given, so it
