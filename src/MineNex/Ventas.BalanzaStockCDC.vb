@@ -223,14 +223,14 @@ Partial Public Class Ventas
 
     Public Function AgregarDescuentoSedeco(ByVal totalFactura As Decimal, ByRef detalles As DataTable, ByVal nombreClase As String, ByVal EmpCodigo As Long) As Integer
         Try
-            Dim ImporteFac As String = totalFactura, SubTotal, DescuentoSedeco As String, precioVentaBruto, Cantidad As String, precioVentaNeto, Iva As Decimal
+            Dim ImporteFac As String = totalFactura, decena, DescuentoSedeco As String, precioVentaBruto, Cantidad As String, precioVentaNeto, Iva As Decimal
 
             ' Uses the last two characters of the total's text form. A total with decimals
             ' contributes its decimal digits, and a one-character total makes Substring throw,
             ' which returns 0.
-            Dim linea As Integer = ImporteFac.Length - 2
-            SubTotal = ImporteFac.Substring(linea)
-            DescuentoSedeco = CalcularDescuentoSedeco(SubTotal).ToString
+            Dim inicio As Integer = ImporteFac.Length - 2
+            decena = ImporteFac.Substring(inicio)
+            DescuentoSedeco = CalcularDescuentoSedeco(decena).ToString
 
             ' The row count works as a truth value here, so this runs only for a nonzero discount
             ' and at least one row.
@@ -417,8 +417,8 @@ Partial Public Class Ventas
     End Function
 
     Private Sub ErrorDocumentoElectronico(ByVal codigo As Long, ByVal codEmpresa As Short, ByVal direccion As String, ByVal codtipomov As Short)
-        Dim Error2 As String = funcion.Descripcion_Tabla("DESCRIPCION", "LOG_FAC_ELECTRONICA", "CODIGO = " & codigo & " AND CODTIPOMOV = " & codtipomov & " ----", codigo, codEmpresa)
-        Dim Result = MsgBox(Error2, MsgBoxStyle.RetryCancel, "Ha ocurrido un error al enviar la factura electrónica")
+        Dim descripcionError As String = funcion.Descripcion_Tabla("DESCRIPCION", "LOG_FAC_ELECTRONICA", "CODIGO = " & codigo & " AND CODTIPOMOV = " & codtipomov & " ----", codigo, codEmpresa)
+        Dim Result = MsgBox(descripcionError, MsgBoxStyle.RetryCancel, "Ha ocurrido un error al enviar la factura electrónica")
         If Result = MsgBoxResult.Retry Then
             EnviarComprobanteElectronico(codigo, direccion, codEmpresa, codtipomov)
         End If

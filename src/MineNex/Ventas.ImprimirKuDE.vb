@@ -12,7 +12,7 @@ Partial Public Class Ventas
     ''' </summary>
     Public Function Imprimir_kuDE(codigo As Long, CodEmpresa As Integer, Direccion As String, Impresora As String, codtipomov As Short, Optional cantidad As Integer = 0) As String
         Dim NombreImpresora As String
-        Dim Continuar As Integer
+        Dim copia As Integer
         Dim print As Printing.PrinterSettings
         Dim Path = Direccion + "\CarpetaPDF"
         If codtipomov = 2 Then
@@ -44,9 +44,9 @@ Partial Public Class Ventas
                 ' The name is unique to the second. It is written for the first copy only and every
                 ' copy prints it, since the viewer started for a copy still holds it open.
                 Dim file As String = Path + "\Temp_" + Now.ToShortDateString.Replace("/", "") + "_" + CStr(Now.Hour) + CStr(Now.Minute) + CStr(Now.Second) + ".pdf"
-                For Continuar = 1 To cantidad
+                For copia = 1 To cantidad
                     Dim bytes As Byte() = Convert.FromBase64String(kude)
-                    If Continuar = 1 Then IO.File.WriteAllBytes(file, bytes)
+                    If copia = 1 Then IO.File.WriteAllBytes(file, bytes)
                     ' The "Print" verb sends to the default printer, so the target is made the
                     ' default first.
                     Shell(String.Format("rundll32 printui.dll,PrintUIEntry /y /n ""{0}""", Replace(Impresora, """", "")), AppWinStyle.Hide)

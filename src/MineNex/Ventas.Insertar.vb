@@ -32,7 +32,7 @@ Partial Public Class Ventas
 
         Dim nrotimbrado As String = ""
 
-        Dim Prec, Prec1, Prec2, Prec3, Prec4, Prec5, Prec6, Prec7, Prec8, Prec9, Prec10, Prec11 As String
+        Dim Prec, PrecNeto, PrecLista As String
         Dim cant, cantmin, cantenv, cantveta, descontarDeducible As String
         Dim i As Integer
         Dim dr1 As SqlDataReader
@@ -267,21 +267,21 @@ Partial Public Class Ventas
                 Prec = Prec.Replace(".", "")
                 Prec = Prec.Replace(",", ".")
 
-                Prec1 = detalles.Rows(i).Item("PrecioVentaNeto")
-                Prec1 = Prec1.Replace(".", "")
-                Prec1 = Prec1.Replace(",", ".")
+                PrecNeto = detalles.Rows(i).Item("PrecioVentaNeto")
+                PrecNeto = PrecNeto.Replace(".", "")
+                PrecNeto = PrecNeto.Replace(",", ".")
 
-                Prec2 = detalles.Rows(i).Item("PrecioVentaLista")
-                Prec2 = Prec2.Replace(".", "")
-                Prec2 = Prec2.Replace(",", ".")
+                PrecLista = detalles.Rows(i).Item("PrecioVentaLista")
+                PrecLista = PrecLista.Replace(".", "")
+                PrecLista = PrecLista.Replace(",", ".")
 
-                Prec3 = detalles.Rows(i).Item("CostoPromedio")
-                Prec3 = Prec3.Replace(".", "")
-                Prec3 = Prec3.Replace(",", ".")
+                CostoProm = detalles.Rows(i).Item("CostoPromedio")
+                CostoProm = CostoProm.Replace(".", "")
+                CostoProm = CostoProm.Replace(",", ".")
 
-                Prec4 = detalles.Rows(i).Item("UltimoCosto")
-                Prec4 = Prec4.Replace(".", "")
-                Prec4 = Prec4.Replace(",", ".")
+                CostoUlt = detalles.Rows(i).Item("UltimoCosto")
+                CostoUlt = CostoUlt.Replace(".", "")
+                CostoUlt = CostoUlt.Replace(",", ".")
 
                 PorIva = detalles.Rows(i).Item("PorIva")
                 PorIva = PorIva.Replace(".", "")
@@ -317,10 +317,10 @@ Partial Public Class Ventas
                 cmd.Parameters.AddWithValue("@P_CANTIDADENVASE", ValorNumerico(cantEnvase))
                 cmd.Parameters.AddWithValue("@P_CANTIDADVENTA", ValorNumerico(cantVent))
                 cmd.Parameters.AddWithValue("@P_PRECIOVENTABRUTO", ValorNumerico(Prec))
-                cmd.Parameters.AddWithValue("@P_PRECIOVENTANETO", ValorNumerico(Prec1))
-                cmd.Parameters.AddWithValue("@P_PRECIOVENTALISTA", ValorNumerico(Prec2))
-                cmd.Parameters.AddWithValue("@P_COSTOPROMEDIO", ValorNumerico(Prec3))
-                cmd.Parameters.AddWithValue("@P_COSTOULTIMO", ValorNumerico(Prec4))
+                cmd.Parameters.AddWithValue("@P_PRECIOVENTANETO", ValorNumerico(PrecNeto))
+                cmd.Parameters.AddWithValue("@P_PRECIOVENTALISTA", ValorNumerico(PrecLista))
+                cmd.Parameters.AddWithValue("@P_COSTOPROMEDIO", ValorNumerico(CostoProm))
+                cmd.Parameters.AddWithValue("@P_COSTOULTIMO", ValorNumerico(CostoUlt))
                 cmd.Parameters.AddWithValue("@P_IVA", ValorNumerico(PorIva))
                 cmd.Parameters.AddWithValue("@P_DESC", ValorNumerico(PorDesc))
                 cmd.Parameters.AddWithValue("@P_PORCENCOMI", ValorNumerico(porcComi))

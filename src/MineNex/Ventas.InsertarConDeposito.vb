@@ -41,7 +41,7 @@ Partial Public Class Ventas
         Dim descV As String
         Dim porComiV As String
         Dim cantBrutaV As String
-        Dim pormayorF As String
+        Dim pesoV As String
 
         Dim codVenta, cant, codigo As Long
         Dim p, tot, pi, totgral As Decimal
@@ -180,7 +180,7 @@ Partial Public Class Ventas
             ' This text holds the first day of the sale's month; a sale in March gives "01/3/"
             ' followed by the year. It is used only as ULTIMOINVENTARIO when a stock row has to be
             ' created.
-            Dim dtp As String = "01/" & fechaVenta.Month & "/" & fechaVenta.Year
+            Dim fechaStock As String = "01/" & fechaVenta.Month & "/" & fechaVenta.Year
             For Fila = 0 To detalles.Rows.Count - 1
 
                 ' Each value arrives in display format, with "." as the thousands separator and
@@ -262,7 +262,7 @@ Partial Public Class Ventas
                             "BEGIN    UPDATE PRODUCTOSUCURSAL SET CANTIDAD = CANTIDAD - " & pCantidad & "    WHERE CODPRODUCTO = @CODPRODUCTO AND CODSUCURSAL = " & codSucursalPertenece & " END " & vbCrLf & _
                             "ELSE " & _
                             "BEGIN    " & "INSERT INTO PRODUCTOSUCURSAL(CODPRODUCTO, CODSUCURSAL, CANTIDAD, " & _
-                            "   STOCKINICIAL, ULTIMOINVENTARIO,FECGRA)    VALUES(@CODPRODUCTO," & codSucursalPertenece & ",- " & pCantidad & ", 0, '" & dtp & "', GETDATE()) " & _
+                            "   STOCKINICIAL, ULTIMOINVENTARIO,FECGRA)    VALUES(@CODPRODUCTO," & codSucursalPertenece & ",- " & pCantidad & ", 0, '" & fechaStock & "', GETDATE()) " & _
                             "END " & vbCrLf
                 End If
 
@@ -303,16 +303,16 @@ Partial Public Class Ventas
                 cantV = cantV.Replace(".", "")
                 cantV = cantV.Replace(",", ".")
 
-                pormayorF = dtEnvase.Rows(filaEnvase)("Peso")
-                pormayorF = pormayorF.Replace(".", "")
-                pormayorF = pormayorF.Replace(",", ".")
+                pesoV = dtEnvase.Rows(filaEnvase)("Peso")
+                pesoV = pesoV.Replace(".", "")
+                pesoV = pesoV.Replace(",", ".")
 
                 sql = ""
                 Me.cmd.Parameters.Clear()
                 Dim pCantidadEnvase As String = ParametroNumero(cantV)
                 Dim pCodEnvase As String = Parametro(dtEnvase.Rows(filaEnvase)("CodEnvase"))
                 sql = "INSERT INTO VENTASENVASE(CODPRODUCTO, CODVENTA, LINEANUMERO, CODENVASE, CANTIDAD, PESO, CONTROLARPESO, CONTROLARSTOCK, LOTE) " & _
-                    "VALUES(" & Parametro(dtEnvase.Rows(filaEnvase)("CodProducto")) & ", " & "" & codInsertado & ", " & "" & Parametro(dtEnvase.Rows(filaEnvase)("Lin")) & ", " & "" & pCodEnvase & ", " & "" & pCantidadEnvase & ", " & ParametroNumero(pormayorF) & ", " & "" & Parametro(dtEnvase.Rows(filaEnvase)("ControlarPeso")) & ", " & "" & Parametro(dtEnvase.Rows(filaEnvase)("ControlarStock")) & ", " _
+                    "VALUES(" & Parametro(dtEnvase.Rows(filaEnvase)("CodProducto")) & ", " & "" & codInsertado & ", " & "" & Parametro(dtEnvase.Rows(filaEnvase)("Lin")) & ", " & "" & pCodEnvase & ", " & "" & pCantidadEnvase & ", " & ParametroNumero(pesoV) & ", " & "" & Parametro(dtEnvase.Rows(filaEnvase)("ControlarPeso")) & ", " & "" & Parametro(dtEnvase.Rows(filaEnvase)("ControlarStock")) & ", " _
                     & Parametro(dtEnvase.Rows(filaEnvase)("LOTE").ToString) & " )" & vbCrLf
 
                 ' Every container row is saved with the sale. Only rows with ControlarStock = 1
