@@ -279,7 +279,7 @@ Partial Public Class Ventas
         porIvastr = porIvastr.Replace(".", "")
         porIvastr = porIvastr.Replace(",", ".")
         iva = 1 + porIva / 100
-        Return ((cantidad * precioVentaNeto) / (iva)) * CDec(porIva / 100)
+        Return ((cantidad * precioVentaNeto) / (iva)) * (porIva / 100)
     End Function
 
     Public Function revertirDescuentoSedeco(ByVal nrolinea As Integer, ByVal canDecimales As Integer, ByRef detalles As DataTable, ByVal nombreClase As String, ByVal EmpCodigo As Long) As Integer

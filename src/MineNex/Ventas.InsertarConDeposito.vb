@@ -77,7 +77,7 @@ Partial Public Class Ventas
             If codDeposito = 0 Then
                 codDeposito = "NULL"
             Else
-                codDeposito = codDeposito.ToString.Trim
+                codDeposito = codDeposito.Trim
             End If
         End If
 
