@@ -21,7 +21,6 @@ Partial Public Class Ventas
                 Dim fechaTicket As String = DtTicket.Rows(0).Item("Fecha")
                 Dim suc As String = DtTicket.Rows(0).Item("SucPertenece")
 
-                sql = ""
                 ' The header code starts at MAX+1 of VENTASBALCABEZERA and is bumped past any code
                 ' already used in VENTASBALANZA, so it is free in both tables. Example: header max
                 ' 40 gives 41; if lines hold 41..45 it becomes 46.
@@ -59,7 +58,6 @@ Partial Public Class Ventas
 
                 Dim i As Integer
                 For i = 0 To DtTicket.Rows.Count - 1
-                    sql = ""
                     ' LINEABALANZA is the table-wide MAX+1, taken per row inside the same
                     ' transaction.
                     sql = " DECLARE @CODIGO AS NUMERIC(18) " &
@@ -115,7 +113,6 @@ Partial Public Class Ventas
         ' returned table changes too. On error it comes back empty.
         dtDetalle.Rows.Clear()
 
-        sql = ""
         ' Prices come from customer type 2 at branch sucPrecio. PRECIOBRUTO is the net price times
         ' the IVA coefficient.
         sql = " SELECT VB.CODTICKET, P.CODPRODUCTO, P.CODIGOBARRA, P.DESPRODUCTO,  VB.PESOTOTAL, VB.IMPORTE ," &
@@ -442,7 +439,6 @@ Partial Public Class Ventas
 
         dtVentasEstado.Rows.Clear()
 
-        sql = ""
         ' FECHAVENTA is formatted dd/mm/yyyy (style 103) or left empty. CODMOTIVO defaults to 0.
         ' The shared table is refilled on each call.
         sql = "SELECT 

@@ -13,7 +13,6 @@ Partial Public Class Ventas
 
         dtDescripcion.Rows.Clear()
 
-        sql = ""
         ' IMPORTECOBRO converts every payment form to the currency of the cash entry: SUM(IMPORTE
         ' * COTIZACION1) / CI.COTIZACION1. For example, 100 at rate 7000 with an entry rate of
         ' 7000 gives 100. When no entry is linked, it and VUELTO come back as 0. A sale linked to
@@ -144,7 +143,6 @@ Partial Public Class Ventas
 
         dtFormaCobro.Rows.Clear()
 
-        sql = ""
         ' The rows are ordered by CODFORMACOBRO to match the order of the cheque, card and
         ' credit-note tables for the same CODINGRESO.
         sql = "SELECT FC.CODFORMACOBRO AS CODFORMACOBRO, FC.CODFORCOBRO AS CODFORCOBRO, " & _
@@ -178,7 +176,6 @@ Partial Public Class Ventas
 
         dtCheque.Rows.Clear()
 
-        sql = ""
         ' The cheques, cards and credit notes of one entry are all keyed and ordered by
         ' CODFORMACOBRO, so they line up with the rows from DsRecorrerFormasCobro.
         sql = "SELECT C.CODFORMACOBRO AS CODFORMACOBRO, C.CODBANCO AS CODBANCO, RTRIM(B.NUMBANCO) AS NUMBANCO, " & _
@@ -211,7 +208,6 @@ Partial Public Class Ventas
 
         dtTarjeta.Rows.Clear()
 
-        sql = ""
         sql = "SELECT CT.CODFORMACOBRO AS CODFORMACOBRO, CT.CODTARJETA AS CODTARJETA, " & _
               "RTRIM(T.DESTARJETA) AS DESTARJETA, RTRIM(CT.NUMTARJETA) AS NUMTARJETA " & _
               "FROM CAJATARJETAS CT INNER JOIN TIPOTARJETA T ON CT.CODTARJETA = T.CODTARJETA " & _
@@ -241,7 +237,6 @@ Partial Public Class Ventas
 
         dtNotaCredito.Rows.Clear()
 
-        sql = ""
         sql = "SELECT NC.CODFORMACOBRO, NC.NUMNOTACREDITO " & _
               "FROM CAJANOTACREDITO NC " & _
               "WHERE CODINGRESO = " & CodigoIngreso & " ORDER BY CODFORMACOBRO"
@@ -273,7 +268,6 @@ Partial Public Class Ventas
         Dim dtAux As New DataTable("COBRANZA")
         ser.Abrir(sqlc)
 
-        sql = ""
         sql = "SELECT F.CODVENTA, F.CODNUMEROCUOTA AS CUOTA, F.IMPORTECUOTA AS IMPORTE, " & _
               "F.FECHAVCTO AS VENCIMIENTO, F.FECGRA FROM FACTURACOBRAR F " & _
               "WHERE F.CODVENTA = " & codigo_venta & " "
@@ -301,7 +295,6 @@ Partial Public Class Ventas
 
         dtPresupuestoVenta.Rows.Clear()
 
-        sql = ""
         ' The linked quotes are sorted by receipt type, then by quote number.
         sql = "SELECT P.CODPRESUPUESTO, T.CODCOMPROBANTE, RTRIM(T.NUMTIPOCOMPRO) AS COMPROBANTE, P.NUMPRESUPUESTO " & _
               "FROM VENTASPRESUPUESTO VP INNER JOIN PRESUPUESTOVENTAS P ON VP.CODPRESUPUESTO = P.CODPRESUPUESTO " & _
@@ -336,7 +329,6 @@ Partial Public Class Ventas
         ser.Abrir(sqlc)
 
         dtProducto.Rows.Clear()
-        sql = ""
         ' The inner join on DESCUENTOPRODUCTO means a product whose CODDESCUENTO has no match
         ' returns no row. COSTOPP is given as 0 when it is NULL.
         sql = "SELECT RTRIM(DESPRODUCTO) AS DESPRODUCTO, CODMONEDA, " & _
@@ -373,7 +365,6 @@ Partial Public Class Ventas
 
         dtPrioridad.Rows.Clear()
 
-        sql = ""
 
         ' The arguments are inserted as SQL identifiers, so they must name real columns and a
         ' table that also has CODEMPRESA and ORDEN. The result columns carry the names campo_Num
@@ -447,7 +438,6 @@ Partial Public Class Ventas
 
         ser.Abrir(sqlc)
 
-        sql = ""
         sql = "SELECT PS.CANTIDAD FROM PRODUCTOSUCURSAL PS " & _
               "WHERE PS.CODPRODUCTO = " & codigoProducto & " AND PS.CODSUCURSAL = " & codigoSucursal & " "
 
@@ -480,7 +470,6 @@ Partial Public Class Ventas
         ser.Abrir(sqlc)
 
         dtEnvase.Rows.Clear()
-        sql = ""
         ' SUBTOTAL is computed by the server per line, for example 3 containers of 2.5 weight give
         ' 7.5. LOTE is an empty string when NULL.
         sql = " SELECT VE.CODPRODUCTO, VE.LINEANUMERO, " & _

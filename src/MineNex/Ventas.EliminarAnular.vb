@@ -39,22 +39,22 @@ Partial Public Class Ventas
                 ' codingreso is read from CAJAFACTURASCOBRADAS just above, so that lookup has to
                 ' run before the row is deleted there. Payment detail tables are cleared first and
                 ' CAJAINGRESOS last.
-                sql = "" : sql = "DELETE FROM CAJACHEQUESRECIBIDOS WHERE CODINGRESO = " & codingreso & " "
+                sql = "DELETE FROM CAJACHEQUESRECIBIDOS WHERE CODINGRESO = " & codingreso & " "
                 cmd.CommandText = sql : cmd.ExecuteNonQuery()
 
-                sql = "" : sql = "DELETE FROM CAJANOTACREDITO WHERE CODINGRESO = " & codingreso & " "
+                sql = "DELETE FROM CAJANOTACREDITO WHERE CODINGRESO = " & codingreso & " "
                 cmd.CommandText = sql : cmd.ExecuteNonQuery()
 
-                sql = "" : sql = "DELETE FROM CAJATARJETAS WHERE CODINGRESO = " & codingreso & " "
+                sql = "DELETE FROM CAJATARJETAS WHERE CODINGRESO = " & codingreso & " "
                 cmd.CommandText = sql : cmd.ExecuteNonQuery()
 
-                sql = "" : sql = "DELETE FROM CAJAFORMACOBRO WHERE CODINGRESO = " & codingreso & " "
+                sql = "DELETE FROM CAJAFORMACOBRO WHERE CODINGRESO = " & codingreso & " "
                 cmd.CommandText = sql : cmd.ExecuteNonQuery()
 
-                sql = "" : sql = "DELETE FROM CAJAFACTURASCOBRADAS WHERE CODINGRESO = " & codingreso & " "
+                sql = "DELETE FROM CAJAFACTURASCOBRADAS WHERE CODINGRESO = " & codingreso & " "
                 cmd.CommandText = sql : cmd.ExecuteNonQuery()
 
-                sql = "" : sql = "DELETE FROM CAJAINGRESOS WHERE CODINGRESO = " & codingreso & " "
+                sql = "DELETE FROM CAJAINGRESOS WHERE CODINGRESO = " & codingreso & " "
                 cmd.CommandText = sql : cmd.ExecuteNonQuery()
 
                 'FIN DEL DELETEO DE LA COBRANZA
@@ -94,7 +94,7 @@ Partial Public Class Ventas
                         cant_stock = dtEnvase.Rows(j).Item("Cantidad")
                         cant_stock = cant_stock.Replace(".", "") : cant_stock = cant_stock.Replace(",", ".")
 
-                        sql = "" : sql = "UPDATE ENVASECLIENTE SET CANTIDAD = CANTIDAD - @cantidad " & vbCrLf & _
+                        sql = "UPDATE ENVASECLIENTE SET CANTIDAD = CANTIDAD - @cantidad " & vbCrLf & _
                                          "   WHERE CODENVASE = @codenvase " & vbCrLf & _
                                          "   AND CODCLIENTE = " & codcliente
                         cmd.Parameters.Clear()
@@ -110,37 +110,37 @@ Partial Public Class Ventas
                 'ELIMINO EL DETCOBRANZA
 
                 If detcobranza.Rows.Count > 0 Then
-                    sql = "" : sql = "DELETE FROM FACTURACOBRAR " & _
+                    sql = "DELETE FROM FACTURACOBRAR " & _
                                       "WHERE CODVENTA = " & cod_venta & "" : cmd.CommandText = sql : cmd.ExecuteNonQuery()
                 End If
 
-                sql = "" : sql = "DELETE FROM VENTASPRESUPUESTO WHERE CODVENTA = " & cod_venta & ""
+                sql = "DELETE FROM VENTASPRESUPUESTO WHERE CODVENTA = " & cod_venta & ""
                 cmd.CommandText = sql : cmd.ExecuteNonQuery()
 
-                sql = "" : sql = "DELETE FROM VENTASENVASE WHERE CODVENTA = " & cod_venta & ""
+                sql = "DELETE FROM VENTASENVASE WHERE CODVENTA = " & cod_venta & ""
                 cmd.CommandText = sql : cmd.ExecuteNonQuery()
 
-                sql = "" : sql = "DELETE FROM VENTASDETALLE WHERE CODVENTA = " & cod_venta & ""
+                sql = "DELETE FROM VENTASDETALLE WHERE CODVENTA = " & cod_venta & ""
                 cmd.CommandText = sql : cmd.ExecuteNonQuery()
 
                 ' The subquery reads CODTICKET from VENTAS, so this has to run before the sale row
                 ' is deleted below. With no ticket, ISNULL makes it match CODTICKET = 0.
-                sql = "" : sql = "UPDATE  VENTASBALANZA SET ESTADO = 0 WHERE CODTICKET = (SELECT ISNULL(CODTICKET,0) FROM VENTAS WHERE CODVENTA = " & cod_venta & ")"
+                sql = "UPDATE  VENTASBALANZA SET ESTADO = 0 WHERE CODTICKET = (SELECT ISNULL(CODTICKET,0) FROM VENTAS WHERE CODVENTA = " & cod_venta & ")"
                 cmd.CommandText = sql : cmd.ExecuteNonQuery()
 
                 ' The header row goes last, after every table keyed by CODVENTA has been cleared.
-                sql = "" : sql = "DELETE FROM VENTAS WHERE CODVENTA = " & cod_venta & ""
+                sql = "DELETE FROM VENTAS WHERE CODVENTA = " & cod_venta & ""
                 cmd.CommandText = sql : cmd.ExecuteNonQuery()
 
             Else
 
-                sql = "" : sql = "DELETE FROM VENTASENVASE WHERE CODVENTA = " & cod_venta & ""
+                sql = "DELETE FROM VENTASENVASE WHERE CODVENTA = " & cod_venta & ""
                 cmd.CommandText = sql : cmd.ExecuteNonQuery()
 
-                sql = "" : sql = "DELETE FROM VENTASDETALLE WHERE CODVENTA = " & cod_venta & ""
+                sql = "DELETE FROM VENTASDETALLE WHERE CODVENTA = " & cod_venta & ""
                 cmd.CommandText = sql : cmd.ExecuteNonQuery()
 
-                sql = "" : sql = "DELETE FROM VENTAS WHERE CODVENTA = " & cod_venta & ""
+                sql = "DELETE FROM VENTAS WHERE CODVENTA = " & cod_venta & ""
                 cmd.CommandText = sql : cmd.ExecuteNonQuery()
 
             End If
@@ -190,22 +190,22 @@ Partial Public Class Ventas
 
                 Dim codingreso As Long = funcion.Validar_Tabla_Sin_Empresa("CODINGRESO", "CAJAFACTURASCOBRADAS", "CODVENTA", cod_venta)
 
-                sql = "" : sql = "DELETE FROM CAJACHEQUESRECIBIDOS WHERE CODINGRESO = " & codingreso & " "
+                sql = "DELETE FROM CAJACHEQUESRECIBIDOS WHERE CODINGRESO = " & codingreso & " "
                 cmd.CommandText = sql : cmd.ExecuteNonQuery()
 
-                sql = "" : sql = "DELETE FROM CAJANOTACREDITO WHERE CODINGRESO = " & codingreso & " "
+                sql = "DELETE FROM CAJANOTACREDITO WHERE CODINGRESO = " & codingreso & " "
                 cmd.CommandText = sql : cmd.ExecuteNonQuery()
 
-                sql = "" : sql = "DELETE FROM CAJATARJETAS WHERE CODINGRESO = " & codingreso & " "
+                sql = "DELETE FROM CAJATARJETAS WHERE CODINGRESO = " & codingreso & " "
                 cmd.CommandText = sql : cmd.ExecuteNonQuery()
 
-                sql = "" : sql = "DELETE FROM CAJAFORMACOBRO WHERE CODINGRESO = " & codingreso & " "
+                sql = "DELETE FROM CAJAFORMACOBRO WHERE CODINGRESO = " & codingreso & " "
                 cmd.CommandText = sql : cmd.ExecuteNonQuery()
 
-                sql = "" : sql = "DELETE FROM CAJAFACTURASCOBRADAS WHERE CODINGRESO = " & codingreso & " "
+                sql = "DELETE FROM CAJAFACTURASCOBRADAS WHERE CODINGRESO = " & codingreso & " "
                 cmd.CommandText = sql : cmd.ExecuteNonQuery()
 
-                sql = "" : sql = "DELETE FROM CAJAINGRESOS WHERE CODINGRESO = " & codingreso & " "
+                sql = "DELETE FROM CAJAINGRESOS WHERE CODINGRESO = " & codingreso & " "
                 cmd.CommandText = sql : cmd.ExecuteNonQuery()
 
                 'FIN DEL DELETEO DE LA COBRANZA
@@ -238,7 +238,7 @@ Partial Public Class Ventas
                         cant_stock = dtEnvase.Rows(j).Item("Cantidad")
                         cant_stock = cant_stock.Replace(".", "") : cant_stock = cant_stock.Replace(",", ".")
 
-                        sql = "" : sql = "UPDATE ENVASECLIENTE SET CANTIDAD = CANTIDAD - @cantidad " & vbCrLf & _
+                        sql = "UPDATE ENVASECLIENTE SET CANTIDAD = CANTIDAD - @cantidad " & vbCrLf & _
                                          "   WHERE CODENVASE = @codenvase " & vbCrLf & _
                                          "   AND CODCLIENTE = " & codcliente
                         cmd.Parameters.Clear()
@@ -254,36 +254,36 @@ Partial Public Class Ventas
                 'ELIMINO EL DETCOBRANZA
 
                 If detcobranza.Rows.Count > 0 Then
-                    sql = "" : sql = "DELETE FROM FACTURACOBRAR " & _
+                    sql = "DELETE FROM FACTURACOBRAR " & _
                                       "WHERE CODVENTA = " & cod_venta & "" : cmd.CommandText = sql : cmd.ExecuteNonQuery()
                 End If
 
-                sql = "" : sql = "DELETE FROM VENTASPRESUPUESTO WHERE CODVENTA = " & cod_venta & ""
+                sql = "DELETE FROM VENTASPRESUPUESTO WHERE CODVENTA = " & cod_venta & ""
                 cmd.CommandText = sql : cmd.ExecuteNonQuery()
 
-                sql = "" : sql = "DELETE FROM VENTASENVASE WHERE CODVENTA = " & cod_venta & ""
+                sql = "DELETE FROM VENTASENVASE WHERE CODVENTA = " & cod_venta & ""
                 cmd.CommandText = sql : cmd.ExecuteNonQuery()
 
-                sql = "" : sql = "DELETE FROM VENTASDETALLE WHERE CODVENTA = " & cod_venta & ""
+                sql = "DELETE FROM VENTASDETALLE WHERE CODVENTA = " & cod_venta & ""
                 cmd.CommandText = sql : cmd.ExecuteNonQuery()
 
                 ' Has to run while the VENTAS row still exists, since the subquery reads its
                 ' CODTICKET.
-                sql = "" : sql = "UPDATE  VENTASBALANZA SET ESTADO = 0 WHERE CODTICKET = (SELECT ISNULL(CODTICKET,0) FROM VENTAS WHERE CODVENTA = " & cod_venta & ")"
+                sql = "UPDATE  VENTASBALANZA SET ESTADO = 0 WHERE CODTICKET = (SELECT ISNULL(CODTICKET,0) FROM VENTAS WHERE CODVENTA = " & cod_venta & ")"
                 cmd.CommandText = sql : cmd.ExecuteNonQuery()
 
-                sql = "" : sql = "DELETE FROM VENTAS WHERE CODVENTA = " & cod_venta & ""
+                sql = "DELETE FROM VENTAS WHERE CODVENTA = " & cod_venta & ""
                 cmd.CommandText = sql : cmd.ExecuteNonQuery()
 
             Else
 
-                sql = "" : sql = "DELETE FROM VENTASENVASE WHERE CODVENTA = " & cod_venta & ""
+                sql = "DELETE FROM VENTASENVASE WHERE CODVENTA = " & cod_venta & ""
                 cmd.CommandText = sql : cmd.ExecuteNonQuery()
 
-                sql = "" : sql = "DELETE FROM VENTASDETALLE WHERE CODVENTA = " & cod_venta & ""
+                sql = "DELETE FROM VENTASDETALLE WHERE CODVENTA = " & cod_venta & ""
                 cmd.CommandText = sql : cmd.ExecuteNonQuery()
 
-                sql = "" : sql = "DELETE FROM VENTAS WHERE CODVENTA = " & cod_venta & ""
+                sql = "DELETE FROM VENTAS WHERE CODVENTA = " & cod_venta & ""
                 cmd.CommandText = sql : cmd.ExecuteNonQuery()
 
             End If
@@ -337,7 +337,7 @@ Partial Public Class Ventas
             ' Gift cards used as payment are unlinked from the receipt before CAJAINGRESOS is
             ' deleted, so they stay on record with no receipt.
             If cantTDJ > 0 Then
-                sql = "" : sql = "UPDATE TARJETAREGALO SET CODINGRESO = NULL " & _
+                sql = "UPDATE TARJETAREGALO SET CODINGRESO = NULL " & _
                                  "WHERE CODINGRESO = " & codingreso & " "
                 cmd.CommandText = sql : cmd.ExecuteNonQuery()
             End If
@@ -347,7 +347,7 @@ Partial Public Class Ventas
             ' whenever cantTDJVentas > 0, because its default of Nothing would throw here and roll
             ' back the void.
             If cantTDJVentas > 0 Then
-                sql = "" : sql = "UPDATE TARJETAREGALO SET CODVENTA = NULL, CODDEBITO = NULL, VALIDEZ = NULL, FECHAVENTA = NULL " & _
+                sql = "UPDATE TARJETAREGALO SET CODVENTA = NULL, CODDEBITO = NULL, VALIDEZ = NULL, FECHAVENTA = NULL " & _
                                  "WHERE CODVENTA = " & cod_venta & " "
                 cmd.CommandText = sql : cmd.ExecuteNonQuery()
 
@@ -360,7 +360,7 @@ Partial Public Class Ventas
                         ' Each sold gift card row holds the CodDebito created for it, and that
                         ' DEBITOS row is removed.
                         CodDebitoTDR = dtTarjetaRegalo.Rows(xTDR).Item("CodDebito")
-                        sql = "" : sql = "DELETE FROM DEBITOS WHERE CODDEBITO =  " & CodDebitoTDR & " "
+                        sql = "DELETE FROM DEBITOS WHERE CODDEBITO =  " & CodDebitoTDR & " "
                         cmd.CommandText = sql : cmd.ExecuteNonQuery()
                     Next
                 End If
@@ -368,22 +368,22 @@ Partial Public Class Ventas
             '------------------------------------------------------------------------------------------------------------------------
 
 
-            sql = "" : sql = "DELETE FROM CAJACHEQUESRECIBIDOS WHERE CODINGRESO = " & codingreso & " "
+            sql = "DELETE FROM CAJACHEQUESRECIBIDOS WHERE CODINGRESO = " & codingreso & " "
             cmd.CommandText = sql : cmd.ExecuteNonQuery()
 
-            sql = "" : sql = "DELETE FROM CAJANOTACREDITO WHERE CODINGRESO = " & codingreso & " "
+            sql = "DELETE FROM CAJANOTACREDITO WHERE CODINGRESO = " & codingreso & " "
             cmd.CommandText = sql : cmd.ExecuteNonQuery()
 
-            sql = "" : sql = "DELETE FROM CAJATARJETAS WHERE CODINGRESO = " & codingreso & " "
+            sql = "DELETE FROM CAJATARJETAS WHERE CODINGRESO = " & codingreso & " "
             cmd.CommandText = sql : cmd.ExecuteNonQuery()
 
-            sql = "" : sql = "DELETE FROM CAJAFORMACOBRO WHERE CODINGRESO = " & codingreso & " "
+            sql = "DELETE FROM CAJAFORMACOBRO WHERE CODINGRESO = " & codingreso & " "
             cmd.CommandText = sql : cmd.ExecuteNonQuery()
 
-            sql = "" : sql = "DELETE FROM CAJAFACTURASCOBRADAS WHERE CODINGRESO = " & codingreso & " "
+            sql = "DELETE FROM CAJAFACTURASCOBRADAS WHERE CODINGRESO = " & codingreso & " "
             cmd.CommandText = sql : cmd.ExecuteNonQuery()
 
-            sql = "" : sql = "DELETE FROM CAJAINGRESOS WHERE CODINGRESO = " & codingreso & " "
+            sql = "DELETE FROM CAJAINGRESOS WHERE CODINGRESO = " & codingreso & " "
             cmd.CommandText = sql : cmd.ExecuteNonQuery()
 
             sql = ""
@@ -419,7 +419,7 @@ Partial Public Class Ventas
                     cant_stock = detEnvase.Rows(j).Item("Cantidad")
                     cant_stock = cant_stock.Replace(".", "") : cant_stock = cant_stock.Replace(",", ".")
 
-                    sql = "" : sql = "UPDATE ENVASECLIENTE SET CANTIDAD = CANTIDAD - @cantidad " & vbCrLf & _
+                    sql = "UPDATE ENVASECLIENTE SET CANTIDAD = CANTIDAD - @cantidad " & vbCrLf & _
                                      "   WHERE CODENVASE = @codenvase " & vbCrLf & _
                                      "   AND CODCLIENTE = " & codCliente
                     cmd.Parameters.Clear()
@@ -456,16 +456,16 @@ Partial Public Class Ventas
             'ELIMINO EL DETCOBRANZA
 
             If detcobranza.Rows.Count > 0 Then
-                sql = "" : sql = "DELETE FROM FACTURACOBRAR " & _
+                sql = "DELETE FROM FACTURACOBRAR " & _
                                   "WHERE CODVENTA = " & cod_venta & "" : cmd.CommandText = sql : cmd.ExecuteNonQuery()
             End If
 
-            sql = "" : sql = "DELETE FROM VENTASPRESUPUESTO WHERE CODVENTA = " & cod_venta & ""
+            sql = "DELETE FROM VENTASPRESUPUESTO WHERE CODVENTA = " & cod_venta & ""
             cmd.CommandText = sql : cmd.ExecuteNonQuery()
 
             '****************************************************************************************
 
-            sql = "" : sql = "UPDATE VENTAS SET CODMOTIVO = @codmotivo where CODVENTA = " & cod_venta & " "
+            sql = "UPDATE VENTAS SET CODMOTIVO = @codmotivo where CODVENTA = " & cod_venta & " "
             ' A Nothing reason is stored as an empty string, never as NULL.
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@codmotivo", If(codmotanu, ""))
@@ -474,10 +474,10 @@ Partial Public Class Ventas
 
             ' The sale row is kept and flagged instead of deleted, so voided sales stay listed and
             ' their numbers are not reused.
-            sql = "" : sql = "UPDATE VENTAS SET ESTADO = 1 WHERE CODVENTA = " & cod_venta & " "
+            sql = "UPDATE VENTAS SET ESTADO = 1 WHERE CODVENTA = " & cod_venta & " "
             cmd.CommandText = sql : cmd.ExecuteNonQuery()
 
-            sql = "" : sql = "UPDATE VENTAS SET CODTRANSFERENCIA = NULL WHERE CODVENTA = " & cod_venta & " "
+            sql = "UPDATE VENTAS SET CODTRANSFERENCIA = NULL WHERE CODVENTA = " & cod_venta & " "
             cmd.CommandText = sql : cmd.ExecuteNonQuery()
 
             tran.Commit() : Return True
@@ -563,7 +563,7 @@ Partial Public Class Ventas
         dtCodigo.Rows.Clear()
         ser.Abrir(sqlc)
 
-        sql = "" : sql = "SELECT TOP 50 CODVENTA AS CODVENTA FROM VENTAS " & _
+        sql = "SELECT TOP 50 CODVENTA AS CODVENTA FROM VENTAS " & _
                           " WHERE CODEMPRESA = " & codigo_empresa & " " & _
                           " AND ESTADO <> 5 " & _
                           " AND TIPOPRECIO = " & tipoPrecio & " " & _

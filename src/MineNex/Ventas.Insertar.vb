@@ -136,7 +136,6 @@ Partial Public Class Ventas
         Try
 
 
-            sql = ""
             ' This batch reserves both keys in one round trip. CODVENTA is MAX+1 over VENTAS, read
             ' under a lock kept until the commit, so a terminal saving at the same time waits and
             ' takes the next one. The order number starts at DETPC.ULTIMO+1, or 1 when no row
@@ -363,7 +362,6 @@ Partial Public Class Ventas
                 importe = importe.Replace(".", "")
                 importe = importe.Replace(",", ".")
 
-                sql = ""
                 ' SALDOCUOTA starts equal to the instalment amount, so each instalment begins
                 ' fully unpaid. An empty detcobranza writes no instalments.
                 sql = "INSERT INTO FACTURACOBRAR(CODVENTA, CODNUMEROCUOTA, CODUSUARIO, CODEMPRESA, " & _
@@ -384,7 +382,6 @@ Partial Public Class Ventas
 
             sql = ""
             For i = 0 To dtPresupuestoVenta.Rows.Count - 1
-                sql = ""
                 ' Each linked quote gets one row. An empty table links none.
                 sql = "INSERT INTO VENTASPRESUPUESTO(CODVENTA, CODPRESUPUESTO) VALUES(" & codigo & ", @P_CODPRESUPUESTO)"
 
@@ -411,8 +408,6 @@ Partial Public Class Ventas
                 Peso = dtEnvase.Rows(j).Item("Peso")
                 Peso = Peso.Replace(".", "")
                 Peso = Peso.Replace(",", ".")
-
-                sql = ""
 
                 sql = "INSERT INTO VENTASENVASE(CODPRODUCTO, CODVENTA, LINEANUMERO, " & _
                         "CODENVASE, CANTIDAD, PESO, CONTROLARPESO, CONTROLARSTOCK, LOTE) VALUES(" & _
@@ -460,13 +455,11 @@ Partial Public Class Ventas
 
             'CambiarEstado si la venta es con ticket
             If codticket > "0" Then
-                sql = ""
                 sql = "UPDATE VENTASBALANZA SET ESTADO = 1 WHERE CODTICKET = " & codticket & ""
 
                 cmd.CommandText = sql
                 cmd.ExecuteNonQuery()
 
-                sql = ""
                 sql = "UPDATE VENTAS SET CODTICKET = " & codticket & " WHERE CODVENTA = " & codigo & ""
                 cmd.CommandText = sql
                 cmd.ExecuteNonQuery()
@@ -482,7 +475,6 @@ Partial Public Class Ventas
                     importe = importe.Replace(".", "")
                     importe = importe.Replace(",", ".")
 
-                    sql = ""
                     ' There is one till receipt per sale, keyed MAX+1 over CAJAINGRESOS.
                     ' CAJAFACTURASCOBRADAS ties it to this sale, and the change given is stored on
                     ' the receipt.
@@ -529,7 +521,6 @@ Partial Public Class Ventas
                         Importe1 = Importe1.Replace(",", ".")
 
                         'INSERTAR FORMAS DE COBRO(CajaFormaCobro)
-                        sql = ""
                         ' Each payment row's LINEA becomes CODFORMACOBRO. Cheque, card and
                         ' credit-note rows point back to their payment form through the same line
                         ' value.
@@ -573,7 +564,6 @@ Partial Public Class Ventas
                         Importe1 = Importe1.Replace(".", "")
                         Importe1 = Importe1.Replace(",", ".")
 
-                        sql = ""
                         sql = "INSERT INTO CAJACHEQUESRECIBIDOS(CODFORMACOBRO, CODINGRESO, CODBANCO, " & _
                         "NUMCHEQUE, CODMONEDA, CODSUCURSAL, CODESTADO, CODUSUARIO, CODEMPRESA, FECHAVCTO, " & _
                         "IMPORTE, COTIZACION1, COTIZACION2, FECGRA, LIBRADOR) VALUES(" & "" & cod & ", " & "" & codigoingreso & ", " & _
@@ -622,7 +612,6 @@ Partial Public Class Ventas
                         Importe1 = Importe1.Replace(".", "")
                         Importe1 = Importe1.Replace(",", ".")
 
-                        sql = " "
                         sql = "INSERT CAJATARJETAS(CODFORMACOBRO, CODINGRESO, CODTARJETA, NUMTARJETA, IMPORTE, " & _
                             "ESTADO, CODMONEDA, COTIZACION1, COTIZACION2) VALUES(" & "" & cod & ", " & "" & codigoingreso & ", " & _
                             "@P_CODTARJETA, @P_NUMTARJETA, @P_IMPORTE, 0, " & _
@@ -669,7 +658,6 @@ Partial Public Class Ventas
                         Importe1 = Importe1.Replace(".", "")
                         Importe1 = Importe1.Replace(",", ".")
 
-                        sql = ""
                         ' Credit notes are stored with ESTADO 0. Their amount and rates come from
                         ' the matching payment row.
                         sql = "INSERT CAJANOTACREDITO(CODFORMACOBRO, CODINGRESO, CODCOMPROBANTE, NUMNOTACREDITO, IMPORTE, " & _

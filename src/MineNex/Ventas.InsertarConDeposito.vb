@@ -102,7 +102,6 @@ Partial Public Class Ventas
         Try
 
             Me.cmd.Parameters.Clear()
-            sql = ""
             ' The number is built as timbrado branch + expedition point + the order number
             ' zero-padded to cantCero digits. With cantCero 7, branch "001", point "002" and order
             ' 45, that gives "0010020000045". A number counts as taken only if a sale with the
@@ -278,7 +277,6 @@ Partial Public Class Ventas
                 ImporteV = ImporteV.Replace(".", "")
                 ImporteV = ImporteV.Replace(",", ".")
 
-                sql = ""
                 Me.cmd.Parameters.Clear()
                 sql = "INSERT INTO FACTURACOBRAR(CODVENTA, CODNUMEROCUOTA, CODUSUARIO, CODEMPRESA, FECHAVCTO, IMPORTECUOTA, SALDOCUOTA, FECGRA) " & _
                           "VALUES (" & codInsertado & ", " & Parametro(detcobranza.Rows(Fila)("CUOTA")) & ", " & codUsuario & ", " & _
@@ -289,7 +287,6 @@ Partial Public Class Ventas
             Next
             sql = ""
             For Fila = 0 To dtPresupuestoVenta.Rows.Count - 1
-                sql = ""
                 Me.cmd.Parameters.Clear()
                 sql = "INSERT INTO VENTASPRESUPUESTO(CODVENTA, CODPRESUPUESTO) VALUES(" & codInsertado & ", " & Parametro(dtPresupuestoVenta.Rows(Fila)("CODPRESUPUESTOVENTA")) & ")"
                 Me.cmd.CommandText = sql
@@ -341,12 +338,10 @@ Partial Public Class Ventas
             ' A ticket code of 0 skips this step. Otherwise the scale ticket gets ESTADO 1 and the
             ' sale records which ticket it came from.
             If codticket > "0" Then
-                sql = ""
                 sql = "UPDATE VENTASBALANZA SET ESTADO = 1 WHERE CODTICKET = " & codticket & ""
                 Me.cmd.CommandText = sql
                 Me.cmd.ExecuteNonQuery()
 
-                sql = ""
                 sql = "UPDATE VENTAS SET CODTICKET = " & codticket & " WHERE CODVENTA = " & codInsertado & ""
                 Me.cmd.CommandText = sql
                 Me.cmd.ExecuteNonQuery()
@@ -366,7 +361,6 @@ Partial Public Class Ventas
                     ImporteForma = ImporteForma.Replace(".", "")
                     ImporteForma = ImporteForma.Replace(",", ".")
 
-                    sql = ""
                     Me.cmd.Parameters.Clear()
                     ' The receipt code is MAX + 1 and is taken inside the same batch that inserts
                     ' the receipt and links it to the sale. CodCajaIngreso then ties every
@@ -404,7 +398,6 @@ Partial Public Class Ventas
                         ImporteForma = ImporteForma.Replace(".", "")
                         ImporteForma = ImporteForma.Replace(",", ".")
 
-                        sql = ""
                         Me.cmd.Parameters.Clear()
                         sql = "INSERT INTO CAJAFORMACOBRO(CODFORMACOBRO, CODINGRESO, CODFORCOBRO, CODMONEDA, COTIZACION1, COTIZACION2, IMPORTE) " & _
                         "VALUES(" & Parametro(dtFormaCobro.Rows(Fila)("LINEA")) & ", " & _
@@ -437,7 +430,6 @@ Partial Public Class Ventas
                         ImporteForma = ImporteForma.Replace(".", "")
                         ImporteForma = ImporteForma.Replace(",", ".")
 
-                        sql = ""
                         Me.cmd.Parameters.Clear()
                         sql = "INSERT INTO CAJACHEQUESRECIBIDOS(CODFORMACOBRO, CODINGRESO, CODBANCO, NUMCHEQUE, CODMONEDA, CODSUCURSAL, CODESTADO, CODUSUARIO, CODEMPRESA, FECHAVCTO, IMPORTE, COTIZACION1, COTIZACION2, FECGRA, LIBRADOR) " & _
                             "VALUES(" & fila2 & ", " & _
@@ -470,7 +462,6 @@ Partial Public Class Ventas
                         ImporteForma = ImporteForma.Replace(".", "")
                         ImporteForma = ImporteForma.Replace(",", ".")
 
-                        sql = " "
                         Me.cmd.Parameters.Clear()
                         ' A card payment is stored with ESTADO 0.
                         sql = "INSERT CAJATARJETAS(CODFORMACOBRO, CODINGRESO, CODTARJETA, NUMTARJETA, IMPORTE, ESTADO, CODMONEDA, COTIZACION1, COTIZACION2) " & _
@@ -510,7 +501,6 @@ Partial Public Class Ventas
                         ImporteForma = ImporteForma.Replace(".", "")
                         ImporteForma = ImporteForma.Replace(",", ".")
 
-                        sql = ""
                         Me.cmd.Parameters.Clear()
                         ' A credit note used as payment is stored with ESTADO 0.
                         sql = "INSERT CAJANOTACREDITO(CODFORMACOBRO, CODINGRESO, CODCOMPROBANTE, NUMNOTACREDITO, IMPORTE, ESTADO, CODMONEDA, COTIZACION1, COTIZACION2) " & _
