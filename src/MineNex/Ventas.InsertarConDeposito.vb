@@ -26,7 +26,7 @@ Partial Public Class Ventas
         Dim codInsertado As Long
         Dim codPresupuesto As Long
         Dim Fila As Integer
-        Dim fila2 As Integer
+        Dim linea As Integer
         Dim dr1 As DataRow
 
         Dim cantMinV As String
@@ -410,13 +410,13 @@ Partial Public Class Ventas
                     Next
                     sql = ""
                     For Fila = 0 To dtCheque.Rows.Count - 1
-                        fila2 = dtCheque.Rows(Fila)("linea")
+                        linea = dtCheque.Rows(Fila)("linea")
                         ' Rows.Find only works when dtFormaCobro has a primary key. Every cheque
                         ' row's "linea" must match a payment-method row. If no row matches, dr1 is
                         ' Nothing, the next line throws, and the whole sale is rolled back.
                         ' Amount, currency and exchange rates come from the matched payment row,
                         ' not from the cheque row.
-                        dr1 = dtFormaCobro.Rows.Find(fila2)
+                        dr1 = dtFormaCobro.Rows.Find(linea)
                         cotizacionV1 = dr1("cotizacion1")
                         cotizacionV2 = dr1("cotizacion2")
                         ImporteForma = dr1("IMPORTE")
@@ -432,7 +432,7 @@ Partial Public Class Ventas
 
                         Me.cmd.Parameters.Clear()
                         sql = "INSERT INTO CAJACHEQUESRECIBIDOS(CODFORMACOBRO, CODINGRESO, CODBANCO, NUMCHEQUE, CODMONEDA, CODSUCURSAL, CODESTADO, CODUSUARIO, CODEMPRESA, FECHAVCTO, IMPORTE, COTIZACION1, COTIZACION2, FECGRA, LIBRADOR) " & _
-                            "VALUES(" & fila2 & ", " & _
+                            "VALUES(" & linea & ", " & _
                             CodCajaIngreso & ", " & Parametro(dtCheque.Rows(Fila)("CODBANCO")) & ", " & Parametro(dtCheque.Rows(Fila)("NUMERO").ToString) & ", " & _
                             "" & Parametro(dr1("CODMONEDA")) & ", " & codSucursal & ", " & _
                             Parametro(dtCheque.Rows(Fila)("CODESTADO")) & ", " & _
@@ -445,10 +445,10 @@ Partial Public Class Ventas
                     Next
                     sql = ""
                     For Fila = 0 To dtTarjeta.Rows.Count - 1
-                        fila2 = dtTarjeta.Rows(Fila)("linea")
+                        linea = dtTarjeta.Rows(Fila)("linea")
                         ' Same rule as for cheques: each card row's "linea" must find its
                         ' payment-method row, or the sale is rolled back.
-                        dr1 = dtFormaCobro.Rows.Find(fila2)
+                        dr1 = dtFormaCobro.Rows.Find(linea)
                         cotizacionV1 = dr1("cotizacion1")
                         cotizacionV2 = dr1("cotizacion2")
                         ImporteForma = dr1("IMPORTE")
@@ -465,7 +465,7 @@ Partial Public Class Ventas
                         Me.cmd.Parameters.Clear()
                         ' A card payment is stored with ESTADO 0.
                         sql = "INSERT CAJATARJETAS(CODFORMACOBRO, CODINGRESO, CODTARJETA, NUMTARJETA, IMPORTE, ESTADO, CODMONEDA, COTIZACION1, COTIZACION2) " & _
-                            "VALUES(" & fila2 & ", " & _
+                            "VALUES(" & linea & ", " & _
                             CodCajaIngreso & ", " & _
                             Parametro(dtTarjeta.Rows(Fila)("CODTARJETA")) & ", " & _
                             "" & Parametro(dtTarjeta.Rows(Fila)("NUMERO")) & ", " & _
@@ -481,10 +481,10 @@ Partial Public Class Ventas
                     Dim codNCredito As Long = funcion.Validar_Tabla("CODCOMPROBANTE", "TIPOCOMPROBANTE", "NCREDITO", 1, codEmpresa)
                     sql = ""
                     For Fila = 0 To dtNotaCredito.Rows.Count - 1
-                        fila2 = dtNotaCredito.Rows(Fila)("linea")
+                        linea = dtNotaCredito.Rows(Fila)("linea")
                         ' Same rule as for cheques: each credit note's "linea" must find its
                         ' payment-method row, or the sale is rolled back.
-                        dr1 = dtFormaCobro.Rows.Find(fila2)
+                        dr1 = dtFormaCobro.Rows.Find(linea)
                         If codNCredito = 0 Then
                             codNCredito = dr1("CODFORCOBRO")
                         End If
@@ -504,7 +504,7 @@ Partial Public Class Ventas
                         Me.cmd.Parameters.Clear()
                         ' A credit note used as payment is stored with ESTADO 0.
                         sql = "INSERT CAJANOTACREDITO(CODFORMACOBRO, CODINGRESO, CODCOMPROBANTE, NUMNOTACREDITO, IMPORTE, ESTADO, CODMONEDA, COTIZACION1, COTIZACION2) " & _
-                            "VALUES(" & fila2 & ", " & _
+                            "VALUES(" & linea & ", " & _
                             CodCajaIngreso & ", " & codNCredito & ", " & Parametro(dtNotaCredito.Rows(Fila)("NUMERO")) & ", " & _
                             ParametroNumero(ImporteForma) & ", " & _
                             "0" & ", " & Parametro(dr1("CODMONEDA")) & ", " & _
